@@ -58,7 +58,7 @@ Namespace Objets
 
 #Region " New "
 
-        Public Shared Function NewInstance() As BordereauAtmCollection
+        Public Shared Overloads Function NewInstance() As BordereauAtmCollection
             Return New BordereauAtmCollection()
         End Function
 

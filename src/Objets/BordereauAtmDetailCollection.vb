@@ -53,7 +53,7 @@ Namespace Objets
 
 #Region " New "
 
-        Public Shared Function NewInstance() As BordereauAtmDetailCollection
+        Public Shared Overloads Function NewInstance() As BordereauAtmDetailCollection
             Return New BordereauAtmDetailCollection()
         End Function
 

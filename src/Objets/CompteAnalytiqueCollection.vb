@@ -56,7 +56,7 @@ Namespace Objets
 
 #Region "Fabriques"
 
-        Public Shared Shadows Function NewInstance() As CompteAnalytiqueCollection
+        Public Shared Overloads Function NewInstance() As CompteAnalytiqueCollection
             Return New CompteAnalytiqueCollection()
         End Function
 
@@ -76,7 +76,7 @@ Namespace Objets
 
 #Region "Méthodes d'accès aux données"
 
-        Public Shared Shadows Function Load() As CompteAnalytiqueCollection
+        Public Shared Overloads Function Load() As CompteAnalytiqueCollection
             ' A Nothing handler means no progress notifications.
             Return CompteAnalytiqueCollection.LoadAll(Nothing)
         End Function

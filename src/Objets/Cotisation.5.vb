@@ -1568,12 +1568,6 @@ Namespace Objets
             End Get
         End Property
 
-        Public ReadOnly Property Prestation As Prestation
-            Get
-                ' This is Nothing when the type is unknown.
-                Return Me.TypeCotisation?.Prestation
-            End Get
-        End Property
 
 #End Region
 

@@ -26,7 +26,11 @@ Partial Public Class Cotisation
     ''' Shadows the inherited Prestation so it cannot be assigned through this type. Any assignment
     ''' always throws.
     ''' </summary>
-    Public Overloads WriteOnly Property Prestation() As Prestation
+    Public Overloads Property Prestation() As Prestation Implements IFactureEntity.Prestation
+        Get
+            ' This is Nothing when the type is unknown.
+            Return Me.TypeCotisation?.Prestation
+        End Get
         Set(value As Prestation)
 
             Throw New InvalidOperationException("Il n'est pas possible de d�finir la prestation pour une cotisation par l'affectation d'une valeur � la propri�t� 'Prestation'.")

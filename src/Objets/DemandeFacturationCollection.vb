@@ -138,7 +138,7 @@ Namespace Objets
 
 #Region " Public Shared "
 
-        Public Shared Function NewInstance() As DemandeFacturationCollection
+        Public Shared Overloads Function NewInstance() As DemandeFacturationCollection
             Return New DemandeFacturationCollection()
         End Function
 

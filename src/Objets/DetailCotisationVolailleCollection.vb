@@ -68,7 +68,7 @@ Namespace Objets
 
 #Region " Public Shared "
 
-        Public Shared Function NewInstance() As DetailCotisationVolailleCollection
+        Public Shared Overloads Function NewInstance() As DetailCotisationVolailleCollection
             Return New DetailCotisationVolailleCollection()
         End Function
 

@@ -73,52 +73,52 @@ Namespace Objets
                 Return _MyAdresse.Destinataire2
             End Get
         End Property
-        Private ReadOnly Property ComplementAdresse As String Implements IAdresse.ComplementAdresse
+        Private ReadOnly Property IAdresse_ComplementAdresse As String Implements IAdresse.ComplementAdresse
             Get
                 Return _MyAdresse.ComplementAdresse
             End Get
         End Property
-        Private ReadOnly Property AdresseVoie As String Implements IAdresse.AdresseVoie
+        Private ReadOnly Property IAdresse_AdresseVoie As String Implements IAdresse.AdresseVoie
             Get
                 Return _MyAdresse.AdresseVoie
             End Get
         End Property
-        Private ReadOnly Property DistributionSpeciale As String Implements IAdresse.DistributionSpeciale
+        Private ReadOnly Property IAdresse_DistributionSpeciale As String Implements IAdresse.DistributionSpeciale
             Get
                 Return _MyAdresse.DistributionSpeciale
             End Get
         End Property
-        Private ReadOnly Property CodePostal As String Implements IAdresse.CodePostal
+        Private ReadOnly Property IAdresse_CodePostal As String Implements IAdresse.CodePostal
             Get
                 Return _MyAdresse.CodePostal
             End Get
         End Property
-        Private ReadOnly Property Commune As String Implements IAdresse.Commune
+        Private ReadOnly Property IAdresse_Commune As String Implements IAdresse.Commune
             Get
                 Return _MyAdresse.Commune
             End Get
         End Property
-        Private ReadOnly Property Pays As String Implements IAdresse.Pays
+        Private ReadOnly Property IAdresse_Pays As String Implements IAdresse.Pays
             Get
                 Return _MyAdresse.Pays
             End Get
         End Property
-        Private ReadOnly Property Telephone1 As String Implements IAdresse.Telephone1
+        Private ReadOnly Property IAdresse_Telephone1 As String Implements IAdresse.Telephone1
             Get
                 Return _MyAdresse.Telephone1
             End Get
         End Property
-        Private ReadOnly Property Telephone2 As String Implements IAdresse.Telephone2
+        Private ReadOnly Property IAdresse_Telephone2 As String Implements IAdresse.Telephone2
             Get
                 Return _MyAdresse.Telephone2
             End Get
         End Property
-        Private ReadOnly Property Fax As String Implements IAdresse.Fax
+        Private ReadOnly Property IAdresse_Fax As String Implements IAdresse.Fax
             Get
                 Return _MyAdresse.Fax
             End Get
         End Property
-        Private ReadOnly Property Mail As String Implements IAdresse.Mail
+        Private ReadOnly Property IAdresse_Mail As String Implements IAdresse.Mail
             Get
                 Return _MyAdresse.Mail
             End Get

@@ -81,7 +81,7 @@ Partial Public Class Facture
     End Property
 
     ''' <summary>Numero du tiers concerne par le titre de recette. Ex: "0030491"</summary>
-    Public Property NumeroTiers() As IdentifiantTiers Implements ITiersInformation.IdentifiantTiers, IFactureEntity.NumeroTiers
+    Public Property NumeroTiers() As IdentifiantTiers Implements IFactureEntity.NumeroTiers
         Get
             Return Me._NumeroTiers
         End Get

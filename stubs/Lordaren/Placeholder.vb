@@ -1,0 +1,2 @@
+Namespace GallaTor
+End Namespace
