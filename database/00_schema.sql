@@ -2,4 +2,5 @@
 -- Loaded first by .ci/run; the scripts of database/ are loaded in name order.
 CREATE SCHEMA IF NOT EXISTS dbo;
 -- The given SQL writes its dates month first, as SQL Server reads them.
-ALTER DATABASE lordaren SET datestyle TO 'ISO, MDY';
+DO $$ BEGIN EXECUTE format('ALTER DATABASE %I SET datestyle TO %L', current_database(), 'ISO, MDY'); END $$;
+SET datestyle TO 'ISO, MDY';

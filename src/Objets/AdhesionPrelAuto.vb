@@ -333,6 +333,30 @@ Namespace Objets
 
     End Sub
 
+    ''' <inheritdoc />
+    Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+        ' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+        Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_ADH_PREL_AUTO",
+            New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+            New SqlParameter("@IdAdhesion", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+            New SqlParameter("@TypeTiers", SqlDbType.Int) With {.Value = FillParameter(CInt(_NumeroTiers.TypeTiers))},
+            New SqlParameter("@NumeroTiers", SqlDbType.VarChar) With {.Value = FillParameter(_NumeroTiers.Numero)},
+            New SqlParameter("@NumDetenteur", SqlDbType.VarChar) With {.Value = FillParameter(_NumeroTiers.NumeroDetenteur)},
+            New SqlParameter("@CdOrganisme", SqlDbType.VarChar) With {.Value = FillParameter(CodeOrganisme)},
+            New SqlParameter("@CdCatPrest", SqlDbType.VarChar) With {.Value = FillParameter(_CdCategoriePrest)},
+            New SqlParameter("@DtDebutAutorisation", SqlDbType.Date) With {.Value = FillParameter(_DtDebAutorisation)},
+            New SqlParameter("@DtFinAutorisation", SqlDbType.Date) With {.Value = FillParameter(_DtFinAutorisation)},
+            New SqlParameter("@CodeBanque", SqlDbType.VarChar) With {.Value = FillParameter(_CodeBanque)},
+            New SqlParameter("@CodeGuichet", SqlDbType.VarChar) With {.Value = FillParameter(_CodeGuichet)},
+            New SqlParameter("@NumCompte", SqlDbType.VarChar) With {.Value = FillParameter(_NumCompte)},
+            New SqlParameter("@CleRib", SqlDbType.VarChar) With {.Value = FillParameter(_CleRib)},
+            New SqlParameter("@NomBanque", SqlDbType.VarChar) With {.Value = FillParameter(_NomBanque)},
+            New SqlParameter("@Observations", SqlDbType.VarChar) With {.Value = FillParameter(_Observations)},
+            New SqlParameter("@Iban", SqlDbType.VarChar) With {.Value = FillParameter(_Iban)},
+            New SqlParameter("@Bic", SqlDbType.VarChar) With {.Value = FillParameter(_Bic)})
+        Return ProcessEntityWithUpdateResults(queryResult)
+    End Function
+
     ''' <summary>
     ''' Checks run in a fixed order and stop at the first failure, so the user sees one message per
     ''' attempt. A record being deleted skips every check. The overlap query comes last, so it only
@@ -433,28 +457,28 @@ Namespace Objets
                                      "Le BIC de cette autorisation de pr�l�vement automatique est obligatoire !")
           e.Validated = False
           Return
-        ElseIf _DtDebAutorisation = DateOnly.Empty Then
+        ElseIf _DtDebAutorisation = DateOnly.MinValue Then
 
           UserMessage.MessageWarning(WarnTitleSaisieIncomplete, _
                                      "La date de d�but de validit� de cette autorisation de pr�l�vement automatique est obligatoire !")
           e.Validated = False
           Return
 
-        ElseIf _DtDebAutorisation <> DateOnly.Empty AndAlso _DtDebAutorisation > DateOnlyHelper.Now Then
+        ElseIf _DtDebAutorisation <> DateOnly.MinValue AndAlso _DtDebAutorisation > DateOnlyHelper.Now Then
 
           UserMessage.MessageWarning(WarnTitleSaisieNonValide, _
                                      "La date de d�but de validit� de cette autorisation ne peut �tre sup�rieure � la date du jour !")
           e.Validated = False
           Return
 
-        ElseIf Not _DtFinAutorisation = DateOnly.Empty AndAlso _DtFinAutorisation <= _DtDebAutorisation Then
+        ElseIf Not _DtFinAutorisation = DateOnly.MinValue AndAlso _DtFinAutorisation <= _DtDebAutorisation Then
 
           UserMessage.MessageWarning(WarnTitleSaisieNonValide, _
                                      "La date de fin de validit� de cette autorisation de pr�l�vement automatique ne peut �tre inf�rieure ou �gale � la date de d�but de validit� !")
           e.Validated = False
           Return
 
-        ElseIf Not _DtFinAutorisation = DateOnly.Empty AndAlso _DtFinAutorisation > DateOnlyHelper.Now Then
+        ElseIf Not _DtFinAutorisation = DateOnly.MinValue AndAlso _DtFinAutorisation > DateOnlyHelper.Now Then
 
           UserMessage.MessageWarning(WarnTitleSaisieNonValide, _
                                      "La date de fin de validit� de cette autorisation ne peut �tre sup�rieure � la date du jour !")
@@ -469,8 +493,8 @@ Namespace Objets
           e.Validated = False
           Return
 
-        ElseIf _DtFinAutorisation = DateOnly.Empty AndAlso _
-               ((Not Tiers.DateFinActivite = DateOnly.Empty) And Me.IsDirty) Then
+        ElseIf _DtFinAutorisation = DateOnly.MinValue AndAlso _
+               ((Not Tiers.DateFinActivite = DateOnly.MinValue) And Me.IsDirty) Then
 
           UserMessage.MessageWarning(WarnTitleSaisieIncomplete, _
                                      "Une date de fin de validit� doit �tre inscrite pour cette autorisation de pr�l�vement automatique car le tiers rattach� est en fin d'activit� au {0} !", _
@@ -478,7 +502,7 @@ Namespace Objets
           e.Validated = False
           Return
 
-        ElseIf _DtFinAutorisation > Tiers.DateFinActivite And Not Tiers.DateFinActivite = DateOnly.Empty Then
+        ElseIf _DtFinAutorisation > Tiers.DateFinActivite And Not Tiers.DateFinActivite = DateOnly.MinValue Then
 
           UserMessage.MessageWarning(WarnTitleSaisieNonValide, _
                                      "La date de fin de validit� ({0}) de cette autorisation de pr�l�vement automatique ne peut �tre sup�rieur � la date de fin d'activit� du tiers rattach� ({1}) !",
@@ -656,7 +680,7 @@ Namespace Objets
 
     Public Property DateDebutAutorisation As DateOnly
       Get
-        Return If(_DtDebAutorisation = DateOnly.Empty, DateOnly.Empty, _DtDebAutorisation)
+        Return If(_DtDebAutorisation = DateOnly.MinValue, DateOnly.MinValue, _DtDebAutorisation)
       End Get
       Set(value As DateOnly)
 
@@ -675,7 +699,7 @@ Namespace Objets
 
     Public Property DateFinAutorisation As DateOnly
       Get
-        Return If(_DtFinAutorisation = DateOnly.Empty, DateOnly.Empty, _DtFinAutorisation)
+        Return If(_DtFinAutorisation = DateOnly.MinValue, DateOnly.MinValue, _DtFinAutorisation)
       End Get
       Set(value As DateOnly)
 
@@ -947,7 +971,7 @@ Namespace Objets
     ''' </summary>
     Public ReadOnly Property EstActif As Boolean
       Get
-        Return _DtFinAutorisation = DateOnly.Empty
+        Return _DtFinAutorisation = DateOnly.MinValue
       End Get
     End Property
 
@@ -1062,8 +1086,8 @@ Namespace Objets
     ''' </summary>
     Public Sub ClearData()
       Me.NumeroTiers = Nothing
-      Me.DateDebutAutorisation = DateOnly.Empty
-      Me.DateFinAutorisation = DateOnly.Empty
+      Me.DateDebutAutorisation = DateOnly.MinValue
+      Me.DateFinAutorisation = DateOnly.MinValue
       Me.CodeBanque = String.Empty
       Me.CodeGuichet = String.Empty
       Me.NumCompte = String.Empty
@@ -1208,7 +1232,7 @@ Namespace Objets
       ArgumentNullException.ThrowIfNull(catPrest, "catPrest")
 
       ' DateOnly.Empty is treated as a missing date and rejected as a null argument.
-      If dt = DateOnly.Empty Then
+      If dt = DateOnly.MinValue Then
         Throw New ArgumentNullException("dt")
       End If
 
@@ -1255,7 +1279,7 @@ Namespace Objets
       ArgumentNullException.ThrowIfNull(numeroTiers, "numeroTiers")
       ArgumentNullException.ThrowIfNull(catPrest, "catPrest")
 
-      If dt = DateOnly.Empty Then
+      If dt = DateOnly.MinValue Then
         Throw New ArgumentNullException("dt")
       End If
 

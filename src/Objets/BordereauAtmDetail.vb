@@ -295,6 +295,17 @@ Namespace Objets
             Me._Loaded_BilanCvo = False
         End Sub
 
+        ''' <inheritdoc />
+        Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+            ' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+            Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_BORDEREAU_ATM_DETAIL",
+                New Microsoft.Data.SqlClient.SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+                New Microsoft.Data.SqlClient.SqlParameter("@IDBordereauATMDetail", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+                New Microsoft.Data.SqlClient.SqlParameter("@CdBordereauATM", SqlDbType.Int) With {.Value = FillParameter(_CdBordereauATM)},
+                New Microsoft.Data.SqlClient.SqlParameter("@CdAnnee", SqlDbType.VarChar) With {.Value = FillParameter(_Annee.Notation2Chiffres)})
+            Return ProcessEntityWithUpdateResults(queryResult)
+        End Function
+
         ''' <summary>
         ''' After an insert, a summary is built from the line as added and saved only when it holds
         ''' CVO amounts. A failed save returns False, and the base step is skipped. The loaded flag

@@ -282,6 +282,22 @@ Namespace Objets
             _Loaded_BilanCvo = False
         End Sub
 
+        ''' <inheritdoc />
+        Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+            ' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+            Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_TRANSFERT_DETTE_ATM",
+                New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+                New SqlParameter("@IdTransfertDetteAtm", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+                New SqlParameter("@CdOrganisme", SqlDbType.VarChar) With {.Value = FillParameter(CodeOrganisme)},
+                New SqlParameter("@AnneeCompta", SqlDbType.VarChar) With {.Value = FillParameter(_AnneeCompta.Notation2Chiffres)},
+                New SqlParameter("@DtCreation", SqlDbType.Date) With {.Value = FillParameter(_DtCreation)},
+                New SqlParameter("@DtValidation", SqlDbType.DateTime) With {.Value = FillParameter(_DtValidation)},
+                New SqlParameter("@Description", SqlDbType.VarChar) With {.Value = FillParameter(_Description)},
+                New SqlParameter("@NumOrdre", SqlDbType.TinyInt) With {.Value = FillParameter(_NumOrdre)},
+                New SqlParameter("@Campagne", SqlDbType.VarChar) With {.Value = FillParameter(_Campagne.Notation2Chiffres)})
+            Return ProcessEntityWithUpdateResults(queryResult)
+        End Function
+
         ''' <summary>
         ''' This runs once the new row exists and has its key. Existing cotisations are transferred
         ''' to this bordereau and saved. A fresh bilan is built and saved, and existing mailings

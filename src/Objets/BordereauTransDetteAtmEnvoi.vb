@@ -146,6 +146,18 @@ Namespace Objets
 
     End Sub
 
+    ''' <inheritdoc />
+    Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+        ' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+        Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_TRANSFERT_DETTE_ATM_ENVOI",
+            New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+            New SqlParameter("@IDBordTransDetteATMEnvoi", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+            New SqlParameter("@CdTransfertDetteAtm", SqlDbType.Int) With {.Value = FillParameter(_CdBordereauTransDetteATM)},
+            New SqlParameter("@DtEnvoi", SqlDbType.DateTime) With {.Value = FillParameter(_DtEnvoi)},
+            New SqlParameter("@UserEnvoi", SqlDbType.VarChar) With {.Value = FillParameter(_UserEnvoi)})
+        Return ProcessEntityWithUpdateResults(queryResult)
+    End Function
+
 #End Region
 
 #Region " Validation "

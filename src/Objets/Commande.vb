@@ -395,6 +395,35 @@ Namespace Objets
             MajCaracteristiquesPrestation()
         End Sub
 
+        ''' <inheritdoc />
+        Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+            ' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+            Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_CDE_COMMANDE",
+                New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+                New SqlParameter("@IdCommande", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+                New SqlParameter("@NumCommande", SqlDbType.SmallInt) With {.Value = FillParameter(_NumCommande)},
+                New SqlParameter("@CdAnnee", SqlDbType.VarChar) With {.Value = FillParameter(_Annee.Notation2Chiffres)},
+                New SqlParameter("@CdPrestation", SqlDbType.Int) With {.Value = FillParameter(_CdPrestation)},
+                New SqlParameter("@TypeTiers", SqlDbType.VarChar) With {.Value = FillParameter(CInt(_NumeroTiers.TypeTiers))},
+                New SqlParameter("@NumeroTiers", SqlDbType.VarChar) With {.Value = FillParameter(_NumeroTiers.Numero)},
+                New SqlParameter("@NumDetenteur", SqlDbType.VarChar) With {.Value = FillParameter(_NumeroTiers.NumeroDetenteur)},
+                New SqlParameter("@DtCreation", SqlDbType.Date) With {.Value = FillParameter(_DtCreation)},
+                New SqlParameter("@CdFabricant", SqlDbType.VarChar) With {.Value = FillParameter(_CdFabricant)},
+                New SqlParameter("@TypeFacture", SqlDbType.VarChar) With {.Value = FillParameter(_TypeFacture)},
+                New SqlParameter("@TypePaiement", SqlDbType.VarChar) With {.Value = FillParameter(_TypePaiement)},
+                New SqlParameter("@DetailPaiement", SqlDbType.VarChar) With {.Value = FillParameter(_DetailPaiement)},
+                New SqlParameter("@Commentaire", SqlDbType.VarChar) With {.Value = FillParameter(_Commentaire)},
+                New SqlParameter("@CdOrganisme", SqlDbType.VarChar) With {.Value = FillParameter(CodeOrganisme)},
+                New SqlParameter("@CdLotCommandes", SqlDbType.Int) With {.Value = FillParameter(_CdLotCommandes)},
+                New SqlParameter("@MoisCL", SqlDbType.VarChar) With {.Value = FillParameter(If(_MoisCL = "00", Nothing, _AnneeCL.Notation4Chiffres & _MoisCL))},
+                New SqlParameter("@SectCL", SqlDbType.VarChar) With {.Value = FillParameter(_SecteurCL)},
+                New SqlParameter("@DtValeur", SqlDbType.Date) With {.Value = FillParameter(_DtValeur)},
+                New SqlParameter("@DtRealisationPrestation", SqlDbType.VarChar) With {.Value = FillParameter(_DtRealisationPrestation)},
+                New SqlParameter("@BonCommandeUid", SqlDbType.VarChar) With {.Value = FillParameter(_BonCommandeUid)},
+                New SqlParameter("@TauxRemise", SqlDbType.Decimal) With {.Value = FillParameter(_TauxRemise)})
+            Return ProcessEntityWithUpdateResults(queryResult)
+        End Function
+
         ''' <summary>
         ''' The facture is built here rather than before the insert because it needs IdCommande.
         ''' Each article not marked Supprime gets the new id before it is saved. A failure at any

@@ -183,6 +183,20 @@ Namespace Objets
 
         End Sub
 
+        ''' <inheritdoc />
+        Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+            ' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+            Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_COMPTE_ANALYTIQUE",
+                New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+                New SqlParameter("@IdCompteAnalytique", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+                New SqlParameter("@CdComptabilite", SqlDbType.VarChar) With {.Value = FillParameter(_CdComptabilite)},
+                New SqlParameter("@NumCompte", SqlDbType.VarChar) With {.Value = FillParameter(_NumCompte)},
+                New SqlParameter("@Libelle", SqlDbType.VarChar) With {.Value = FillParameter(_Libelle)},
+                New SqlParameter("@DtDebValidite", SqlDbType.Date) With {.Value = FillParameter(_DtDebValidite)},
+                New SqlParameter("@DtFinValidite", SqlDbType.Date) With {.Value = FillParameter(_DtFinValidite)})
+            Return ProcessEntityWithUpdateResults(queryResult)
+        End Function
+
 #End Region
 
 #Region "Surcharges nécessaire pour la validation"

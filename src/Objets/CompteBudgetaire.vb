@@ -1,4 +1,5 @@
 Imports System.Runtime.Serialization
+Imports GallaTor.Extensions
 
 Namespace Objets
 
@@ -130,6 +131,20 @@ Namespace Objets
             _DtDebValidite = GallaTor.TimeDateHelpers.DateOnlyHelper.FromDB(dRow, "DtDebValidite")
             _DtFinValidite = GallaTor.TimeDateHelpers.DateOnlyHelper.FromDB(dRow, "DtFinValidite")
         End Sub
+
+        ''' <inheritdoc />
+        Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+            ' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+            Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_COMPTE_BUDGETAIRE",
+                New Microsoft.Data.SqlClient.SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+                New Microsoft.Data.SqlClient.SqlParameter("@IdCompteBudgetaire", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+                New Microsoft.Data.SqlClient.SqlParameter("@CdComptabilite", SqlDbType.VarChar) With {.Value = FillParameter(_CdComptabilite)},
+                New Microsoft.Data.SqlClient.SqlParameter("@NumCompte", SqlDbType.VarChar) With {.Value = FillParameter(_NumCompte)},
+                New Microsoft.Data.SqlClient.SqlParameter("@Libelle", SqlDbType.VarChar) With {.Value = FillParameter(_Libelle)},
+                New Microsoft.Data.SqlClient.SqlParameter("@DtDebValidite", SqlDbType.Date) With {.Value = FillParameter(_DtDebValidite)},
+                New Microsoft.Data.SqlClient.SqlParameter("@DtFinValidite", SqlDbType.Date) With {.Value = FillParameter(_DtFinValidite)})
+            Return ProcessEntityWithUpdateResults(queryResult)
+        End Function
 
         Protected Overrides ReadOnly Property UpdateDataWorker() As GallaTor.Data.DBWorker
             Get

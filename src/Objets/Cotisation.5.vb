@@ -149,7 +149,7 @@ Namespace Objets
         ''' <remarks>
         ''' Le total des articles facturés à la cotisation est calculé à la volée à l'interrogation de la propriété TotalHT
         ''' </remarks>
-        Public ReadOnly Property TotalHT As Decimal Implements GallaTor.UI.Core.ITiersInformation.TotalHT
+        Public ReadOnly Property TotalHT As Decimal
             <DebuggerStepThrough>
             Get
                 ' The four totals share one computed _TotalComplet. It is computed on first read
@@ -169,7 +169,7 @@ Namespace Objets
         ''' Le total de TVA pour tous les articles facture de cette cotisation est calculé à la volée à l'interrogation
         ''' de cette propriété TotalTva
         ''' </remarks>
-        Public ReadOnly Property TotalTva As Decimal Implements GallaTor.UI.Core.ITiersInformation.TotalTva
+        Public ReadOnly Property TotalTva As Decimal
             <DebuggerStepThrough>
             Get
                 ' This reads the same cached _TotalComplet as TotalHT.
@@ -189,7 +189,7 @@ Namespace Objets
         ''' propriété est calculée à partir des éléments déjà disponible dans la cotisation.
         ''' Le calcul se résume par la relation TotalTtc = TotalHt + Totaltva
         ''' </remarks>
-        Public ReadOnly Property TotalTtc As Decimal Implements GallaTor.UI.Core.ITiersInformation.TotalTTC
+        Public ReadOnly Property TotalTtc As Decimal
             <DebuggerStepThrough>
             Get
                 ' This reads the same cached _TotalComplet as TotalHT.
@@ -207,7 +207,7 @@ Namespace Objets
         ''' Le nombre d'articles utilisés à la facturation de cette cotisation est calculé à la volée à l'interrogation
         ''' de la propriété NombreArticles
         ''' </remarks>
-        Public ReadOnly Property NombreArticles As Decimal Implements GallaTor.UI.Core.ITiersInformation.Quantite
+        Public ReadOnly Property NombreArticles As Decimal
             <DebuggerStepThrough>
             Get
                 ' This reads the same cached _TotalComplet as TotalHT.

@@ -581,7 +581,7 @@ Partial Public Class Cotisation
     ''' Serves both ITiersInformation and IFactureEntity. The holder is loaded as of the fee date on
     ''' first read.
     ''' </summary>
-    Public ReadOnly Property Tiers As Tiers Implements ITiersInformation.Tiers, IFactureEntity.Tiers
+    Public ReadOnly Property Tiers As Tiers Implements IFactureEntity.Tiers
         Get
             LoadRelatedTiers()
             Return _Tiers
@@ -650,10 +650,10 @@ Partial Public Class Cotisation
             ' also stays False, so this reset runs on every read.
             If _Annee >= 2015 Then
 
-                Dim refArtsForfaits As New ReferenceArticleCollection
-                Dim refArtsBovin As New ReferenceArticleCollection
-                Dim refArtsOvin As New ReferenceArticleCollection
-                Dim refArtsCaprin As New ReferenceArticleCollection
+                Dim refArtsForfaits As ReferenceArticleCollection = ReferenceArticleCollection.NewInstance()
+                Dim refArtsBovin As ReferenceArticleCollection = ReferenceArticleCollection.NewInstance()
+                Dim refArtsOvin As ReferenceArticleCollection = ReferenceArticleCollection.NewInstance()
+                Dim refArtsCaprin As ReferenceArticleCollection = ReferenceArticleCollection.NewInstance()
                 Dim typeCotis As TypeCotisation = TypeCotisation
 
                 For Each refArt As ReferenceArticle In ReferenceArticleCollection.Load(OrganismePrestation)

@@ -513,6 +513,29 @@ Public NotInheritable Class DemandeFacturation
         _Loaded_Factures = False
         _Loaded_Stats = False
     End Sub
+
+    ''' <inheritdoc />
+    Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+        ' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+        Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_DEMANDE_FACTURATION",
+            New Microsoft.Data.SqlClient.SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+            New Microsoft.Data.SqlClient.SqlParameter("@IdDemFact", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+            New Microsoft.Data.SqlClient.SqlParameter("@CdOrganisme", SqlDbType.VarChar) With {.Value = FillParameter(CodeOrganisme)},
+            New Microsoft.Data.SqlClient.SqlParameter("@Annee", SqlDbType.VarChar) With {.Value = FillParameter(_Annee.Notation2Chiffres)},
+            New Microsoft.Data.SqlClient.SqlParameter("@NumDemande", SqlDbType.VarChar) With {.Value = FillParameter(_NumDemande)},
+            New Microsoft.Data.SqlClient.SqlParameter("@DtCreation", SqlDbType.Date) With {.Value = FillParameter(_DtCreation)},
+            New Microsoft.Data.SqlClient.SqlParameter("@DtValidation", SqlDbType.Date) With {.Value = FillParameter(_DtValidation)},
+            New Microsoft.Data.SqlClient.SqlParameter("@TypeFacture", SqlDbType.VarChar) With {.Value = FillParameter(_TypeFacture)},
+            New Microsoft.Data.SqlClient.SqlParameter("@DtEcheance", SqlDbType.Date) With {.Value = FillParameter(_DtEcheance)},
+            New Microsoft.Data.SqlClient.SqlParameter("@DtReglement", SqlDbType.Date) With {.Value = FillParameter(_DtReglement)},
+            New Microsoft.Data.SqlClient.SqlParameter("@LibelleObjet", SqlDbType.VarChar) With {.Value = FillParameter(_LibelleObjet)},
+            New Microsoft.Data.SqlClient.SqlParameter("@Observations", SqlDbType.VarChar) With {.Value = FillParameter(_Observations)},
+            New Microsoft.Data.SqlClient.SqlParameter("@DtTransmission", SqlDbType.VarChar) With {.Value = FillParameter(_DtTransmission)},
+            New Microsoft.Data.SqlClient.SqlParameter("@ModeTransmission", SqlDbType.VarChar) With {.Value = FillParameter(_ModeTransmission)},
+            New Microsoft.Data.SqlClient.SqlParameter("@UserTransmission", SqlDbType.VarChar) With {.Value = FillParameter(_UserTransmission)},
+            New Microsoft.Data.SqlClient.SqlParameter("@ModeRegroupementFact", SqlDbType.VarChar) With {.Value = FillParameter(_ModeRegroupementFactures)})
+        Return ProcessEntityWithUpdateResults(queryResult)
+    End Function
     '
     Protected Overrides Function DependanceUpdateAfterAdding() As Boolean
         ' Runs after the insert, once IdDemandeFacturation exists. Each invoice not Ready receives

@@ -222,6 +222,21 @@ Namespace Objets
             _CdCategorieAtmVolaille = CInt(dRow("CdCategorieAtmVolaille"))
         End Sub
 
+        ''' <inheritdoc />
+        Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+            ' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+            Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_COMPL_COTISATION_VOLAILLES",
+                New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+                New SqlParameter("@IDComplCotisVolaille", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+                New SqlParameter("@CdComplCotisation", SqlDbType.Int) With {.Value = FillParameter(_CdCotisation)},
+                New SqlParameter("@TypeVolaille", SqlDbType.VarChar) With {.Value = FillParameter(_CdTypeVolaille)},
+                New SqlParameter("@DtDebPeriode", SqlDbType.DateTime) With {.Value = FillParameter(_DtDebPeriode)},
+                New SqlParameter("@DtFinPeriode", SqlDbType.DateTime) With {.Value = FillParameter(_DtFinPeriode)},
+                New SqlParameter("@Quantite", SqlDbType.Decimal) With {.Value = FillParameter(_Quantite)},
+                New SqlParameter("@CdCategorieAtmVolaille", SqlDbType.Int) With {.Value = FillParameter(_CdCategorieAtmVolaille)})
+            Return ProcessEntityWithUpdateResults(queryResult)
+        End Function
+
         ''' <see cref="BaseEntity.OnValidating"/>
         Protected Overrides Sub OnValidating(ByVal e As ValidatingEventArgs)
             If (e Is Nothing) Then

@@ -120,6 +120,22 @@ Namespace Objets
       _Loaded_Facture = False
     End Sub
 
+    ''' <inheritdoc />
+    Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+        ' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+        Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_DIMINUTION",
+            New Microsoft.Data.SqlClient.SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+            New Microsoft.Data.SqlClient.SqlParameter("@IdDiminution", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+            New Microsoft.Data.SqlClient.SqlParameter("@CdFacture", SqlDbType.Int) With {.Value = FillParameter(_CdFacture)},
+            New Microsoft.Data.SqlClient.SqlParameter("@MontantHT", SqlDbType.Decimal) With {.Value = FillParameter(_Montant.HT)},
+            New Microsoft.Data.SqlClient.SqlParameter("@MontantTVA", SqlDbType.Decimal) With {.Value = FillParameter(_Montant.Tva)},
+            New Microsoft.Data.SqlClient.SqlParameter("@MontantTTC", SqlDbType.Decimal) With {.Value = FillParameter(_Montant.Ttc)},
+            New Microsoft.Data.SqlClient.SqlParameter("@NbUbe", SqlDbType.Decimal) With {.Value = FillParameter(_NbUbe)},
+            New Microsoft.Data.SqlClient.SqlParameter("@EspeceCVO", SqlDbType.VarChar) With {.Value = FillParameter(_EspeceCVO)},
+            New Microsoft.Data.SqlClient.SqlParameter("@Commentaire", SqlDbType.VarChar) With {.Value = FillParameter(_Commentaire)})
+        Return ProcessEntityWithUpdateResults(queryResult)
+    End Function
+
 #End Region
 
 #Region "Validation"

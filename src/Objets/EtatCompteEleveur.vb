@@ -401,7 +401,7 @@ Public NotInheritable Class EtatCompteEleveurDictionary : Inherits Dictionary(Of
     Public Sub New(queryResult As IEnumerable(Of EtatCompteEleveur))
         ArgumentNullException.ThrowIfNull(queryResult, "queryResult")
 
-        For Each item In queryResult
+        For Each item As EtatCompteEleveur In queryResult
             ' A Nothing item throws on CodeOrganisme, and a Nothing CodeOrganisme throws when used
             ' as a dictionary key.
             If Me.ContainsKey(item.CodeOrganisme) Then
@@ -420,7 +420,7 @@ Public NotInheritable Class EtatCompteEleveurDictionary : Inherits Dictionary(Of
     Public Sub New(queryResult As IEnumerable(Of VisuFacture))
         ArgumentNullException.ThrowIfNull(queryResult, "queryResult")
 
-        For Each item In queryResult
+        For Each item As VisuFacture In queryResult
             If Me.ContainsKey(item.CodeOrganisme) Then
                 ' Each invoice of an organisation already present is added into its existing
                 ' state; the first one creates a new state.
@@ -438,7 +438,7 @@ Public NotInheritable Class EtatCompteEleveurDictionary : Inherits Dictionary(Of
         ' si le paramètre n'est pas positionné , alors générer une erreur
         ArgumentNullException.ThrowIfNull(queryResult, "queryResult")
 
-        For Each item In queryResult
+        For Each item As Facture In queryResult
             If Me.ContainsKey(item.CodeOrganisme) Then
                 ' Each Facture has its totals recalculated while its state is built.
                 Me(item.CodeOrganisme) += item

@@ -341,6 +341,54 @@ Namespace Objets
             MajLibelleDivers()
         End Sub
 
+        ''' <inheritdoc />
+        Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+            ' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+            Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_FACTURE",
+                New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+                New SqlParameter("@IDFacture", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+                New SqlParameter("@TypeTiers", SqlDbType.VarChar) With {.Value = FillParameter(CInt(_NumeroTiers.TypeTiers))},
+                New SqlParameter("@NumeroTiers", SqlDbType.VarChar) With {.Value = FillParameter(_NumeroTiers.Numero)},
+                New SqlParameter("@NumDetenteur", SqlDbType.VarChar) With {.Value = FillParameter(_NumeroTiers.NumeroDetenteur)},
+                New SqlParameter("@TypeFacture", SqlDbType.VarChar) With {.Value = FillParameter(_TypeFacture)},
+                New SqlParameter("@CdPrestation", SqlDbType.Int) With {.Value = FillParameter(_CdPrestation)},
+                New SqlParameter("@Annee", SqlDbType.VarChar) With {.Value = FillParameter(_Annee.Notation2Chiffres)},
+                New SqlParameter("@NumOrdre", SqlDbType.SmallInt) With {.Value = FillParameter(_NumOrdre)},
+                New SqlParameter("@CdOrganisme", SqlDbType.VarChar) With {.Value = FillParameter(CodeOrganisme)},
+                New SqlParameter("@DtCreation", SqlDbType.Date) With {.Value = FillParameter(_DtCreation)},
+                New SqlParameter("@UserCreation", SqlDbType.VarChar) With {.Value = FillParameter(_UserCreation)},
+                New SqlParameter("@OrigineCreation", SqlDbType.VarChar) With {.Value = FillParameter(_OrigineCreation)},
+                New SqlParameter("@DtMiseEnFact", SqlDbType.Date) With {.Value = FillParameter(_DtMiseEnFact)},
+                New SqlParameter("@CdDemandeFact", SqlDbType.Int) With {.Value = FillParameter(_CdDemFacturation)},
+                New SqlParameter("@DtLimitePaiement", SqlDbType.Date) With {.Value = FillParameter(_DtLimitePaiement)},
+                New SqlParameter("@Annule", SqlDbType.Bit) With {.Value = FillParameter(_Annule)},
+                New SqlParameter("@DtAnnulation", SqlDbType.DateTime) With {.Value = FillParameter(_DtAnnulation)},
+                New SqlParameter("@MotifAnnulation", SqlDbType.VarChar) With {.Value = FillParameter(_MotifAnnulation)},
+                New SqlParameter("@UserAnnulation", SqlDbType.VarChar) With {.Value = FillParameter(_UserAnnulation)},
+                New SqlParameter("@SectCL", SqlDbType.VarChar) With {.Value = FillParameter(_SectCL)},
+                New SqlParameter("@CdCommande", SqlDbType.Int) With {.Value = FillParameter(_CdCommande)},
+                New SqlParameter("@CdLotPaiements", SqlDbType.Int) With {.Value = FillParameter(_CdLotPaiements)},
+                New SqlParameter("@OrdreLotPaiements", SqlDbType.SmallInt) With {.Value = FillParameter(_OrdreLotPaiements)},
+                New SqlParameter("@MoisCL", SqlDbType.VarChar) With {.Value = FillParameter(_AnneeMoisCL)},
+                New SqlParameter("@Observations", SqlDbType.VarChar) With {.Value = FillParameter(_Observations)},
+                New SqlParameter("@CdComplCotisation", SqlDbType.Int) With {.Value = FillParameter(_CdComplementCotisation)},
+                New SqlParameter("@DtValeur", SqlDbType.Date) With {.Value = FillParameter(_DtValeur)},
+                New SqlParameter("@DtRealisationPrestation", SqlDbType.DateTime) With {.Value = FillParameter(_DtRealisationPrestation)},
+                New SqlParameter("@CdBordereauATM", SqlDbType.Int) With {.Value = FillParameter(_CdBordereauATM)},
+                New SqlParameter("@CdMuseTitre", SqlDbType.Int) With {.Value = FillParameter(_CdMuseTitre)},
+                New SqlParameter("@TauxRemise", SqlDbType.Decimal) With {.Value = FillParameter(_TauxRemise)},
+                New SqlParameter("@OctagriUserCreation", SqlDbType.VarChar) With {.Value = FillParameter(_OctagriUserCreation)},
+                New SqlParameter("@Destinataire1", SqlDbType.VarChar) With {.Value = FillParameter(_MyAdresse.Destinataire1)},
+                New SqlParameter("@Destinataire2", SqlDbType.VarChar) With {.Value = FillParameter(_MyAdresse.Destinataire2)},
+                New SqlParameter("@ComplAdresse", SqlDbType.VarChar) With {.Value = FillParameter(_MyAdresse.ComplementAdresse)},
+                New SqlParameter("@AdresseVoie", SqlDbType.VarChar) With {.Value = FillParameter(_MyAdresse.AdresseVoie)},
+                New SqlParameter("@DistribSpeciale", SqlDbType.VarChar) With {.Value = FillParameter(_MyAdresse.DistributionSpeciale)},
+                New SqlParameter("@CPostal", SqlDbType.VarChar) With {.Value = FillParameter(_MyAdresse.CodePostal)},
+                New SqlParameter("@Commune", SqlDbType.VarChar) With {.Value = FillParameter(_MyAdresse.Commune)},
+                New SqlParameter("@Pays", SqlDbType.VarChar) With {.Value = FillParameter(_MyAdresse.Pays)})
+            Return ProcessEntityWithUpdateResults(queryResult)
+        End Function
+
         Protected Overrides Function DependanceUpdateAfterAdding() As Boolean
             For Each i In Articles
                 If i.DataState <> DataState.Deleted Then

@@ -23,7 +23,7 @@ Partial Public Class Facture
     Implements ICopyable(Of Facture)
     Implements IUpdatableAdresse
     Implements IFactureEntity
-    Implements IElementBordereauAtm
+    Implements IElementBordereauAtm, IOrganismeLordarenData
 
 #Region "PropertyVariables"
 #End Region
@@ -99,7 +99,7 @@ Partial Public Class Facture
     End Property
 
     ''' <summary>Numéro TIAMO (Numero Complet (n°Tiers + n°Organisme) du tiers concerne par le titre de recette. Ex: "0030491-20")</summary>
-    Public ReadOnly Property NumeroTiersComplet() As String Implements ITiersInformation.NumeroTiersComplet
+    Public ReadOnly Property NumeroTiersComplet() As String
         Get
             Return Me._NumeroTiers.ToString
         End Get

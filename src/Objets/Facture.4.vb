@@ -290,7 +290,7 @@ Partial Public Class Facture
 #Region "Tiers"
 
     <SortType(False)>
-    Public ReadOnly Property Tiers() As Tiers Implements ITiersInformation.Tiers, IFactureEntity.Tiers
+    Public ReadOnly Property Tiers() As Tiers Implements IFactureEntity.Tiers
         Get
             LoadRelatedTiers()
 
@@ -304,7 +304,7 @@ Partial Public Class Facture
         End Get
     End Property
 
-    Public ReadOnly Property CodeOctagri() As String Implements ITiersInformation.CodeOctagri
+    Public ReadOnly Property CodeOctagri() As String
         Get
             LoadRelatedTiers()
 
@@ -335,7 +335,7 @@ Partial Public Class Facture
     ''' <summary>
     ''' Same Cheptel restriction as NumeroCheptel. Other tiers types give Nothing.
     ''' </summary>
-    Public ReadOnly Property Departement As Departement Implements ITiersInformation.Departement
+    Public ReadOnly Property Departement As Departement
         Get
             LoadRelatedTiers()
 

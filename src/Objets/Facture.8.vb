@@ -81,7 +81,7 @@ Namespace Objets
         ''' </summary>
         Private Shared Function GetDateEdition(ByVal eTypeDate As TypeDateFind, ByVal editViews As EditHistoViewFactCollection) As Date
 
-            If eTypeDate = TypeDateFind.Min Then
+            If eTypeDate = TypeDateFind.First Then
                 Dim dtEditions = From ed In editViews Order By ed.DateHeureEdition
                 Return If(dtEditions.Any(), dtEditions(0).DateHeureEdition, Nothing)
             Else

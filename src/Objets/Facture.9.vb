@@ -133,7 +133,7 @@ Namespace Objets
                         End If
 
                         'Reste à payer
-                        If fact.ModeArrondiArticle = EnumModeArrondiArticle.TotalFact Then
+                        If fact.ModeArrondiArticle = Objets.ModeArrondiArticle.Arrondi Then
                             ' In this mode each side is rounded to two decimals before
                             ' subtracting, so a total of 100.004 against 100.00 paid leaves 0
                             ' rather than 0.004. The status test for a nil balance is an exact

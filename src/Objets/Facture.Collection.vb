@@ -1122,7 +1122,7 @@ Namespace Objets
 				Return Nothing
 			End If
 			Dim dTable As DataTable = worker.GetDataTable(handler, CommandType.StoredProcedure, "dbo.sp_getcol_FAC_FACTURE_Bordereau",
-										   New Common.DbParameter() {
+										   New System.Data.Common.DbParameter() {
 											  New SqlClient.SqlParameter("@CdBordereau", bord.IdBordereau)
 										   })
 			Return dTable
@@ -1135,7 +1135,7 @@ Namespace Objets
 				Return Nothing
 			End If
 			Dim dTable As DataTable = worker.GetDataTable(handler, CommandType.StoredProcedure, "dbo.sp_getcol_FAC_FACTURE_MuseTitre",
-										   New Common.DbParameter() {
+										   New System.Data.Common.DbParameter() {
 											  New SqlClient.SqlParameter("@CdMuseTitre", tit.IdMuseTitre)
 										   })
 			Return dTable
@@ -1148,7 +1148,7 @@ Namespace Objets
 				Return Nothing
 			End If
 			Dim dTable As DataTable = worker.GetDataTable(handler, CommandType.StoredProcedure, "dbo.sp_getcol_FAC_FACTURE_DemFact",
-										   New Common.DbParameter() {
+										   New System.Data.Common.DbParameter() {
 											  New SqlClient.SqlParameter("@CdDemandeFact", demFact.IdDemandeFacturation)
 										   })
 			Return dTable

@@ -196,6 +196,19 @@ Public NotInheritable Class OffreService
         Me._TypeContrat = dRow("TypeContrat").ToString()
     End Sub
 
+    ''' <inheritdoc />
+    Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+        ' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+        Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_OFFRE_SERVICE",
+            New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+            New SqlParameter("@IdOffreService", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+            New SqlParameter("@CdOrganisme", SqlDbType.VarChar) With {.Value = FillParameter(_CdOrganisme)},
+            New SqlParameter("@Intitule", SqlDbType.VarChar) With {.Value = FillParameter(_Intitule)},
+            New SqlParameter("@Detail", SqlDbType.VarChar) With {.Value = FillParameter(_Detail)},
+            New SqlParameter("@TypeContrat", SqlDbType.VarChar) With {.Value = FillParameter(_TypeContrat)})
+        Return ProcessEntityWithUpdateResults(queryResult)
+    End Function
+
     ''' <summary>
     ''' Valider l'objet.
     ''' </summary>
@@ -468,7 +481,7 @@ Public NotInheritable Class OffreService
         Public Sub New(ByVal queryResult As IEnumerable(Of OffreService))
             MyBase.New()
 
-            For Each item In queryResult
+            For Each item As OffreService In queryResult
                 ' Dictionary.Add throws if the sequence holds two offers with the same id.
                 Call MyBase.Add(item.IdOffreService, item)
             Next

@@ -345,6 +345,26 @@ Namespace Objets
 
         End Sub
 
+        ''' <inheritdoc />
+        Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+            ' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+            Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_PAIEMENT",
+                New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+                New SqlParameter("@IDPaiement", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+                New SqlParameter("@CdFacture", SqlDbType.Int) With {.Value = FillParameter(_CdFacture)},
+                New SqlParameter("@DtPaiement", SqlDbType.Date) With {.Value = FillParameter(_DtPaiement)},
+                New SqlParameter("@MontantPaye", SqlDbType.Decimal) With {.Value = FillParameter(_MontantPaye)},
+                New SqlParameter("@CdTypePaiement", SqlDbType.VarChar) With {.Value = FillParameter(_CdTypePaiement)},
+                New SqlParameter("@DtValidation", SqlDbType.DateTime) With {.Value = FillParameter(_DtValidation)},
+                New SqlParameter("@CdTypeValidation", SqlDbType.VarChar) With {.Value = FillParameter(_CdTypeValidation)},
+                New SqlParameter("@CdBordereau", SqlDbType.Int) With {.Value = FillParameter(_CdBordereau)},
+                New SqlParameter("@Detail", SqlDbType.VarChar) With {.Value = FillParameter(_Detail)},
+                New SqlParameter("@EstAutomatique", SqlDbType.Bit) With {.Value = FillParameter(_EstAutomatique)},
+                New SqlParameter("@Origine", SqlDbType.VarChar) With {.Value = FillParameter(_Origine)},
+                New SqlParameter("@DtConstatIncidentPaiement", SqlDbType.Date) With {.Value = FillParameter(_DtConstatIncidentPaiement)})
+            Return ProcessEntityWithUpdateResults(queryResult)
+        End Function
+
         ''' <summary>
         ''' Valider l'objet <see cref="Paiement"/> avant enregistrement.
         ''' </summary>

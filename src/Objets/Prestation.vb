@@ -169,6 +169,25 @@ Namespace Objets
 			_Groupe = If(Not dRow.IsNull("Groupe"), dRow("Groupe").ToString(), [String].Empty)
 		End Sub
 
+		''' <inheritdoc />
+		Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+			' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+			Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_PRESTATIONS",
+				New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+				New SqlParameter("@IdPrestation", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+				New SqlParameter("@CodePrestation", SqlDbType.VarChar) With {.Value = FillParameter(_CodePrestation)},
+				New SqlParameter("@CdOrganisme", SqlDbType.VarChar) With {.Value = FillParameter(CodeOrganisme)},
+				New SqlParameter("@CdCategorie", SqlDbType.VarChar) With {.Value = FillParameter(_CdCategorie)},
+				New SqlParameter("@LibPrestation", SqlDbType.VarChar) With {.Value = FillParameter(_LibPrestation)},
+				New SqlParameter("@LibForPrint", SqlDbType.VarChar) With {.Value = FillParameter(_LibForPrint)},
+				New SqlParameter("@DtDebValidite", SqlDbType.DateTime) With {.Value = FillParameter(_DtDebValidite)},
+				New SqlParameter("@DtFinValidite", SqlDbType.DateTime) With {.Value = FillParameter(_DtFinValidite)},
+				New SqlParameter("@TypeSpecial", SqlDbType.VarChar) With {.Value = FillParameter(_TypeSpecial)},
+				New SqlParameter("@TauxRemisePrelAuto", SqlDbType.Decimal) With {.Value = FillParameter(_TauxRemisePrelAuto)},
+				New SqlParameter("@Groupe", SqlDbType.VarChar) With {.Value = FillParameter(_Groupe)})
+			Return ProcessEntityWithUpdateResults(queryResult)
+		End Function
+
 		Protected Overrides Sub OnValidating(e As ValidatingEventArgs)
 			If e Is Nothing Then Throw New ArgumentNullException(NameOf(e))
 

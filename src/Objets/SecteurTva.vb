@@ -258,6 +258,22 @@ Namespace Objets
 
 		End Sub
 
+		''' <inheritdoc />
+		Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+			' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+			Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_SECTEUR_TVA",
+				New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+				New SqlParameter("@IdSecteurTva", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+				New SqlParameter("@CdComptabilite", SqlDbType.VarChar) With {.Value = FillParameter(_CdComptabilite)},
+				New SqlParameter("@CodeTva", SqlDbType.VarChar) With {.Value = FillParameter(_CodeTva)},
+				New SqlParameter("@TauxTVA", SqlDbType.Decimal) With {.Value = FillParameter(_TauxTVA)},
+				New SqlParameter("@Libelle", SqlDbType.VarChar) With {.Value = FillParameter(_Libelle)},
+				New SqlParameter("@DtDebValidite", SqlDbType.Date) With {.Value = FillParameter(_DtDebValidite)},
+				New SqlParameter("@DtFinValidite", SqlDbType.Date) With {.Value = FillParameter(_DtFinValidite)},
+				New SqlParameter("@TypeSecteurTVA", SqlDbType.VarChar) With {.Value = FillParameter(_TypeSecteurTVA)})
+			Return ProcessEntityWithUpdateResults(queryResult)
+		End Function
+
 		''' <summary>
 		''' Ev�nement m�tier de validation � effectuer par l'entit�.
 		''' </summary>

@@ -108,6 +108,20 @@ Public NotInheritable Class SepaMuse
 		_NumRibMuse = CInt(dRow("NumRibMuse"))
 	End Sub
 
+	''' <inheritdoc />
+	Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+		' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+		Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_MUSE_SEPA",
+			New Microsoft.Data.SqlClient.SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+			New Microsoft.Data.SqlClient.SqlParameter("@CdMuseTitre", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+			New Microsoft.Data.SqlClient.SqlParameter("@Iban", SqlDbType.VarChar) With {.Value = FillParameter(_Iban)},
+			New Microsoft.Data.SqlClient.SqlParameter("@Bic", SqlDbType.VarChar) With {.Value = FillParameter(_Bic)},
+			New Microsoft.Data.SqlClient.SqlParameter("@NomBanque", SqlDbType.VarChar) With {.Value = FillParameter(_NomBanque)},
+			New Microsoft.Data.SqlClient.SqlParameter("@RefUniqueMandat", SqlDbType.VarChar) With {.Value = FillParameter(_RefUniqueMandat)},
+			New Microsoft.Data.SqlClient.SqlParameter("@NumRibMuse", SqlDbType.Int) With {.Value = FillParameter(_NumRibMuse)})
+		Return ProcessEntityWithUpdateResults(queryResult)
+	End Function
+
 	Protected Overrides Sub OnValidating(e As ValidatingEventArgs)
 		ArgumentNullException.ThrowIfNull(e, "e")
 		MyBase.OnValidating(e)

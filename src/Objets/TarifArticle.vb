@@ -72,6 +72,8 @@ Namespace Objets
                  RegleAutorisationEntite.ModificationAutorisee,
                  RegleAutorisationEntite.ConsultationAutorisee,
                  RegleAutorisationEntite.SuppressionAutorisee, dRow, rowPosition)
+      ' The field initialisers run after the base constructor has read the row: it is read again here.
+      FillEntityFromDataRow(dRow, rowPosition)
     End Sub
 
 #End Region
@@ -210,6 +212,28 @@ Namespace Objets
       Me._ProdMuse = Nothing
       Me._LoadedProdMuse = False
     End Sub
+
+    ''' <inheritdoc />
+    Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+        ' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+        Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_TARIF_ARTICLE",
+            New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+            New SqlParameter("@IDTarifArticle", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+            New SqlParameter("@CdOrganisme", SqlDbType.VarChar) With {.Value = FillParameter(CodeOrganisme)},
+            New SqlParameter("@Libelle", SqlDbType.VarChar) With {.Value = FillParameter(_Libelle)},
+            New SqlParameter("@MontantUnitHT", SqlDbType.Decimal) With {.Value = FillParameter(_MontantUnitHT)},
+            New SqlParameter("@DtDebValidite", SqlDbType.Date) With {.Value = FillParameter(_DtDebValidite)},
+            New SqlParameter("@DtFinValidite", SqlDbType.Date) With {.Value = FillParameter(_DtFinValidite)},
+            New SqlParameter("@CdCategorie", SqlDbType.VarChar) With {.Value = FillParameter(_CdCategorie)},
+            New SqlParameter("@CdReference", SqlDbType.VarChar) With {.Value = FillParameter(_CdReference)},
+            New SqlParameter("@Remisable", SqlDbType.Bit) With {.Value = FillParameter(_Remisable)},
+            New SqlParameter("@CdCompteBudgetaire", SqlDbType.Int) With {.Value = FillParameter(_CdCompteBudgetaire)},
+            New SqlParameter("@CdCompteAnalytique", SqlDbType.Int) With {.Value = FillParameter(_CdCompteAnalytique)},
+            New SqlParameter("@CdSecteurTva", SqlDbType.Int) With {.Value = FillParameter(_CdSecteurTva)},
+            New SqlParameter("@IdentifiantTechnique", SqlDbType.VarChar) With {.Value = FillParameter(_IdentifiantTechnique)},
+            New SqlParameter("@RythmeFacturation", SqlDbType.VarChar) With {.Value = FillParameter(_RythmeFacturation)})
+        Return ProcessEntityWithUpdateResults(queryResult)
+    End Function
 
     Protected Overrides Sub OnValidating(e As ValidatingEventArgs)
       ArgumentNullException.ThrowIfNull(e, NameOf(e))

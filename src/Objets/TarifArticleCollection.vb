@@ -6,7 +6,7 @@ Namespace Objets
   ''' <remarks></remarks>
   <Serializable()>
   Public NotInheritable Class TarifArticleCollection
-    Inherits Core.BaseUpdatableDataEntityCollection(Of TarifArticle)
+    Inherits GallaTor.Objets.Core.BaseUpdatableDataEntityCollection(Of TarifArticle)
 
 #Region " Cr�ateurs "
 
@@ -60,7 +60,7 @@ Namespace Objets
     End Function
 
     Public Shared Function Load(
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
       Return LoadAll(handler)
     End Function
 
@@ -75,7 +75,7 @@ Namespace Objets
 
     Public Shared Function Load(
       dtActif As DateOnly,
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
       Return LoadActif(dtActif, handler)
     End Function
 
@@ -88,7 +88,7 @@ Namespace Objets
     Public Shared Function Load(
        dtActif As DateOnly,
       cat As CategorieArticle,
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
       Return LoadActifCat(dtActif, cat, handler)
     End Function
 
@@ -101,7 +101,7 @@ Namespace Objets
     Public Shared Function Load(
       dtActif As DateOnly,
       cdCategorie As String,
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
       Return LoadActifCat(dtActif, cdCategorie, handler)
     End Function
 
@@ -114,7 +114,7 @@ Namespace Objets
     Public Shared Function Load(
       dtActif As DateOnly,
       ref As ReferenceArticle,
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
       Return LoadActifRef(dtActif, ref, handler)
     End Function
 
@@ -129,22 +129,22 @@ Namespace Objets
       dtActif As DateOnly,
       cdCategorie As String,
       cdReference As String,
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
       Return LoadActifRef(dtActif, cdCategorie, cdReference, handler)
     End Function
 
     Public Shared Function Load(
       dtActif As DateOnly,
-      orga As InterServices.Organisme,
+      orga As InterServices.Objets.Organisme,
       ByVal filterArticleCotisation As GallaTor.Objets.Core.TriState) As TarifArticleCollection
       Return LoadActifOrga(dtActif, orga, filterArticleCotisation, Nothing)
     End Function
 
     Public Shared Function Load(
       dtActif As DateOnly,
-      orga As InterServices.Organisme,
+      orga As InterServices.Objets.Organisme,
       ByVal filterArticleCotisation As GallaTor.Objets.Core.TriState,
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
       Return LoadActifOrga(dtActif, orga, filterArticleCotisation, handler)
     End Function
 
@@ -155,7 +155,7 @@ Namespace Objets
 
     Public Shared Function Load(
       cat As CategorieArticle,
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
       Return LoadCat(cat, handler)
     End Function
 
@@ -166,7 +166,7 @@ Namespace Objets
 
     Public Shared Function Load(
       ref As ReferenceArticle,
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
       Return LoadRef(ref, handler)
     End Function
 
@@ -176,7 +176,7 @@ Namespace Objets
     ''' Nothing.
     ''' </summary>
     Private Shared Function LoadAll(
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
 
       Dim worker = Data.NewInterServicesDataWorker.NewInstance()
       Dim col = NewInstance()
@@ -200,7 +200,7 @@ Namespace Objets
 
     Private Shared Function LoadActif(
       dtActif As DateOnly,
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
 
       Dim worker = Data.NewInterServicesDataWorker.NewInstance()
       Dim col = NewInstance()
@@ -229,7 +229,7 @@ Namespace Objets
     Private Shared Function LoadActifCat(
       dtActif As DateOnly,
       cat As CategorieArticle,
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
       ArgumentNullException.ThrowIfNull(cat, NameOf(cat))
 
       Return Load(dtActif, cat.IdCategorie, handler)
@@ -238,7 +238,7 @@ Namespace Objets
     Private Shared Function LoadActifCat(
       dtActif As DateOnly,
       cdCategorie As String,
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
 
       Dim worker = Data.NewInterServicesDataWorker.NewInstance()
       Dim col = NewInstance()
@@ -268,7 +268,7 @@ Namespace Objets
     Private Shared Function LoadActifRef(
       dtActif As DateOnly,
       ref As ReferenceArticle,
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
       ArgumentNullException.ThrowIfNull(ref, NameOf(ref))
 
       Return Load(dtActif, ref.CodeCategorie, ref.IdReference, handler)
@@ -278,7 +278,7 @@ Namespace Objets
       dtActif As DateOnly,
       cdCategorie As String,
       cdReference As String,
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
 
       Dim worker = Data.NewInterServicesDataWorker.NewInstance()
       Dim col = NewInstance()
@@ -308,9 +308,9 @@ Namespace Objets
     ''' </summary>
     Private Shared Function LoadActifOrga(
       dtActif As DateOnly,
-      orga As InterServices.Organisme,
+      orga As InterServices.Objets.Organisme,
       ByVal filterArticleCotisation As GallaTor.Objets.Core.TriState,
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
       ArgumentNullException.ThrowIfNull(orga, NameOf(orga))
 
       Dim worker = Data.NewInterServicesDataWorker.NewInstance()
@@ -357,7 +357,7 @@ Namespace Objets
     ''' </summary>
     Private Shared Function LoadCat(
       cat As CategorieArticle,
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
       ArgumentNullException.ThrowIfNull(cat, NameOf(cat))
 
       Dim worker = Data.NewInterServicesDataWorker.NewInstance()
@@ -386,7 +386,7 @@ Namespace Objets
     ''' </summary>
     Private Shared Function LoadRef(
       ref As ReferenceArticle,
-      handler As EventHandler(Of Data.DataProcessingEventArgs)) As TarifArticleCollection
+      handler As EventHandler(Of GallaTor.Data.DataProcessingEventArgs)) As TarifArticleCollection
       ArgumentNullException.ThrowIfNull(ref, NameOf(ref))
 
       Dim worker = Data.NewInterServicesDataWorker.NewInstance()
@@ -418,7 +418,7 @@ Namespace Objets
     ''' <summary>
     ''' Each read of this property creates a new worker.
     ''' </summary>
-    Protected Overrides ReadOnly Property UpdateDataWorker() As Data.DBWorker
+    Protected Overrides ReadOnly Property UpdateDataWorker() As GallaTor.Data.DBWorker
       Get
         Return Data.NewInterServicesDataWorker.NewInstance()
       End Get

@@ -88,6 +88,29 @@ Namespace Objets
 			Me._CodeAction = ActionTitreMuse.RienFaire
     End Sub
 
+		''' <inheritdoc />
+		Protected Overrides Function InternalSaveEntityToDatabase(ByVal mode As String) As Boolean
+			' The procedure adds (A), updates (U) or deletes (D) the title with the key of its Muse liquidation, and gives
+			' the new key on an add.
+			Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_MUSE_TITRE", {
+				New SqlClient.SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+				New SqlClient.SqlParameter("@IdMuseTitre", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+				New SqlClient.SqlParameter("@CdComptabilite", SqlDbType.VarChar) With {.Value = FillParameter(Me.InternalCodeComptabilite)},
+				New SqlClient.SqlParameter("@TypeFacture", SqlDbType.VarChar) With {.Value = FillParameter(Me._TypeFacture)},
+				New SqlClient.SqlParameter("@Exercice", SqlDbType.VarChar) With {.Value = FillParameter(Me._Exercice?.Notation4Chiffres)},
+				New SqlClient.SqlParameter("@NumTitre", SqlDbType.Int) With {.Value = FillParameter(Me._NumTitre)},
+				New SqlClient.SqlParameter("@DtTitre", SqlDbType.Date) With {.Value = FillParameter(Me._DtTitre)},
+				New SqlClient.SqlParameter("@TotalHT", SqlDbType.Decimal) With {.Value = FillParameter(Me._TotalHT)},
+				New SqlClient.SqlParameter("@TotalTTC", SqlDbType.Decimal) With {.Value = FillParameter(Me._TotalTTC)},
+				New SqlClient.SqlParameter("@ResteAPayer", SqlDbType.Decimal) With {.Value = FillParameter(Me._ResteAPayer)},
+				New SqlClient.SqlParameter("@NiveauRelance", SqlDbType.VarChar) With {.Value = FillParameter(Me._NiveauRelance)},
+				New SqlClient.SqlParameter("@DtDerniereRelance", SqlDbType.DateTime) With {.Value = FillParameter(Me._DtDerniereRelance)},
+				New SqlClient.SqlParameter("@IndicateurSynchroMuse", SqlDbType.Int) With {.Value = FillParameter(CInt(Me._IndicateurSynchroMuse))},
+				New SqlClient.SqlParameter("@DiffMontantMuse", SqlDbType.Decimal) With {.Value = FillParameter(Me._DiffMontantMuse)},
+				New SqlClient.SqlParameter("@DtMaj", SqlDbType.DateTime) With {.Value = FillParameter(Me._DtMaj)}}.Concat(GetLiquidationParameters()).ToArray())
+			Return ProcessEntityWithUpdateResults(queryResult)
+		End Function
+
     ''' <summary>
     ''' After insertion the title has its id. Each dependant is given that id before it is saved.
     ''' Removed invoices are saved first. The first failure stops the chain and returns False, and

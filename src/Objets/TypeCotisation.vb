@@ -294,6 +294,54 @@ Public NotInheritable Class TypeCotisation
         Me.MajCodeBarreVersion()
     End Sub
 
+    ''' <inheritdoc />
+    Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+        ' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+        Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_TYPE_COTISATION",
+            New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+            New SqlParameter("@IdTypeCotisation", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+            New SqlParameter("@CdCampagne", SqlDbType.VarChar) With {.Value = FillParameter(_Campagne.Notation2Chiffres)},
+            New SqlParameter("@Espece", SqlDbType.VarChar) With {.Value = FillParameter(_Espece?.ValRef)},
+            New SqlParameter("@CdOrganisme", SqlDbType.VarChar) With {.Value = FillParameter(CodeOrganisme)},
+            New SqlParameter("@CdPrestation", SqlDbType.Int) With {.Value = FillParameter(_CdPrestation)},
+            New SqlParameter("@TauxMinRemiseNotifElectronique", SqlDbType.Int) With {.Value = FillParameter(_TauxMinRemiseNotifElectronique)},
+            New SqlParameter("@AvecRemiseNotifElectronique", SqlDbType.Bit) With {.Value = FillParameter(_AvecRemiseNotifElectronique)},
+            New SqlParameter("@MinNbBovins", SqlDbType.Decimal) With {.Value = FillParameter(_MinNbBovins)},
+            New SqlParameter("@MaxNbBovins", SqlDbType.Decimal) With {.Value = FillParameter(_MaxNbBovins)},
+            New SqlParameter("@Libelle", SqlDbType.VarChar) With {.Value = FillParameter(_Libelle)},
+            New SqlParameter("@ModeSelection", SqlDbType.VarChar) With {.Value = FillParameter(_ModeSelection?.ValRef)},
+            New SqlParameter("@DepartementSelection", SqlDbType.VarChar) With {.Value = FillParameter(_DepartementSelection?.ValRef)},
+            New SqlParameter("@SousTypeCotisation", SqlDbType.VarChar) With {.Value = FillParameter(_SousTypeCotisation?.ValRef)},
+            New SqlParameter("@AvecRemboursementN98", SqlDbType.Bit) With {.Value = FillParameter(_AvecRemboursementN98)},
+            New SqlParameter("@FranchiseRemboursementN98", SqlDbType.Int) With {.Value = FillParameter(_FranchiseRemboursementN98)},
+            New SqlParameter("@DtRechActifOC", SqlDbType.DateTime) With {.Value = FillParameter(_DtRechActifOC)},
+            New SqlParameter("@OnlyActifsDtJour", SqlDbType.Bit) With {.Value = FillParameter(_OnlyActifsDtJour)},
+            New SqlParameter("@AvecForfaitNotifElec", SqlDbType.Bit) With {.Value = FillParameter(_AvecForfaitNotifElec)},
+            New SqlParameter("@AvecCotisationCPB", SqlDbType.Bit) With {.Value = FillParameter(_AvecCotisationCPB)},
+            New SqlParameter("@AvecDocCircOC", SqlDbType.Bit) With {.Value = FillParameter(_AvecDocCircOC)},
+            New SqlParameter("@AvecForfaitElevageVolaille", SqlDbType.Bit) With {.Value = FillParameter(_AvecForfaitElevageVolaille)},
+            New SqlParameter("@AvecDetailVolaille", SqlDbType.Bit) With {.Value = FillParameter(_AvecDetailVolaille)},
+            New SqlParameter("@AvecFactBouclesN10", SqlDbType.Bit) With {.Value = FillParameter(_AvecFactBouclesN10)},
+            New SqlParameter("@AvecFactBouclesR2Elec", SqlDbType.Bit) With {.Value = FillParameter(_AvecFactBouclesR2Elec)},
+            New SqlParameter("@NbbovinsArrondi", SqlDbType.Bit) With {.Value = FillParameter(_NbBovinsArrondi)},
+            New SqlParameter("@AvecArticleFacultatif", SqlDbType.Bit) With {.Value = FillParameter(_AvecArticleFacultatif)},
+            New SqlParameter("@CodeBarreVersion", SqlDbType.VarChar) With {.Value = FillParameter(CInt(_CodeBarreVersion))},
+            New SqlParameter("@TitreArticleFacultatif", SqlDbType.VarChar) With {.Value = FillParameter(_TitreArticleFacultatif)},
+            New SqlParameter("@CdTypeCotisTrfAtm", SqlDbType.Int) With {.Value = FillParameter(_CdTypeCotisTrfAtm)},
+            New SqlParameter("@CdOrganismePrest", SqlDbType.VarChar) With {.Value = FillParameter(_CdOrganismePrest)},
+            New SqlParameter("@ForcerDateValeur", SqlDbType.Bit) With {.Value = FillParameter(_ForcerDateValeur)},
+            New SqlParameter("@DateValeurForcee", SqlDbType.Date) With {.Value = FillParameter(_DateValeurForcee)},
+            New SqlParameter("@UseDtMiseFact", SqlDbType.Bit) With {.Value = FillParameter(_UtiliserDateMiseFacturation)},
+            New SqlParameter("@AvecCaisseCoupDurVolaille", SqlDbType.Bit) With {.Value = FillParameter(_AvecCaisseCoupDurVolaille)},
+            New SqlParameter("@AvecFactMouvements", SqlDbType.Bit) With {.Value = FillParameter(_AvecFactMouvements)},
+            New SqlParameter("@AvecFactBouclesNaisBov", SqlDbType.Bit) With {.Value = FillParameter(_AvecFactBouclesNaisBov)},
+            New SqlParameter("@AvecFactBouclesR2", SqlDbType.Bit) With {.Value = FillParameter(_AvecFactBouclesR2)},
+            New SqlParameter("@AvecFactBouclesN98", SqlDbType.Bit) With {.Value = FillParameter(_AvecFactBouclesN98)},
+            New SqlParameter("@AvecFactBouclesR2Conv", SqlDbType.Bit) With {.Value = FillParameter(_AvecFactBouclesR2Conv)},
+            New SqlParameter("@AvecFactVeauxCPB", SqlDbType.Bit) With {.Value = FillParameter(_AvecFactVeauxCPB)})
+        Return ProcessEntityWithUpdateResults(queryResult)
+    End Function
+
     Protected Overrides Function DependanceUpdateAfterAdding() As Boolean
         'Tante que l'entité principale n'est pas en base, toute modification des ses dépendances mets à jour l'entité principale (DirtyParentEntity = True)
 

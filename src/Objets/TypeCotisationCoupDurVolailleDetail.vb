@@ -149,6 +149,17 @@ Namespace Objets
 
     End Sub
 
+    ''' <inheritdoc />
+    Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+        ' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+        Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_TYPE_COTISATION_DETAIL_CDVOL",
+            New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+            New SqlParameter("@IdTypeCotisationDetailCoupDurVolaille", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+            New SqlParameter("@CdTypeCotisation", SqlDbType.Int) With {.Value = FillParameter(_CdTypeCotisation)},
+            New SqlParameter("@TypeVolaille", SqlDbType.VarChar) With {.Value = FillParameter(_TypeVolaille)})
+        Return ProcessEntityWithUpdateResults(queryResult)
+    End Function
+
     Protected Overrides Sub OnValidating(ByVal e As ValidatingEventArgs)
 
       ArgumentNullException.ThrowIfNull(e, NameOf(e))

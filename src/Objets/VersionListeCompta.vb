@@ -158,6 +158,21 @@ Namespace Objets
 
     End Sub
 
+    ''' <inheritdoc />
+    Protected Overrides Function InternalSaveEntityToDatabase(mode As String) As Boolean
+        ' The procedure adds (A), updates (U) or deletes (D) the row, and gives the new key on an add.
+        Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_VERSION_LISTE_COMPTA",
+            New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
+            New SqlParameter("@IdVersion", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
+            New SqlParameter("@CdTypeCotisation", SqlDbType.Int) With {.Value = FillParameter(_CdTypeCotisation)},
+            New SqlParameter("@CdOrganisme", SqlDbType.VarChar) With {.Value = FillParameter(CodeOrganisme)},
+            New SqlParameter("@NumVersion", SqlDbType.TinyInt) With {.Value = FillParameter(_NumVersion)},
+            New SqlParameter("@DtEditVersion", SqlDbType.DateTime) With {.Value = FillParameter(_DtEditVersion)},
+            New SqlParameter("@Utilisateur", SqlDbType.VarChar) With {.Value = FillParameter(_Utilisateur)},
+            New SqlParameter("@Commentaire", SqlDbType.VarChar) With {.Value = FillParameter(_Commentaire)})
+        Return ProcessEntityWithUpdateResults(queryResult)
+    End Function
+
     Protected Overrides Sub OnValidating(ByVal e As ValidatingEventArgs)
 
       ArgumentNullException.ThrowIfNull(e, NameOf(e))

@@ -11,8 +11,8 @@ Namespace Objets
   ''' <remarks></remarks>
   <Serializable()>
   Public NotInheritable Class TarifArticleForStats
-    Inherits Core.BaseEntity
-    Implements Core.ICopyable(Of TarifArticleForStats)
+    Inherits GallaTor.Objets.Core.BaseEntity
+    Implements GallaTor.Objets.Core.ICopyable(Of TarifArticleForStats)
 
 #Region " Champs "
 
@@ -39,7 +39,7 @@ Namespace Objets
     ''' </summary>
     Private _DtPieceComptable As DateOnly
 
-    Private _AnneeComptable As References.Annee
+    Private _AnneeComptable As GallaTor.Objets.References.Annee
 
     Private _Nombre As Decimal
 
@@ -165,7 +165,7 @@ Namespace Objets
       Return GroupingUid.GetHashCode() Xor Nombre.GetHashCode() Xor Total.GetHashCode()
     End Function
 
-    Public Function Copy() As TarifArticleForStats Implements Core.ICopyable(Of TarifArticleForStats).Copy
+    Public Function Copy() As TarifArticleForStats Implements GallaTor.Objets.Core.ICopyable(Of TarifArticleForStats).Copy
       Return DirectCast(MyBase.CopyCore(), TarifArticleForStats)
     End Function
 

@@ -35,7 +35,7 @@ Namespace Process.Extractions
         ReadOnly Property ShowErrorsPanel As Boolean
 
         ReadOnly Property PeriodeFacturation As TypePeriodeFacturation
-        ReadOnly Property Prestation As Prestation
+        ReadOnly Property Prestation As Objets.Prestation
 
         ReadOnly Property Organisme As Organisme
 

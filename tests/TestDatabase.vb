@@ -1,0 +1,97 @@
+Imports System.IO
+Imports Npgsql
+Imports Xunit
+
+''' <summary>
+''' Lays the database of the settings anew from the scripts of database/ before each test, so that every test
+''' starts from the same data. The tests touch one database, so they run one at a time.
+''' </summary>
+Public NotInheritable Class TestDatabase
+
+    Private Shared ReadOnly _scripts As String() = LoadScripts()
+
+    Private Sub New()
+    End Sub
+
+    Public Shared ReadOnly Property ConnectionString As String
+        Get
+            Return If(Environment.GetEnvironmentVariable("LORDAREN_CONNECTION_STRING"),
+                      "Host=localhost;Port=5432;Database=lordaren;Username=lordaren;Password=lordaren")
+        End Get
+    End Property
+
+    ''' <summary>The root folder of the repository (the one that holds database/).</summary>
+    Public Shared Function RepositoryFolder() As String
+        Dim dir = New DirectoryInfo(AppContext.BaseDirectory)
+        While dir IsNot Nothing AndAlso Not Directory.Exists(Path.Combine(dir.FullName, "database"))
+            dir = dir.Parent
+        End While
+        Return dir.FullName
+    End Function
+
+    Private Shared Function LoadScripts() As String()
+        Return Directory.GetFiles(Path.Combine(RepositoryFolder(), "database"), "*.sql").
+            OrderBy(Function(f) Path.GetFileName(f), StringComparer.Ordinal).
+            Select(Function(f) File.ReadAllText(f)).ToArray()
+    End Function
+
+    ''' <summary>Drops the schemas of the scripts and loads the scripts again.</summary>
+    Public Shared Sub Reset()
+        Using cn As New NpgsqlConnection(ConnectionString)
+            cn.Open()
+            Dim schemas As New List(Of String)
+            Using cmd As New NpgsqlCommand("SELECT nspname FROM pg_namespace WHERE nspowner = (SELECT oid FROM pg_roles WHERE rolname = current_user) AND nspname <> 'public'", cn)
+                Using rd = cmd.ExecuteReader()
+                    While rd.Read()
+                        schemas.Add(rd.GetString(0))
+                    End While
+                End Using
+            End Using
+            For Each schemaName In schemas
+                Using cmd As New NpgsqlCommand("DROP SCHEMA """ & schemaName & """ CASCADE", cn)
+                    cmd.ExecuteNonQuery()
+                End Using
+            Next
+            For Each script In _scripts
+                Using cmd As New NpgsqlCommand(script, cn)
+                    cmd.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>Runs a query of a test and gives its first value.</summary>
+    Public Shared Function Scalar(sql As String, ParamArray values As Object()) As Object
+        Using cn As New NpgsqlConnection(ConnectionString)
+            cn.Open()
+            Using cmd As New NpgsqlCommand(sql, cn)
+                For Each v In values
+                    cmd.Parameters.Add(New NpgsqlParameter With {.Value = If(v, DBNull.Value)})
+                Next
+                Return cmd.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+
+End Class
+
+''' <summary>Base of the tests that use the database: each test starts on a database laid anew.</summary>
+<Collection("database")>
+Public MustInherit Class DatabaseTest
+
+    Protected Sub New()
+        TestDatabase.Reset()
+        ' The module keeps the reference data it read in shared caches: a database laid anew empties them too.
+        Lordaren.Facturation.Objets.Prestation.ResetDictionary()
+        Lordaren.Facturation.Objets.CategoriePrestation.ResetDictionary()
+        Lordaren.Facturation.Objets.CategorieArticle.ResetDictionary()
+        Lordaren.Facturation.Objets.ReferenceArticle.ResetDictionary()
+        Lordaren.Facturation.Objets.TarifArticle.ResetDictionary()
+        Lordaren.Facturation.Objets.SecteurTva.ResetDictionary()
+        Lordaren.Facturation.Objets.CompteAnalytique.ResetDictionary()
+        Lordaren.Facturation.Objets.CompteBudgetaire.ResetDictionary()
+        Lordaren.Facturation.Objets.OffreService.ResetDictionary()
+        Lordaren.Facturation.Objets.TypeCotisation.ResetDictionary()
+    End Sub
+
+End Class
