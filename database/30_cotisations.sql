@@ -28,7 +28,7 @@ CREATE TABLE dbo.fac_type_cotisation (
     avecfactbouclesr2elec boolean NULL,
     nbbovinsarrondi boolean NULL,
     avecarticlefacultatif boolean NULL,
-    codebarreversion varchar(200) NULL,
+    codebarreversion integer NULL,
     titrearticlefacultatif varchar(200) NULL,
     cdtypecotistrfatm integer NULL,
     cdorganismeprest varchar(200) NULL,
@@ -42,7 +42,7 @@ CREATE TABLE dbo.fac_type_cotisation (
     avecfactbouclesn98 boolean NULL,
     avecfactbouclesr2conv boolean NULL,
     avecfactveauxcpb boolean NULL);
-CREATE FUNCTION dbo.action_fac_type_cotisation(mode text, idtypecotisation integer, cdcampagne varchar(200), espece varchar(200), cdorganisme varchar(200), cdprestation integer, tauxminremisenotifelectronique integer, avecremisenotifelectronique boolean, minnbbovins numeric(18,4), maxnbbovins numeric(18,4), libelle varchar(200), modeselection varchar(200), departementselection varchar(200), soustypecotisation varchar(200), avecremboursementn98 boolean, franchiseremboursementn98 integer, dtrechactifoc timestamp, onlyactifsdtjour boolean, avecforfaitnotifelec boolean, aveccotisationcpb boolean, avecdoccircoc boolean, avecforfaitelevagevolaille boolean, avecdetailvolaille boolean, avecfactbouclesn10 boolean, avecfactbouclesr2elec boolean, nbbovinsarrondi boolean, avecarticlefacultatif boolean, codebarreversion varchar(200), titrearticlefacultatif varchar(200), cdtypecotistrfatm integer, cdorganismeprest varchar(200), forcerdatevaleur boolean, datevaleurforcee date, usedtmisefact boolean, aveccaissecoupdurvolaille boolean, avecfactmouvements boolean, avecfactbouclesnaisbov boolean, avecfactbouclesr2 boolean, avecfactbouclesn98 boolean, avecfactbouclesr2conv boolean, avecfactveauxcpb boolean)
+CREATE FUNCTION dbo.action_fac_type_cotisation(mode text, idtypecotisation integer, cdcampagne varchar(200), espece varchar(200), cdorganisme varchar(200), cdprestation integer, tauxminremisenotifelectronique integer, avecremisenotifelectronique boolean, minnbbovins numeric(18,4), maxnbbovins numeric(18,4), libelle varchar(200), modeselection varchar(200), departementselection varchar(200), soustypecotisation varchar(200), avecremboursementn98 boolean, franchiseremboursementn98 integer, dtrechactifoc timestamp, onlyactifsdtjour boolean, avecforfaitnotifelec boolean, aveccotisationcpb boolean, avecdoccircoc boolean, avecforfaitelevagevolaille boolean, avecdetailvolaille boolean, avecfactbouclesn10 boolean, avecfactbouclesr2elec boolean, nbbovinsarrondi boolean, avecarticlefacultatif boolean, codebarreversion integer, titrearticlefacultatif varchar(200), cdtypecotistrfatm integer, cdorganismeprest varchar(200), forcerdatevaleur boolean, datevaleurforcee date, usedtmisefact boolean, aveccaissecoupdurvolaille boolean, avecfactmouvements boolean, avecfactbouclesnaisbov boolean, avecfactbouclesr2 boolean, avecfactbouclesn98 boolean, avecfactbouclesr2conv boolean, avecfactveauxcpb boolean)
 RETURNS TABLE(rowsaffected integer, newid integer) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 DECLARE n integer; nid integer;
@@ -291,17 +291,20 @@ CREATE TABLE dbo.fac_cde_commande (
     moiscl varchar(200) NULL,
     sectcl varchar(200) NULL,
     dtvaleur date NULL,
-    dtrealisationprestation varchar(200) NULL,
+    dtrealisationprestation timestamp NULL,
     boncommandeuid varchar(200) NULL,
     tauxremise numeric(18,4) NULL);
-CREATE FUNCTION dbo.action_fac_cde_commande(mode text, idcommande integer, numcommande smallint, cdannee varchar(200), cdprestation integer, typetiers varchar(200), numerotiers varchar(200), numdetenteur varchar(200), dtcreation date, cdfabricant varchar(200), typefacture varchar(200), typepaiement varchar(200), detailpaiement varchar(200), commentaire varchar(200), cdorganisme varchar(200), cdlotcommandes integer, moiscl varchar(200), sectcl varchar(200), dtvaleur date, dtrealisationprestation varchar(200), boncommandeuid varchar(200), tauxremise numeric(18,4))
+CREATE FUNCTION dbo.action_fac_cde_commande(mode text, idcommande integer, numcommande smallint, cdannee varchar(200), cdprestation integer, typetiers varchar(200), numerotiers varchar(200), numdetenteur varchar(200), dtcreation date, cdfabricant varchar(200), typefacture varchar(200), typepaiement varchar(200), detailpaiement varchar(200), commentaire varchar(200), cdorganisme varchar(200), cdlotcommandes integer, moiscl varchar(200), sectcl varchar(200), dtvaleur date, dtrealisationprestation timestamp, boncommandeuid varchar(200), tauxremise numeric(18,4))
 RETURNS TABLE(rowsaffected integer, newid integer) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 DECLARE n integer; nid integer;
 BEGIN
     IF $1 = 'A' THEN
+        -- A new order takes the next number of its year among the orders of the same accounting set-up.
         INSERT INTO dbo.fac_cde_commande AS x (numcommande, cdannee, cdprestation, typetiers, numerotiers, numdetenteur, dtcreation, cdfabricant, typefacture, typepaiement, detailpaiement, commentaire, cdorganisme, cdlotcommandes, moiscl, sectcl, dtvaleur, dtrealisationprestation, boncommandeuid, tauxremise)
-        VALUES ($3, $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15, nullif($16, 0), $17, $18, $19, $20, $21, $22)
+        VALUES (coalesce(nullif($3, 0), (SELECT coalesce(max(c.numcommande), 0) + 1 FROM dbo.fac_cde_commande c
+                   JOIN interservices.organisme o ON o.cdorganisme = c.cdorganisme
+                  WHERE c.cdannee = $4 AND o.cdcomptabilite = (SELECT o2.cdcomptabilite FROM interservices.organisme o2 WHERE o2.cdorganisme = $15))), $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15, nullif($16, 0), $17, $18, $19, $20, $21, $22)
         RETURNING x.idcommande INTO nid;
         n := 1;
     ELSIF $1 = 'U' THEN
@@ -315,3 +318,171 @@ BEGIN
     RETURN QUERY SELECT n, nid;
 END $$;
 
+
+-- ---------------------------------------------------------------- read procedures: contribution types
+CREATE FUNCTION dbo.sp_get_fac_type_cotisation_id(idtypecotisation integer DEFAULT NULL) RETURNS SETOF dbo.fac_type_cotisation
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_type_cotisation x WHERE x.idtypecotisation = $1 $$;
+-- The type of a campaign, species and organisation; '%' as department takes any department.
+CREATE FUNCTION dbo.sp_get_fac_type_cotisation(cdcampagne text DEFAULT NULL, espece text DEFAULT NULL, cdorganisme text DEFAULT NULL,
+    departementselection text DEFAULT NULL, soustypecotisation text DEFAULT NULL) RETURNS SETOF dbo.fac_type_cotisation
+LANGUAGE sql STABLE AS $$
+    SELECT * FROM dbo.fac_type_cotisation x
+     WHERE x.cdcampagne = $1 AND trim(x.espece) = trim($2) AND x.cdorganisme = $3
+       AND trim(x.departementselection) LIKE coalesce($4, '%')
+       AND ($5 IS NULL OR trim(coalesce(x.soustypecotisation, '')) = trim($5))
+     ORDER BY x.idtypecotisation LIMIT 1 $$;
+-- Elements attached to a type: its contributions.
+CREATE FUNCTION dbo.sp_getused_fac_type_cotisation(cdtypecotisation integer DEFAULT NULL) RETURNS integer
+LANGUAGE sql STABLE AS $$ SELECT count(*)::integer FROM dbo.fac_compl_cotisation c WHERE c.cdtypecotisation = $1 $$;
+CREATE FUNCTION dbo.sp_get_fac_type_cotisation_detail_cdvol(idtypecotisationdetailcoupdurvolaille integer DEFAULT NULL) RETURNS SETOF dbo.fac_type_cotisation_detail_cdvol
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_type_cotisation_detail_cdvol x WHERE x.idtypecotisationdetailcoupdurvolaille = $1 $$;
+CREATE FUNCTION dbo.sp_getcol_fac_type_cotisation_detail_cdvol(cdtypecotisation integer DEFAULT NULL) RETURNS SETOF dbo.fac_type_cotisation_detail_cdvol
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_type_cotisation_detail_cdvol x WHERE x.cdtypecotisation = $1 ORDER BY x.idtypecotisationdetailcoupdurvolaille $$;
+
+-- ---------------------------------------------------------------- read procedures: compta list versions
+CREATE FUNCTION dbo.sp_get_fac_version_liste_compta(idversion integer DEFAULT NULL) RETURNS SETOF dbo.fac_version_liste_compta
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_version_liste_compta x WHERE x.idversion = $1 $$;
+CREATE FUNCTION dbo.sp_get_fac_version_liste_compta_typecotisationversion(cdtypecotisation integer DEFAULT NULL, numversion smallint DEFAULT NULL) RETURNS SETOF dbo.fac_version_liste_compta
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_version_liste_compta x WHERE x.cdtypecotisation = $1 AND x.numversion = $2 $$;
+CREATE FUNCTION dbo.sp_getcol_fac_version_liste_compta(cdtypecotisation integer DEFAULT NULL) RETURNS SETOF dbo.fac_version_liste_compta
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_version_liste_compta x WHERE x.cdtypecotisation = $1 ORDER BY x.numversion $$;
+CREATE FUNCTION dbo.sp_getmax_fac_version_liste_compta(cdtypecotisation integer DEFAULT NULL) RETURNS integer
+LANGUAGE sql STABLE AS $$ SELECT coalesce(max(x.numversion), 0)::integer FROM dbo.fac_version_liste_compta x WHERE x.cdtypecotisation = $1 $$;
+
+-- ---------------------------------------------------------------- read procedures: contributions
+CREATE FUNCTION dbo.sp_get_fac_compl_cotisation(idcomplcotisation integer DEFAULT NULL) RETURNS SETOF dbo.fac_compl_cotisation
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_compl_cotisation x WHERE x.idcomplcotisation = $1 $$;
+CREATE FUNCTION dbo.sp_get_fac_compl_cotisation_tierstycot(numerotiers text DEFAULT NULL, cdtypecotisation integer DEFAULT NULL) RETURNS SETOF dbo.fac_compl_cotisation
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_compl_cotisation x WHERE x.numerotiers = $1 AND x.cdtypecotisation = $2 ORDER BY x.idcomplcotisation LIMIT 1 $$;
+CREATE FUNCTION dbo.sp_getcol_fac_compl_cotisation_tiers(numerotiers text DEFAULT NULL, typetiers integer DEFAULT NULL) RETURNS SETOF dbo.fac_compl_cotisation
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_compl_cotisation x WHERE x.numerotiers = $1 AND x.typetiers = $2 ORDER BY x.cdannee DESC, x.idcomplcotisation $$;
+-- Contributions whose invoice has a payment on the slip.
+CREATE FUNCTION dbo.sp_getcol_fac_compl_cotisation_bordereau(cdbordereau integer DEFAULT NULL) RETURNS SETOF dbo.fac_compl_cotisation
+LANGUAGE sql STABLE AS $$
+    SELECT x.* FROM dbo.fac_compl_cotisation x
+     WHERE EXISTS (SELECT 1 FROM dbo.fac_facture f JOIN dbo.fac_paiement p ON p.cdfacture = f.idfacture
+                    WHERE f.cdcomplcotisation = x.idcomplcotisation AND p.cdbordereau = $1)
+     ORDER BY x.idcomplcotisation $$;
+CREATE FUNCTION dbo.sp_getcol_fac_compl_cotisation_organismeannee(cdorganisme text DEFAULT NULL, cdannee text DEFAULT NULL) RETURNS SETOF dbo.fac_compl_cotisation
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_compl_cotisation x WHERE x.cdorganisme = $1 AND x.cdannee = $2 ORDER BY x.idcomplcotisation $$;
+CREATE FUNCTION dbo.sp_getcol_fac_compl_cotisation_typecotisation(cdtypecotisation integer DEFAULT NULL) RETURNS SETOF dbo.fac_compl_cotisation
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_compl_cotisation x WHERE x.cdtypecotisation = $1 ORDER BY x.idcomplcotisation $$;
+CREATE FUNCTION dbo.sp_getcol_fac_compl_cotisation_transfertdetteatm(cdtransfertdetteatm integer DEFAULT NULL) RETURNS SETOF dbo.fac_compl_cotisation
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_compl_cotisation x WHERE x.cdtransfertdetteatm = $1 ORDER BY x.idcomplcotisation $$;
+-- Contributions of a type not yet transferred to the ATM, whose invoice is not cancelled and still has something
+-- to pay; @TestTitre/@EstTitre: the invoice has (or has not) a Muse title.
+CREATE FUNCTION dbo.sp_getcol_fac_compl_cotisation_encoursfortransfertdetteatm(cdtypecotisation integer DEFAULT NULL, testtitre boolean DEFAULT false,
+    esttitre boolean DEFAULT false) RETURNS SETOF dbo.fac_compl_cotisation
+LANGUAGE sql STABLE AS $$
+    SELECT x.* FROM dbo.fac_compl_cotisation x JOIN dbo.fac_facture f ON f.cdcomplcotisation = x.idcomplcotisation
+     WHERE x.cdtypecotisation = $1 AND x.cdtransfertdetteatm IS NULL AND x.cdcomplcotistrfatm IS NULL
+       AND NOT coalesce(f.annule, false) AND f.resteapayer <> 0
+       AND (NOT $2 OR (f.cdmusetitre IS NOT NULL) = $3)
+     ORDER BY x.numerotiers, x.idcomplcotisation $$;
+-- Multi-criteria search. Tri-state filters come as pairs @TestX/@EstX; @CdTypeCotisation -1 is every type;
+-- @Departement is a LIKE pattern on the tiers number (its first two digits are the department); the Adh*
+-- flags keep the contributions of the membership categories HCP, CPL, CPV and CPLV (other categories are
+-- always kept).
+CREATE FUNCTION dbo.sp_getcol_fac_compl_cotisation(annee text DEFAULT NULL, cdtypecotisation integer DEFAULT -1, departement text DEFAULT '%',
+    testmiseenfact boolean DEFAULT false, estmiseenfact boolean DEFAULT false, testdemandefact boolean DEFAULT false,
+    estdemandefact boolean DEFAULT false, testannule boolean DEFAULT false, estannule boolean DEFAULT false,
+    testpaye boolean DEFAULT false, estpaye boolean DEFAULT false, adhhcp boolean DEFAULT true, adhcpl boolean DEFAULT true,
+    adhcpv boolean DEFAULT true, adhcplv boolean DEFAULT true) RETURNS SETOF dbo.fac_compl_cotisation
+LANGUAGE sql STABLE AS $$
+    SELECT x.* FROM dbo.fac_compl_cotisation x LEFT JOIN dbo.fac_facture f ON f.cdcomplcotisation = x.idcomplcotisation
+     WHERE x.cdannee = $1 AND ($2 = -1 OR x.cdtypecotisation = $2)
+       AND x.numerotiers LIKE coalesce($3, '%')
+       AND (NOT $4 OR (f.dtmiseenfact IS NOT NULL) = $5)
+       AND (NOT $6 OR (f.cddemandefact IS NOT NULL) = $7)
+       AND (NOT $8 OR coalesce(f.annule, false) = $9)
+       AND (NOT $10 OR (f.idfacture IS NOT NULL AND f.resteapayer = 0 AND f.totalttc <> 0) = $11)
+       AND CASE upper(trim(coalesce(x.categorie, '')))
+             WHEN 'HCP' THEN $12 WHEN 'CPL' THEN $13 WHEN 'CPV' THEN $14 WHEN 'CPLV' THEN $15 ELSE true END
+     ORDER BY x.numerotiers, x.idcomplcotisation $$;
+-- Contributions of a type for a mass edition, at most @MaxTiers of them (0: no limit). @Mode follows
+-- UIWorkers.ModeRechercheMasse: 1 all, 2 invoices (F), 3 direct debits (P), 4 invoices and debits with a Muse title,
+-- 5 debits with a title, 6 debits without a title; cancelled invoices are left out. @idEdit is the letter model
+-- (not a filter here).
+CREATE FUNCTION dbo.sp_cherche_edit_masse_cotisation(maxtiers integer DEFAULT 0, idedit integer DEFAULT NULL, cdannee text DEFAULT NULL,
+    departement text DEFAULT '%', adhcpl boolean DEFAULT true, adhcpv boolean DEFAULT true, adhhcp boolean DEFAULT true,
+    adhcplv boolean DEFAULT true, cdtypecotisation integer DEFAULT NULL, mode integer DEFAULT 1) RETURNS SETOF dbo.fac_compl_cotisation
+LANGUAGE sql STABLE AS $$
+    SELECT x.* FROM dbo.fac_compl_cotisation x JOIN dbo.fac_facture f ON f.cdcomplcotisation = x.idcomplcotisation
+     WHERE x.cdtypecotisation = $9 AND x.cdannee = trim($3) AND x.numerotiers LIKE coalesce($4, '%')
+       AND NOT coalesce(f.annule, false)
+       AND CASE upper(trim(coalesce(x.categorie, '')))
+             WHEN 'CPL' THEN $5 WHEN 'CPV' THEN $6 WHEN 'HCP' THEN $7 WHEN 'CPLV' THEN $8 ELSE true END
+       AND CASE $10
+             WHEN 2 THEN f.typefacture = 'F'
+             WHEN 3 THEN f.typefacture = 'P'
+             WHEN 4 THEN f.typefacture = 'F' OR (f.typefacture = 'P' AND f.cdmusetitre IS NOT NULL)
+             WHEN 5 THEN f.typefacture = 'P' AND f.cdmusetitre IS NOT NULL
+             WHEN 6 THEN f.typefacture = 'P' AND f.cdmusetitre IS NULL
+             ELSE true END
+     ORDER BY x.numerotiers, x.idcomplcotisation
+     LIMIT CASE WHEN coalesce($1, 0) > 0 THEN $1 END $$;
+-- Bovine contributions of a type checked against the movements extracted for them: four tri-state pairs on the
+-- cancelled invoice, the billing of movements, the paper movements and the electronic ones.
+CREATE FUNCTION dbo.sp_verif_cotisation_bovine_extraite_mvtbovins(cdtypecotisation integer DEFAULT NULL, testfactannule boolean DEFAULT false,
+    avecfactannule boolean DEFAULT false, testfactmvt boolean DEFAULT false, avecfactmvt boolean DEFAULT false,
+    testmvtpapier boolean DEFAULT false, avecmvtpapier boolean DEFAULT false, testmvtelec boolean DEFAULT false,
+    avecmvtelec boolean DEFAULT false) RETURNS SETOF dbo.fac_compl_cotisation
+LANGUAGE sql STABLE AS $$
+    SELECT x.* FROM dbo.fac_compl_cotisation x
+      JOIN dbo.fac_type_cotisation t ON t.idtypecotisation = x.cdtypecotisation
+      LEFT JOIN dbo.fac_facture f ON f.cdcomplcotisation = x.idcomplcotisation
+     WHERE x.cdtypecotisation = $1 AND trim(t.espece) = 'BO'
+       AND (NOT $2 OR coalesce(f.annule, false) = $3)
+       AND (NOT $4 OR (coalesce(x.avecfactmouvements, 0) <> 0) = $5)
+       AND (NOT $6 OR (coalesce(x.nbmvtpapier, 0) > 0) = $7)
+       AND (NOT $8 OR (coalesce(x.nbmvtelectronique, 0) > 0) = $9)
+     ORDER BY x.numerotiers, x.idcomplcotisation $$;
+
+-- ---------------------------------------------------------------- read procedures: poultry details
+CREATE FUNCTION dbo.sp_get_fac_compl_cotisation_volailles(idcomplcotisvolaille integer DEFAULT NULL) RETURNS SETOF dbo.fac_compl_cotisation_volailles
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_compl_cotisation_volailles x WHERE x.idcomplcotisvolaille = $1 $$;
+CREATE FUNCTION dbo.sp_getcol_fac_compl_cotisation_volailles(cdcomplcotisation integer DEFAULT NULL) RETURNS SETOF dbo.fac_compl_cotisation_volailles
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_compl_cotisation_volailles x WHERE x.cdcomplcotisation = $1 ORDER BY x.dtdebperiode, x.idcomplcotisvolaille $$;
+-- Other lines of the same contribution and poultry type whose period overlaps the given one.
+CREATE FUNCTION dbo.sp_getchevauchement_fac_compl_cotisation_volailles(idcomplcotisvolaille integer DEFAULT NULL, typevolaille text DEFAULT NULL,
+    dtdebperiode timestamp DEFAULT NULL, dtfinperiode timestamp DEFAULT NULL, cdcomplcotisation integer DEFAULT NULL) RETURNS integer
+LANGUAGE sql STABLE AS $$
+    SELECT count(*)::integer FROM dbo.fac_compl_cotisation_volailles x
+     WHERE x.cdcomplcotisation = $5 AND trim(x.typevolaille) = trim($2) AND x.idcomplcotisvolaille <> coalesce($1, 0)
+       AND x.dtdebperiode <= $4 AND x.dtfinperiode >= $3 $$;
+
+-- ---------------------------------------------------------------- read procedures: orders
+CREATE FUNCTION dbo.sp_get_fac_cde_commande_id(idcommande integer DEFAULT NULL) RETURNS SETOF dbo.fac_cde_commande
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_cde_commande x WHERE x.idcommande = $1 $$;
+-- An order number is unique in a year among the organisations of one accounting set-up.
+CREATE FUNCTION dbo.sp_get_fac_cde_commande_num(numcommande smallint DEFAULT NULL, cdannee text DEFAULT NULL, codecomptabilite text DEFAULT NULL) RETURNS SETOF dbo.fac_cde_commande
+LANGUAGE sql STABLE AS $$
+    SELECT x.* FROM dbo.fac_cde_commande x JOIN interservices.organisme o ON o.cdorganisme = x.cdorganisme
+     WHERE x.numcommande = $1 AND x.cdannee = $2 AND o.cdcomptabilite = $3 ORDER BY x.idcommande LIMIT 1 $$;
+CREATE FUNCTION dbo.sp_getcol_fac_cde_commande_tiers(typetiers integer DEFAULT NULL, numerotiers text DEFAULT NULL) RETURNS SETOF dbo.fac_cde_commande
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_cde_commande x WHERE trim(x.typetiers) = $1::text AND x.numerotiers = $2 ORDER BY x.cdannee DESC, x.numcommande $$;
+CREATE FUNCTION dbo.sp_getcol_fac_cde_commande_anneetypeorganisme(cdannee text DEFAULT NULL, cdorganisme text DEFAULT NULL, typefacture text DEFAULT NULL) RETURNS SETOF dbo.fac_cde_commande
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_cde_commande x WHERE x.cdannee = $1 AND x.cdorganisme = $2 AND x.typefacture = $3 ORDER BY x.numcommande $$;
+CREATE FUNCTION dbo.sp_getcol_fac_cde_commande_lot(cdlotcommandes integer DEFAULT NULL) RETURNS SETOF dbo.fac_cde_commande
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_cde_commande x WHERE x.cdlotcommandes = $1 ORDER BY x.numcommande $$;
+-- Orders whose invoice belongs to the payment batch.
+CREATE FUNCTION dbo.sp_getcol_fac_cde_commande_lotpaiements(cdlotpaiements integer DEFAULT NULL) RETURNS SETOF dbo.fac_cde_commande
+LANGUAGE sql STABLE AS $$
+    SELECT x.* FROM dbo.fac_cde_commande x JOIN dbo.fac_facture f ON f.cdcommande = x.idcommande
+     WHERE f.cdlotpaiements = $1 ORDER BY f.ordrelotpaiements, x.numcommande $$;
+-- Orders of a prestation category, organisation and year not yet in a batch, of the invoice types asked for
+-- (F invoice, R receipt, P direct debit, G free, O Octagri), whose invoice is not cancelled; @Departement is a
+-- LIKE pattern on the tiers number.
+CREATE FUNCTION dbo.sp_getcol_fac_cde_commande_encoursforlotcde(cdcategorie text DEFAULT NULL, cdorganisme text DEFAULT NULL, cdannee text DEFAULT NULL,
+    avecfacture boolean DEFAULT false, avecrecu boolean DEFAULT false, avecprelevement boolean DEFAULT false, avecgratuit boolean DEFAULT false,
+    avecoctagri boolean DEFAULT false, departement text DEFAULT '%') RETURNS SETOF dbo.fac_cde_commande
+LANGUAGE sql STABLE AS $$
+    SELECT x.* FROM dbo.fac_cde_commande x
+      JOIN dbo.fac_prestations p ON p.idprestation = x.cdprestation
+      LEFT JOIN dbo.fac_facture f ON f.cdcommande = x.idcommande
+     WHERE trim(p.cdcategorie) = trim($1) AND x.cdorganisme = $2 AND x.cdannee = $3 AND x.cdlotcommandes IS NULL
+       AND NOT coalesce(f.annule, false)
+       AND ((x.typefacture = 'F' AND $4) OR (x.typefacture = 'R' AND $5) OR (x.typefacture = 'P' AND $6)
+            OR (x.typefacture = 'G' AND $7) OR (x.typefacture = 'O' AND $8))
+       AND x.numerotiers LIKE coalesce($9, '%')
+     ORDER BY x.numcommande $$;

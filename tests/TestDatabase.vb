@@ -1,4 +1,7 @@
 Imports System.IO
+Imports Lordaren.Apps.GestIpg
+Imports Lordaren.InterServices.Objets
+Imports Microsoft.Extensions.DependencyInjection
 Imports Npgsql
 Imports Xunit
 
@@ -81,6 +84,11 @@ Public MustInherit Class DatabaseTest
 
     Protected Sub New()
         TestDatabase.Reset()
+        ' The services the module resolves, registered as the application registers them.
+        Lordaren.Core.ApplicationServices.Initialize(New ServiceCollection().
+            AddSingleton(Of ITiersLoader, DatabaseTiersLoader)().
+            AddSingleton(New GestIpgRuntimeSettings(GallaTor.Config.SiteExecProg.Test, "concepteur@localhost")).
+            BuildServiceProvider())
         ' The module keeps the reference data it read in shared caches: a database laid anew empties them too.
         Lordaren.Facturation.Objets.Prestation.ResetDictionary()
         Lordaren.Facturation.Objets.CategoriePrestation.ResetDictionary()
@@ -92,6 +100,8 @@ Public MustInherit Class DatabaseTest
         Lordaren.Facturation.Objets.CompteBudgetaire.ResetDictionary()
         Lordaren.Facturation.Objets.OffreService.ResetDictionary()
         Lordaren.Facturation.Objets.TypeCotisation.ResetDictionary()
+        Lordaren.InterServices.Objets.Organisme.ClearCache()
+        Lordaren.InterServices.Objets.Comptabilite.ClearCache()
     End Sub
 
 End Class

@@ -28,7 +28,7 @@ Namespace Editions
 
         ' No field initialisers: the base constructor fills the fields from the row (FillEntityFromDataRow) before
         ' the initialisers of this class would run, and they would wipe the values read.
-        Private _CodeModele As String
+        Private _CodeModele As Integer
         Private _TypeEdition As ModeEdition
         Private _ExternalLink As EditLinkedObjectFact
         Private _NumeroTiers As IdentifiantTiers
@@ -45,7 +45,6 @@ Namespace Editions
 
         Public Sub New()
             MyBase.New()
-            _CodeModele = String.Empty
             _TypeEdition = ModeEdition.NonDefini
             _ExternalLink = New EditLinkedObjectFact(0, LinkedObject.NoLink)
             _CodeOrganisme = String.Empty
@@ -94,7 +93,7 @@ Namespace Editions
         Protected Overrides Sub InternalDeserializeOwnedData(ByVal reader As GallaTor.FastSerializer.SerializationReader, ByVal context As Object)
             ArgumentNullException.ThrowIfNull(reader, NameOf(reader))
             MyBase.InternalDeserializeOwnedData(reader, context)
-            _CodeModele = reader.ReadOptimizedString()
+            _CodeModele = reader.ReadOptimizedInt32()
             _TypeEdition = CType(reader.ReadOptimizedInt32(), ModeEdition)
             Dim linkId As Integer = reader.ReadOptimizedInt32()
             _ExternalLink = New EditLinkedObjectFact(linkId, CType(reader.ReadOptimizedInt32(), LinkedObject))
@@ -145,7 +144,7 @@ Namespace Editions
         Protected Overrides Function InternalSaveEntityToDatabase(ByVal mode As String) As Boolean
             Dim spMODE As New Microsoft.Data.SqlClient.SqlParameter("@MODE", SqlDbType.Char, 1)
             Dim spIDEDITHISTO As New Microsoft.Data.SqlClient.SqlParameter("@IdEditHisto", SqlDbType.Int)
-            Dim spCDMODELE As New Microsoft.Data.SqlClient.SqlParameter("@CdModele", SqlDbType.VarChar, 10)
+            Dim spCDMODELE As New Microsoft.Data.SqlClient.SqlParameter("@CdModele", SqlDbType.Int)
             Dim spTYPEEDITION As New Microsoft.Data.SqlClient.SqlParameter("@TypeEdition", SqlDbType.Int)
             Dim spEXTLINKID As New Microsoft.Data.SqlClient.SqlParameter("@ExtLinkID", SqlDbType.Int)
             Dim spEXTLINKTYPE As New Microsoft.Data.SqlClient.SqlParameter("@ExtLinkType", SqlDbType.Int)
@@ -156,7 +155,7 @@ Namespace Editions
             Dim spCDORGANISME As New Microsoft.Data.SqlClient.SqlParameter("@CdOrganisme", SqlDbType.Char, 5)
             spMODE.Value = MyBase.FillParameter(mode)
             spIDEDITHISTO.Value = MyBase.FillParameter(Me.Id)
-            spCDMODELE.Value = MyBase.FillParameter(_CodeModele)
+            spCDMODELE.Value = _CodeModele
             spTYPEEDITION.Value = CInt(_TypeEdition)
             spEXTLINKID.Value = _ExternalLink.Id
             spEXTLINKTYPE.Value = CInt(_ExternalLink.TypeObjet)
@@ -237,7 +236,7 @@ Namespace Editions
             ArgumentNullException.ThrowIfNull(dRow, NameOf(dRow))
             MyBase.FillEntityFromDataRow(dRow, rowPosition)
             MyBase.SetObjectDatabasePrimaryKeyValue(CInt(dRow.Item("IdEditHisto")))
-            _CodeModele = If(dRow.IsNull("CdModele"), String.Empty, dRow.Item("CdModele").ToString().Trim())
+            _CodeModele = If(dRow.IsNull("CdModele"), 0, CInt(dRow.Item("CdModele")))
             _TypeEdition = If(dRow.IsNull("TypeEdition"), ModeEdition.NonDefini, CType(CInt(dRow.Item("TypeEdition")), ModeEdition))
             _ExternalLink = New EditLinkedObjectFact(If(dRow.IsNull("ExtLinkID"), 0, CInt(dRow.Item("ExtLinkID"))),
                                                      If(dRow.IsNull("ExtLinkType"), LinkedObject.NoLink, CType(CInt(dRow.Item("ExtLinkType")), LinkedObject)))
@@ -352,12 +351,11 @@ Namespace Editions
 #Region " Propriétés exposées "
 
         ''' <summary>Code du modèle d'édition (valeur de <see cref="IdPublipostage"/>).</summary>
-        Public Property CodeModele As String
+        Public Property CodeModele As Integer
             Get
                 Return _CodeModele
             End Get
-            Set(value As String)
-                value = If(value, String.Empty)
+            Set(value As Integer)
                 If value = _CodeModele Then Return
                 OnPropertyChanging(NameOf(CodeModele), NameOf(Modele))
                 _CodeModele = value
@@ -368,7 +366,7 @@ Namespace Editions
         ''' <summary>Le modèle d'édition, Nothing si le code modèle n'est pas enregistré.</summary>
         Public ReadOnly Property Modele As FacturationModeleEdition
             Get
-                Return FacturationModeleEdition.GetModele(_CodeModele)
+                Return FacturationModeleEdition.GetModele(CType(_CodeModele, IdPublipostage))
             End Get
         End Property
 

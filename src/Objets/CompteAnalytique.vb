@@ -194,7 +194,12 @@ Namespace Objets
                 New SqlParameter("@Libelle", SqlDbType.VarChar) With {.Value = FillParameter(_Libelle)},
                 New SqlParameter("@DtDebValidite", SqlDbType.Date) With {.Value = FillParameter(_DtDebValidite)},
                 New SqlParameter("@DtFinValidite", SqlDbType.Date) With {.Value = FillParameter(_DtFinValidite)})
-            Return ProcessEntityWithUpdateResults(queryResult)
+            Dim saved As Boolean = ProcessEntityWithUpdateResults(queryResult)
+            ' Once saved, the shared cache drops this entry: the next lookup reads the row again.
+            If saved Then
+                ResetDictionary(IdCompteAnalytique)
+            End If
+            Return saved
         End Function
 
 #End Region

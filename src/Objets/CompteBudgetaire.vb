@@ -1,5 +1,4 @@
 Imports System.Runtime.Serialization
-Imports GallaTor.Extensions
 
 Namespace Objets
 
@@ -143,7 +142,12 @@ Namespace Objets
                 New Microsoft.Data.SqlClient.SqlParameter("@Libelle", SqlDbType.VarChar) With {.Value = FillParameter(_Libelle)},
                 New Microsoft.Data.SqlClient.SqlParameter("@DtDebValidite", SqlDbType.Date) With {.Value = FillParameter(_DtDebValidite)},
                 New Microsoft.Data.SqlClient.SqlParameter("@DtFinValidite", SqlDbType.Date) With {.Value = FillParameter(_DtFinValidite)})
-            Return ProcessEntityWithUpdateResults(queryResult)
+            Dim saved As Boolean = ProcessEntityWithUpdateResults(queryResult)
+            ' Once saved, the shared cache drops this entry: the next lookup reads the row again.
+            If saved Then
+                ResetDictionary(IdCompteBudgetaire)
+            End If
+            Return saved
         End Function
 
         Protected Overrides ReadOnly Property UpdateDataWorker() As GallaTor.Data.DBWorker

@@ -522,7 +522,7 @@ Public NotInheritable Class DemandeFacturation
             New Microsoft.Data.SqlClient.SqlParameter("@IdDemFact", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
             New Microsoft.Data.SqlClient.SqlParameter("@CdOrganisme", SqlDbType.VarChar) With {.Value = FillParameter(CodeOrganisme)},
             New Microsoft.Data.SqlClient.SqlParameter("@Annee", SqlDbType.VarChar) With {.Value = FillParameter(_Annee.Notation2Chiffres)},
-            New Microsoft.Data.SqlClient.SqlParameter("@NumDemande", SqlDbType.VarChar) With {.Value = FillParameter(_NumDemande)},
+            New Microsoft.Data.SqlClient.SqlParameter("@NumDemande", SqlDbType.SmallInt) With {.Value = FillParameter(_NumDemande)},
             New Microsoft.Data.SqlClient.SqlParameter("@DtCreation", SqlDbType.Date) With {.Value = FillParameter(_DtCreation)},
             New Microsoft.Data.SqlClient.SqlParameter("@DtValidation", SqlDbType.Date) With {.Value = FillParameter(_DtValidation)},
             New Microsoft.Data.SqlClient.SqlParameter("@TypeFacture", SqlDbType.VarChar) With {.Value = FillParameter(_TypeFacture)},
@@ -530,11 +530,17 @@ Public NotInheritable Class DemandeFacturation
             New Microsoft.Data.SqlClient.SqlParameter("@DtReglement", SqlDbType.Date) With {.Value = FillParameter(_DtReglement)},
             New Microsoft.Data.SqlClient.SqlParameter("@LibelleObjet", SqlDbType.VarChar) With {.Value = FillParameter(_LibelleObjet)},
             New Microsoft.Data.SqlClient.SqlParameter("@Observations", SqlDbType.VarChar) With {.Value = FillParameter(_Observations)},
-            New Microsoft.Data.SqlClient.SqlParameter("@DtTransmission", SqlDbType.VarChar) With {.Value = FillParameter(_DtTransmission)},
+            New Microsoft.Data.SqlClient.SqlParameter("@DtTransmission", SqlDbType.DateTime) With {.Value = FillParameter(_DtTransmission)},
             New Microsoft.Data.SqlClient.SqlParameter("@ModeTransmission", SqlDbType.VarChar) With {.Value = FillParameter(_ModeTransmission)},
             New Microsoft.Data.SqlClient.SqlParameter("@UserTransmission", SqlDbType.VarChar) With {.Value = FillParameter(_UserTransmission)},
             New Microsoft.Data.SqlClient.SqlParameter("@ModeRegroupementFact", SqlDbType.VarChar) With {.Value = FillParameter(_ModeRegroupementFactures)})
-        Return ProcessEntityWithUpdateResults(queryResult)
+        If Not ProcessEntityWithUpdateResults(queryResult) Then Return False
+        ' The procedure numbers a new request within its organisation and year: the number is read back.
+        If mode = "A" Then
+            Dim dRow As DataRow = ReadData(IdDemandeFacturation)
+            If dRow IsNot Nothing Then _NumDemande = CShort(dRow("NumDemande"))
+        End If
+        Return True
     End Function
     '
     Protected Overrides Function DependanceUpdateAfterAdding() As Boolean

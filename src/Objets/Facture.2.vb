@@ -347,7 +347,7 @@ Namespace Objets
             Dim queryResult As GallaTor.Data.QueryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_FACTURE",
                 New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
                 New SqlParameter("@IDFacture", SqlDbType.Int) With {.Value = FillParameter(DatabasePrimaryKeyValue)},
-                New SqlParameter("@TypeTiers", SqlDbType.VarChar) With {.Value = FillParameter(CInt(_NumeroTiers.TypeTiers))},
+                New SqlParameter("@TypeTiers", SqlDbType.Int) With {.Value = FillParameter(CInt(_NumeroTiers.TypeTiers))},
                 New SqlParameter("@NumeroTiers", SqlDbType.VarChar) With {.Value = FillParameter(_NumeroTiers.Numero)},
                 New SqlParameter("@NumDetenteur", SqlDbType.VarChar) With {.Value = FillParameter(_NumeroTiers.NumeroDetenteur)},
                 New SqlParameter("@TypeFacture", SqlDbType.VarChar) With {.Value = FillParameter(_TypeFacture)},
@@ -386,7 +386,15 @@ Namespace Objets
                 New SqlParameter("@CPostal", SqlDbType.VarChar) With {.Value = FillParameter(_MyAdresse.CodePostal)},
                 New SqlParameter("@Commune", SqlDbType.VarChar) With {.Value = FillParameter(_MyAdresse.Commune)},
                 New SqlParameter("@Pays", SqlDbType.VarChar) With {.Value = FillParameter(_MyAdresse.Pays)})
-            Return ProcessEntityWithUpdateResults(queryResult)
+            If Not ProcessEntityWithUpdateResults(queryResult) Then Return False
+            ' The procedure numbers a new invoice within its organisation and year: the number is read back, and the
+            ' statistics of the new row (status, totals) are written now that it has its key.
+            If mode = "A" Then
+                Dim dRow As DataRow = ReadData(IdFacture)
+                If dRow IsNot Nothing Then _NumOrdre = CShort(dRow("NumOrdre"))
+                If Not SaveOnlyStatistiqueToDatabase() Then Return False
+            End If
+            Return True
         End Function
 
         Protected Overrides Function DependanceUpdateAfterAdding() As Boolean

@@ -35,7 +35,7 @@ Public NotInheritable Class FacturePaiementMuseCollection
 
     Protected Overrides ReadOnly Property UpdateDataWorker() As DBWorker
         Get
-            Return Lordaren.Data.NewInterServicesDataWorker.NewInstance
+            Return NewInterServicesDataWorker.NewInstance
         End Get
     End Property
 
@@ -88,7 +88,7 @@ Public NotInheritable Class FacturePaiementMuseCollection
         If an Is Nothing Then Throw New ArgumentNullException("an")
         If orga Is Nothing Then Throw New ArgumentNullException("orga")
 
-        Dim udw As NewLordarenDataWorker = Lordaren.Data.NewInterServicesDataWorker.NewInstance
+        Dim udw As NewLordarenDataWorker = NewInterServicesDataWorker.NewInstance
 
         Dim facts As FacturePaiementMuseCollection = NewInstance()
 
@@ -118,7 +118,7 @@ Public NotInheritable Class FacturePaiementMuseCollection
         ' A null ledger throws before any query is run.
         If compta Is Nothing Then Throw New ArgumentNullException("compta")
 
-        Dim udw As NewLordarenDataWorker = Lordaren.Data.NewInterServicesDataWorker.NewInstance
+        Dim udw As NewLordarenDataWorker = NewInterServicesDataWorker.NewInstance
 
         Dim facts As FacturePaiementMuseCollection = NewInstance()
 
@@ -147,7 +147,7 @@ Public NotInheritable Class FacturePaiementMuseCollection
         ' querying.
         If tit.IdMuseTitre <= 0 Then Return Nothing
 
-        Dim udw As NewLordarenDataWorker = Lordaren.Data.NewInterServicesDataWorker.NewInstance
+        Dim udw As NewLordarenDataWorker = NewInterServicesDataWorker.NewInstance
 
         Dim facts As FacturePaiementMuseCollection = NewInstance()
 

@@ -206,7 +206,12 @@ Public NotInheritable Class OffreService
             New SqlParameter("@Intitule", SqlDbType.VarChar) With {.Value = FillParameter(_Intitule)},
             New SqlParameter("@Detail", SqlDbType.VarChar) With {.Value = FillParameter(_Detail)},
             New SqlParameter("@TypeContrat", SqlDbType.VarChar) With {.Value = FillParameter(_TypeContrat)})
-        Return ProcessEntityWithUpdateResults(queryResult)
+        Dim saved As Boolean = ProcessEntityWithUpdateResults(queryResult)
+        ' Once saved, the shared cache drops this entry: the next lookup reads the row again.
+        If saved Then
+            ResetDictionary(IdOffreService)
+        End If
+        Return saved
     End Function
 
     ''' <summary>

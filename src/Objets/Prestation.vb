@@ -185,7 +185,13 @@ Namespace Objets
 				New SqlParameter("@TypeSpecial", SqlDbType.VarChar) With {.Value = FillParameter(_TypeSpecial)},
 				New SqlParameter("@TauxRemisePrelAuto", SqlDbType.Decimal) With {.Value = FillParameter(_TauxRemisePrelAuto)},
 				New SqlParameter("@Groupe", SqlDbType.VarChar) With {.Value = FillParameter(_Groupe)})
-			Return ProcessEntityWithUpdateResults(queryResult)
+			Dim saved As Boolean = ProcessEntityWithUpdateResults(queryResult)
+			' Once saved, the shared cache drops this entry: the next lookup reads the row again.
+			If saved Then
+				ResetDictionary(IdPrestation)
+				If Organisme IsNot Nothing Then ResetDictionary(Organisme, _CodePrestation)
+			End If
+			Return saved
 		End Function
 
 		Protected Overrides Sub OnValidating(e As ValidatingEventArgs)

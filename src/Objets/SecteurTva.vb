@@ -271,7 +271,12 @@ Namespace Objets
 				New SqlParameter("@DtDebValidite", SqlDbType.Date) With {.Value = FillParameter(_DtDebValidite)},
 				New SqlParameter("@DtFinValidite", SqlDbType.Date) With {.Value = FillParameter(_DtFinValidite)},
 				New SqlParameter("@TypeSecteurTVA", SqlDbType.VarChar) With {.Value = FillParameter(_TypeSecteurTVA)})
-			Return ProcessEntityWithUpdateResults(queryResult)
+			Dim saved As Boolean = ProcessEntityWithUpdateResults(queryResult)
+			' Once saved, the shared cache drops this entry: the next lookup reads the row again.
+			If saved Then
+				ResetDictionary(IdSecteurTva)
+			End If
+			Return saved
 		End Function
 
 		''' <summary>

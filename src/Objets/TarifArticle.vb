@@ -232,7 +232,12 @@ Namespace Objets
             New SqlParameter("@CdSecteurTva", SqlDbType.Int) With {.Value = FillParameter(_CdSecteurTva)},
             New SqlParameter("@IdentifiantTechnique", SqlDbType.VarChar) With {.Value = FillParameter(_IdentifiantTechnique)},
             New SqlParameter("@RythmeFacturation", SqlDbType.VarChar) With {.Value = FillParameter(_RythmeFacturation)})
-        Return ProcessEntityWithUpdateResults(queryResult)
+        Dim saved As Boolean = ProcessEntityWithUpdateResults(queryResult)
+        ' Once saved, the shared cache drops this entry: the next lookup reads the row again.
+        If saved Then
+            ResetDictionary()
+        End If
+        Return saved
     End Function
 
     Protected Overrides Sub OnValidating(e As ValidatingEventArgs)

@@ -1,6 +1,5 @@
 Imports GallaTor.Objets.Editions
 Imports GallaTor.Objets.Core
-Imports GallaTor.Extensions
 Imports Lordaren.InterServices.Objets
 
 Namespace Objets.ModeleCotisation

@@ -132,6 +132,18 @@ Namespace GallaTor.Objets.Editions
         End Property
 #End Region
 
+        ''' <summary>
+        ''' Records the answer to the letter of the rank shown (on its follow-up step); the view is then
+        ''' modified, and saving it saves the edition.
+        ''' </summary>
+        Public Sub EnregistrerReponse(codeReponse As String, dateReponse As Date)
+            Dim s = Suivi
+            If s Is Nothing Then Throw New InvalidOperationException("L'édition historisée ne comporte pas le rang de cette vue.")
+            s.CodeReponse = codeReponse
+            s.DateReponse = dateReponse
+            MarkModified()
+        End Sub
+
         ''' <summary>True when the rank shown is the last one of the edition (only that one can be deleted).</summary>
         Public Function EstDernierRang() As Boolean
             If _EditHisto Is Nothing OrElse _EditHisto.Suivis Is Nothing Then Return True

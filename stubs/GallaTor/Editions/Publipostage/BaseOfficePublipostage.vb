@@ -233,8 +233,7 @@ Namespace GallaTor.Objets.Editions
             For Each item In _AttenteReponseItems.SelectedItems.ToList()
                 Dim view = TryCast(item.Element, BaseEditHistoView)
                 If view Is Nothing OrElse view.Suivi Is Nothing Then Continue For
-                view.Suivi.CodeReponse = codeReponse
-                view.Suivi.DateReponse = dateReponse
+                view.EnregistrerReponse(codeReponse, dateReponse)
                 If UpdateEditToDatabase(view) Then
                     n += 1
                     _AttenteReponseItems.Remove(item)

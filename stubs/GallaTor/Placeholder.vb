@@ -1,2 +1,0 @@
-Namespace GallaTor
-End Namespace
