@@ -78,11 +78,19 @@ Public NotInheritable Class TestDatabase
 
 End Class
 
-''' <summary>Base of the tests that use the database: each test starts on a database laid anew.</summary>
+''' <summary>
+''' Base of the tests that use the database: each test starts on a database laid anew, and the messages the module
+''' shows are kept so that a test checks a refusal gives its reason.
+''' </summary>
 <Collection("database")>
 Public MustInherit Class DatabaseTest
+    Implements IDisposable
+
+    Private ReadOnly _Messages As New List(Of String)
+    Private ReadOnly _Handler As EventHandler(Of GallaTor.UI.Core.UserMessageEventArgs) = Sub(sender, e) _Messages.Add(e.Text)
 
     Protected Sub New()
+        AddHandler GallaTor.UI.Core.UserMessage.MessageShown, _Handler
         TestDatabase.Reset()
         ' The services the module resolves, registered as the application registers them.
         Lordaren.Core.ApplicationServices.Initialize(New ServiceCollection().
@@ -103,5 +111,17 @@ Public MustInherit Class DatabaseTest
         Lordaren.InterServices.Objets.Organisme.ClearCache()
         Lordaren.InterServices.Objets.Comptabilite.ClearCache()
     End Sub
+
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
+        RemoveHandler GallaTor.UI.Core.UserMessage.MessageShown, _Handler
+        Lordaren.Core.UserContext.SignIn(Nothing)
+    End Sub
+
+    ''' <summary>True when a message shown since the last call contains <paramref name="part"/>; forgets them.</summary>
+    Protected Function MessageShown(part As String) As Boolean
+        Dim found = _Messages.Any(Function(m) m IsNot Nothing AndAlso m.Contains(part, StringComparison.Ordinal))
+        _Messages.Clear()
+        Return found
+    End Function
 
 End Class

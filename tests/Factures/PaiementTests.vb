@@ -32,22 +32,30 @@ Namespace Factures
             Assert.Equal(20D, fact.TotalPaye)
             Assert.Equal(16.66D, fact.RestePayer)
 
+            Assert.Equal("PP", fact.Statut)
             Dim relue = Facture.Load(fact.IdFacture)
             Assert.Equal(16.66D, relue.RestePayer)
+            Assert.Equal("PP", relue.Statut)
             Assert.Equal(1, relue.NombrePaiements)
             Assert.Equal(New DateOnly(2026, 3, 20), relue.DerniereDatePaiement)
             Dim paie = Assert.Single(PaiementCollection.Load(relue))
             Assert.Equal(20D, Paiement.Load(paie.IdPaiement).MontantPaye)
             Assert.Equal("Chèque 123", paie.Detail)
 
+            ' A second payment settles it: with more than one payment the status is the default "AT".
             relue.Paiements.Add(NouveauPaiement(relue, 16.66D))
             Assert.True(relue.SaveToDatabase())
             Assert.Equal(0D, relue.RestePayer)
-            Assert.Equal(EtatFacture.Paye, relue.Etat)
-            Assert.NotEqual(statutImpaye, relue.Statut)
-            Assert.Equal(relue.Statut, CStr(Sql("SELECT statut FROM dbo.fac_facture WHERE idfacture = $1", fact.IdFacture)))
+            Assert.Equal("AT", relue.Statut)
             Assert.Equal(0D, CDec(Sql("SELECT resteapayer FROM dbo.fac_facture WHERE idfacture = $1", fact.IdFacture)))
             Assert.Equal(2, PaiementCollection.Load(relue).Count)
+
+            ' One payment of the whole amount: paid.
+            Dim autre = FactureEnFacturation(TiersEarl)
+            autre.Paiements.Add(NouveauPaiement(autre, 36.66D))
+            Assert.True(autre.SaveToDatabase())
+            Assert.Equal(EtatFacture.Paye, autre.Etat)
+            Assert.Equal("PA", CStr(Sql("SELECT statut FROM dbo.fac_facture WHERE idfacture = $1", autre.IdFacture)))
         End Sub
 
         <Fact>
@@ -76,6 +84,7 @@ Namespace Factures
             mt.AppliqueTva(0.2D)
             dimi.MajDiminution(mt)
             fact.Diminutions.Add(dimi)
+            fact.RecalculTotaux()
             Assert.True(fact.SaveToDatabase())
             Assert.Equal(12D, fact.Diminution.Ttc)
             Assert.Equal(24.66D, fact.RestePayer)
@@ -109,8 +118,12 @@ Namespace Factures
             Dim etat = visu.EtatCompte(Orga.IdOrganisme)
             Assert.Equal(1, etat.NombreFacturePaye)
             Assert.Equal(1, etat.NombreFactureAnnule)
-            Assert.Equal(36.66D + 6.66D, etat.SommePaye)
-            Assert.Equal(30D, etat.SommeImpaye + etat.SommeAttente)
+            ' The organisation is an EDE: without a title or an Octagri order an invoice is never overdue, so the
+            ' partly paid one still waits (for its whole amount).
+            Assert.Equal(1, etat.NombreFactureAttente)
+            Assert.Equal(36.66D, etat.SommeAttente)
+            Assert.Equal(36.66D, etat.SommePaye)
+            Assert.Equal(12D, etat.SommeAnnule)
             Assert.Equal(3, etat.NombreFactureTotal)
 
             Dim factures = visu.ToFactures(False)

@@ -11,19 +11,6 @@ Namespace Reference
     ''' </summary>
     Public MustInherit Class ReferenceTestBase
         Inherits DatabaseTest
-        Implements IDisposable
-
-        Private ReadOnly _Messages As New List(Of String)
-        Private ReadOnly _Handler As EventHandler(Of UserMessageEventArgs)
-
-        Protected Sub New()
-            _Handler = Sub(sender, e) _Messages.Add(e.Text)
-            AddHandler UserMessage.MessageShown, _Handler
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            RemoveHandler UserMessage.MessageShown, _Handler
-        End Sub
 
         Protected Shared ReadOnly Property Orga As Organisme
             Get
@@ -36,13 +23,6 @@ Namespace Reference
                 Return Comptabilite.GetComptabilite("067")
             End Get
         End Property
-
-        ''' <summary>True when a message shown since the last call contains <paramref name="part"/>; forgets them.</summary>
-        Protected Function MessageShown(part As String) As Boolean
-            Dim found = _Messages.Any(Function(m) m IsNot Nothing AndAlso m.Contains(part, StringComparison.Ordinal))
-            _Messages.Clear()
-            Return found
-        End Function
 
         Protected Shared Function Sql(query As String, ParamArray values As Object()) As Object
             Return TestDatabase.Scalar(query, values)

@@ -1,0 +1,69 @@
+Imports Lordaren.Facturation.Objets
+Imports Xunit
+
+Namespace Cotisations
+
+    Public Class ScinderCvoTests
+        Inherits CotisationTestBase
+
+        ''' <summary>
+        ''' Jobs 2.6, 2.7 and 3.3: splitting the CVO of an unpaid contribution creates the ATM transfer type of its type,
+        ''' an ATM twin contribution under organisation ATMRU that bills the CVO, and leaves the contribution without CVO.
+        ''' </summary>
+        <Fact>
+        Public Sub ScinderCvo_CreeLaCotisationJumelleAtm()
+            Dim cotis = NouvelleCotisation(TiersEarl)
+            Assert.True(cotis.SaveToDatabase())
+            Dim id = cotis.IdComplementCotisation
+            Assert.True(cotis.CanScinderCvo, cotis.MotifRefusScinderCvo)
+
+            Assert.True(cotis.ScinderCvo())
+
+            ' The ATM transfer type (job 3.3): organisation ATMRU, the type's organisation as prestation organisation,
+            ' only the CVO article copied.
+            TypeCotisation.ResetDictionary()
+            Dim typeAtm = TypeCotisation.GetTypeCotisation(TypeIpg.CodeTypeCotisationTransfertAtm)
+            Assert.NotNull(typeAtm)
+            Assert.Equal("ATMRU", typeAtm.CodeOrganisme)
+            Assert.Equal("CA67", typeAtm.CodeOrganismePrestation.Trim())
+            Assert.StartsWith("Transfert C.V.O Bovins", typeAtm.Libelle)
+            Assert.Equal({"CVOB"}, typeAtm.Articles.Select(Function(a) a.ModeDecompte))
+
+            ' The twin contribution (job 2.7) bills the CVO; the contribution keeps its tags only.
+            Dim idAtm = CInt(Sql("SELECT cdcomplcotistrfatm FROM dbo.fac_compl_cotisation WHERE idcomplcotisation = $1", id))
+            Dim atm = Cotisation.Load(idAtm)
+            Assert.Equal("ATMRU", atm.CodeOrganisme)
+            Assert.Equal(typeAtm.IdTypeCotisation, atm.CodeTypeCotisation)
+            Assert.True(atm.AvecCvoBovins)
+            Assert.Equal(35.1D, atm.Facture.Articles.Sum(Function(a) a.Net.HT))
+            Assert.Equal(0, CInt(Sql("SELECT aveccvobovins FROM dbo.fac_compl_cotisation WHERE idcomplcotisation = $1", id)))
+            Dim lue = Cotisation.Load(id)
+            Assert.False(lue.HasCvo)
+            Assert.True(lue.HasCvoRetiree)
+            Assert.Equal(120D, lue.Facture.Articles.Sum(Function(a) a.Net.HT))
+            ' Split once only.
+            Assert.False(lue.CanScinderCvo)
+            Assert.False(lue.ScinderCvo())
+        End Sub
+
+        ''' <summary>Job 2.6: the reasons a split is refused, checked before any database work.</summary>
+        <Fact>
+        Public Sub ScinderCvo_Refus()
+            ' No CVO on the contribution.
+            Dim sansCvo = NouvelleCotisation(TiersEarl)
+            sansCvo.AvecCvoBovins = False
+            Assert.True(sansCvo.SaveToDatabase())
+            Assert.Equal("Cette cotisation n'a pas de CIE.", sansCvo.MotifRefusScinderCvo)
+            Assert.False(sansCvo.ScinderCvo())
+            Assert.Equal(1L, CLng(Sql("SELECT count(*) FROM dbo.fac_type_cotisation")))
+            Assert.Equal(1L, CLng(Sql("SELECT count(*) FROM dbo.fac_compl_cotisation")))
+
+            ' A contribution of the ATM itself.
+            Dim atm = NouvelleCotisation(TiersEarl)
+            atm.Organisme = Lordaren.InterServices.Objets.Organisme.GetOrganisme("ATMRU")
+            Assert.Equal("Cette cotisation à rattachée à 'ATM Rumninants'.", atm.MotifRefusScinderCvo)
+        End Sub
+
+    End Class
+
+End Namespace
