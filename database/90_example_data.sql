@@ -17,7 +17,7 @@ INSERT INTO muse.comptabilite (cdcomptabilite, coetab, cocomp) VALUES ('067', '0
 
 INSERT INTO interservices.tiers (typetiers, numerotiers, numdetenteur, uniqueid, denomination, denominationcourte,
     destinataire1, adressevoie, codepostal, commune, pays, telephone1, mail, codeoctagri, dtdebutactivite) VALUES
-    (2, '67123001', NULL, 'c0a80001-0000-0000-0000-000000000001', 'GAEC du Tilleul', 'GAEC Tilleul',
+    (2, '67123001', 'FR67001', 'c0a80001-0000-0000-0000-000000000001', 'GAEC du Tilleul', 'GAEC Tilleul',
      'GAEC du Tilleul', '12 rue des Prés', '67000', 'Strasbourg', 'France', '0388000001', 'gaec.tilleul@localhost', 'OCT001', '2005-01-01'),
     (1, '67456002', NULL, 'c0a80001-0000-0000-0000-000000000002', 'Earl des Vergers', 'Earl Vergers',
      'Earl des Vergers', '3 chemin du Moulin', '67100', 'Strasbourg', 'France', '0388000002', 'earl.vergers@localhost', 'OCT002', '2010-01-01');

@@ -37,7 +37,10 @@ Namespace Global.Lordaren.Facturation.Example
             ' A contribution for a tiers: its invoice follows.
             ' The contribution type of the example's data (database/91_example_cotisation.sql).
             Dim typeCotis = TypeCotisation.GetTypeCotisation(1)
-            Dim cotis As New Cotisation(typeCotis) With {.NumeroTiers = New IdentifiantTiers("67123001", Lordaren.Core.Entities.TypeTiersEnum.Cheptel)}
+            Dim cotis As New Cotisation(typeCotis) With {
+                .Organisme = orga, .CodeOrganismePrestation = orga.IdOrganisme, .TypeFacture = "F",
+                .DateValeur = DateOnly.FromDateTime(Date.Today),
+                .NumeroTiers = New IdentifiantTiers("67123001", Lordaren.Core.Entities.TypeTiersEnum.Cheptel, "FR67001")}
             If Not cotis.SaveToDatabase() Then Return Fail("la cotisation n'a pas été enregistrée")
             Dim fact = cotis.Facture
             Console.WriteLine("Cotisation {0} enregistrée, facture {1} : {2:0.00} TTC", cotis.IdComplementCotisation, fact.IdFacture, fact.Total.Ttc)
