@@ -60,9 +60,17 @@ Namespace Framework
         End Sub
 
         <Fact>
-        Public Sub Tiers_IsResolvedThroughTheServicesTheApplicationRegistered()
-            Dim fact As New Facture With {.NumeroTiers = New IdentifiantTiers("67123001", Lordaren.Core.Entities.TypeTiersEnum.Cheptel)}
+        Public Sub TiersOrganismeAndAccounting_LoadThroughTheServicesTheApplicationRegistered()
+            Dim fact As New Facture With {.Organisme = Organisme.GetOrganisme("CA67 "),
+                                          .NumeroTiers = New IdentifiantTiers("67123001", Lordaren.Core.Entities.TypeTiersEnum.Cheptel)}
             Assert.Equal("GAEC du Tilleul", fact.Tiers.Denomination)
+            Assert.Equal("67000", fact.Tiers.CodePostal)
+            Assert.Equal("Chambre d'agriculture du Bas-Rhin", fact.Organisme.LibelleLong)
+            Assert.Equal("067", fact.Comptabilite.IdComptabilite)
+            Assert.Equal("CA67", fact.Comptabilite.GetOptions(DateOnly.FromDateTime(Date.Today)).OctagriPrefixeCodeExterne)
+
+            Dim unknown As New Facture With {.NumeroTiers = New IdentifiantTiers("99999999", Lordaren.Core.Entities.TypeTiersEnum.Cheptel)}
+            Assert.Null(unknown.Tiers)
 
             ApplicationServices.Initialize(Nothing)
             Dim other As New Facture With {.NumeroTiers = New IdentifiantTiers("67456002", Lordaren.Core.Entities.TypeTiersEnum.Exploitation)}
