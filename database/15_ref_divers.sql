@@ -118,3 +118,9 @@ INSERT INTO dbo.ref_divers (coderef, valref, libref, ordre) VALUES
     ('RFARTS', 'CVOF', 'Forfait CVO ovine / caprine', 5),
     ('RFARTS', 'CVOV', 'CVO volaille', 6),
     ('RFARTS', 'DOOC', 'Documents de circulation ovins / caprins', 7);
+
+-- Months of the compta list period (MoisCLDictionary, code FAMCLM)
+INSERT INTO dbo.ref_divers (coderef, valref, libref, ordre) VALUES
+    ('FAMCLM', '01', 'Janvier', 1), ('FAMCLM', '02', 'Février', 2), ('FAMCLM', '03', 'Mars', 3), ('FAMCLM', '04', 'Avril', 4),
+    ('FAMCLM', '05', 'Mai', 5), ('FAMCLM', '06', 'Juin', 6), ('FAMCLM', '07', 'Juillet', 7), ('FAMCLM', '08', 'Août', 8),
+    ('FAMCLM', '09', 'Septembre', 9), ('FAMCLM', '10', 'Octobre', 10), ('FAMCLM', '11', 'Novembre', 11), ('FAMCLM', '12', 'Décembre', 12);

@@ -42,7 +42,7 @@ CREATE TABLE dbo.fac_facture (
     cpostal varchar(200) NULL,
     commune varchar(200) NULL,
     pays varchar(200) NULL,
-    statut varchar(2) NOT NULL DEFAULT '',
+    statut varchar(2) NOT NULL DEFAULT 'ND',
     brutht numeric(18,4) NOT NULL DEFAULT 0,
     bruttva numeric(18,4) NOT NULL DEFAULT 0,
     brutttc numeric(18,4) NOT NULL DEFAULT 0,

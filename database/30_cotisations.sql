@@ -299,16 +299,17 @@ RETURNS TABLE(rowsaffected integer, newid integer) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 DECLARE n integer; nid integer;
 BEGIN
+    -- No maker and no payment type are stored as NULL (the order reads NULL as none).
     IF $1 = 'A' THEN
         -- A new order takes the next number of its year among the orders of the same accounting set-up.
         INSERT INTO dbo.fac_cde_commande AS x (numcommande, cdannee, cdprestation, typetiers, numerotiers, numdetenteur, dtcreation, cdfabricant, typefacture, typepaiement, detailpaiement, commentaire, cdorganisme, cdlotcommandes, moiscl, sectcl, dtvaleur, dtrealisationprestation, boncommandeuid, tauxremise)
         VALUES (coalesce(nullif($3, 0), (SELECT coalesce(max(c.numcommande), 0) + 1 FROM dbo.fac_cde_commande c
                    JOIN interservices.organisme o ON o.cdorganisme = c.cdorganisme
-                  WHERE c.cdannee = $4 AND o.cdcomptabilite = (SELECT o2.cdcomptabilite FROM interservices.organisme o2 WHERE o2.cdorganisme = $15))), $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15, nullif($16, 0), $17, $18, $19, $20, $21, $22)
+                  WHERE c.cdannee = $4 AND o.cdcomptabilite = (SELECT o2.cdcomptabilite FROM interservices.organisme o2 WHERE o2.cdorganisme = $15))), $4, $5, $6, $7, $8, $9, nullif($10, ''), $11, nullif($12, ''), $13, $14, $15, nullif($16, 0), $17, $18, $19, $20, $21, $22)
         RETURNING x.idcommande INTO nid;
         n := 1;
     ELSIF $1 = 'U' THEN
-        UPDATE dbo.fac_cde_commande AS x SET numcommande = $3, cdannee = $4, cdprestation = $5, typetiers = $6, numerotiers = $7, numdetenteur = $8, dtcreation = $9, cdfabricant = $10, typefacture = $11, typepaiement = $12, detailpaiement = $13, commentaire = $14, cdorganisme = $15, cdlotcommandes = nullif($16, 0), moiscl = $17, sectcl = $18, dtvaleur = $19, dtrealisationprestation = $20, boncommandeuid = $21, tauxremise = $22
+        UPDATE dbo.fac_cde_commande AS x SET numcommande = $3, cdannee = $4, cdprestation = $5, typetiers = $6, numerotiers = $7, numdetenteur = $8, dtcreation = $9, cdfabricant = nullif($10, ''), typefacture = $11, typepaiement = nullif($12, ''), detailpaiement = $13, commentaire = $14, cdorganisme = $15, cdlotcommandes = nullif($16, 0), moiscl = $17, sectcl = $18, dtvaleur = $19, dtrealisationprestation = $20, boncommandeuid = $21, tauxremise = $22
          WHERE x.idcommande = $2;
         GET DIAGNOSTICS n = ROW_COUNT;
     ELSE

@@ -21,3 +21,25 @@ INSERT INTO interservices.ref_param_divers (cdparam, texte, nombre, dateparam) V
     ('MENTION_ATM_L1', 'CIE collectée pour le compte de l''ATM Ruminants', NULL, NULL),
     ('MENTION_ATM_L2', 'Accord interprofessionnel étendu', NULL, NULL)
 ON CONFLICT (cdparam) DO NOTHING;
+
+-- ---------------------------------------------------------------- ATM poultry categories (read by DetailCotisationVolaille
+-- through Objets.CategorieAtmVolaille(+Collection)): a poultry type's CVO category over a validity period and the
+-- article reference (organisation, category, reference) it is billed with.
+CREATE TABLE IF NOT EXISTS dbo.fac_categorie_atm_volaille (
+    idcategorieatmvolaille serial PRIMARY KEY,
+    typevolaille varchar(4) NOT NULL,
+    libcategorie varchar(100) NULL,
+    dtdebvalidite timestamp NOT NULL,
+    dtfinvalidite timestamp NULL,
+    cdorganisme char(5) NOT NULL,
+    cdcategorie varchar(5) NOT NULL,
+    cdreference varchar(10) NOT NULL);
+CREATE FUNCTION dbo.sp_get_fac_categorie_atm_volaille(idcategorieatmvolaille integer DEFAULT NULL) RETURNS SETOF dbo.fac_categorie_atm_volaille
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_categorie_atm_volaille x WHERE x.idcategorieatmvolaille = $1 $$;
+-- The categories of a poultry type whose validity overlaps the period.
+CREATE FUNCTION dbo.sp_getcol_fac_categorie_atm_volaille_periode(dtdebperiode timestamp DEFAULT NULL, dtfinperiode timestamp DEFAULT NULL,
+    typevolaille text DEFAULT NULL) RETURNS SETOF dbo.fac_categorie_atm_volaille
+LANGUAGE sql STABLE AS $$
+    SELECT * FROM dbo.fac_categorie_atm_volaille x
+     WHERE trim(x.typevolaille) = trim($3) AND x.dtdebvalidite <= coalesce($2, $1) AND (x.dtfinvalidite IS NULL OR x.dtfinvalidite >= $1)
+     ORDER BY x.dtdebvalidite $$;
