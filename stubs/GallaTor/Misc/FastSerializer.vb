@@ -839,7 +839,10 @@ Namespace GallaTor.FastSerializer
                     Dim t As Type = ReadTypeName()
                     Dim slot As Integer = -1
                     If Not t.IsValueType Then slot = Reserve()
-                    Dim obj As Object = If(t.IsValueType, Activator.CreateInstance(t), RuntimeHelpers.GetUninitializedObject(t))
+                    ' A structure is filled through a ValueType reference: passed as an Object, Visual Basic would hand
+                    ' SetValue a copy of it.
+                    Dim struct As ValueType = If(t.IsValueType, CType(Activator.CreateInstance(t), ValueType), Nothing)
+                    Dim obj As Object = If(t.IsValueType, Nothing, RuntimeHelpers.GetUninitializedObject(t))
                     If slot >= 0 Then _Read(slot) = obj
                     Dim fields As New Dictionary(Of String, FieldInfo)
                     For Each f As FieldInfo In SerializableFields(t)
@@ -850,8 +853,11 @@ Namespace GallaTor.FastSerializer
                         Dim key As String = ReadName()
                         Dim v As Object = ReadObject()
                         Dim f As FieldInfo = Nothing
-                        If fields.TryGetValue(key, f) Then f.SetValue(obj, v)
+                        If fields.TryGetValue(key, f) Then
+                            If struct IsNot Nothing Then f.SetValue(struct, v) Else f.SetValue(obj, v)
+                        End If
                     Next
+                    If struct IsNot Nothing Then Return struct
                     Return obj
                 Case Else
                     Throw New SerializationException("Marqueur inconnu dans le flux : " & CInt(tag).ToString())

@@ -20,8 +20,10 @@ Namespace GallaTor.Objets.Editions.SqlServer
         Private _Rang As Byte
         Private _DateHeureEdition As Date
         Private _SuiviReponse As Boolean
-        Private _CodeReponse As String = String.Empty
-        Private _DateReponse As Date = Date.MinValue
+        ' No field initialisers: the base constructor fills the fields from the row (FillEntityFromDataRow of the
+        ' derived class) before initialisers of this class would run, and they would wipe the values read.
+        Private _CodeReponse As String
+        Private _DateReponse As Date
         <NonSerialized()> Private _RangMaximum As Byte?
 
 #Region "Constructeurs"
@@ -115,11 +117,11 @@ Namespace GallaTor.Objets.Editions.SqlServer
         ''' <summary>Answer code (String.Empty: no answer recorded).</summary>
         Public Property CodeReponse As String Implements IEditHistoSuivi.CodeReponse
             Get
-                Return _CodeReponse
+                Return If(_CodeReponse, String.Empty)
             End Get
             Set(value As String)
                 value = If(value, String.Empty)
-                If value = _CodeReponse Then Return
+                If value = If(_CodeReponse, String.Empty) Then Return
                 OnPropertyChanging(NameOf(CodeReponse))
                 _CodeReponse = value
                 OnPropertyChanged(NameOf(CodeReponse))

@@ -80,11 +80,11 @@ Namespace Lordaren.ComptaMuse.Objets
         ''' <summary>
         ''' The line of this tiers in the Muse tiers file, fields separated by one space:
         ''' mode (1: C, M or A), establishment (3), nature (1), code (15), company name (40), postal code (5), town (30),
-        ''' discount (5 digits, hundredths of a percent: 12.5 % gives 01250). Text fields are cut or padded with spaces on the right.
+        ''' discount (a fraction, written in 5 digits of hundredths of a percent: 0.125 gives 01250). Text fields are cut or padded with spaces on the right.
         ''' </summary>
         Public Function GetLigneTiers(mode As ModeFichierTiersMuse, remiseClient As Decimal) As String
-            If remiseClient < 0D OrElse remiseClient > 100D Then
-                Throw New ArgumentOutOfRangeException(NameOf(remiseClient), remiseClient, "Le taux de remise doit être compris entre 0 et 100.")
+            If remiseClient < 0D OrElse remiseClient > 1D Then
+                Throw New ArgumentOutOfRangeException(NameOf(remiseClient), remiseClient, "Le taux de remise doit être compris entre 0 et 1.")
             End If
             Dim code As String
             Select Case mode
@@ -101,7 +101,7 @@ Namespace Lordaren.ComptaMuse.Objets
             sb.Append(Fixed(RaisonSociale, 40)).Append(" "c)
             sb.Append(Fixed(CodePostal, 5)).Append(" "c)
             sb.Append(Fixed(Commune, 30)).Append(" "c)
-            sb.Append(CInt(Math.Round(remiseClient * 100D, 0, MidpointRounding.AwayFromZero)).ToString("00000", CultureInfo.InvariantCulture))
+            sb.Append(CInt(Math.Round(remiseClient * 10000D, 0, MidpointRounding.AwayFromZero)).ToString("00000", CultureInfo.InvariantCulture))
             Return sb.ToString()
         End Function
 

@@ -9,7 +9,7 @@ Namespace Lordaren.InterServices.Objets
     ''' </summary>
     <Serializable>
     Public Class IdentifiantTiers
-        Implements IEquatable(Of IdentifiantTiers)
+        Implements IEquatable(Of IdentifiantTiers), IComparable(Of IdentifiantTiers), IComparable
 
         Private ReadOnly _Numero As String
         Private _TypeTiers As TypeTiersEnum
@@ -97,6 +97,26 @@ Namespace Lordaren.InterServices.Objets
 
         Public Overrides Function GetHashCode() As Integer
             Return HashCode.Combine(_TypeTiers, _Numero.ToUpperInvariant(), If(_NumeroDetenteur, String.Empty).ToUpperInvariant())
+        End Function
+
+        ''' <summary>
+        ''' Order of the tiers numbers (lists sorted by tiers, e.g. a bordereau sorted by herd): the number, then the
+        ''' type, then the holder number, consistent with Equals.
+        ''' </summary>
+        Public Function CompareTo(other As IdentifiantTiers) As Integer Implements IComparable(Of IdentifiantTiers).CompareTo
+            If other Is Nothing Then Return 1
+            Dim c As Integer = String.Compare(_Numero, other._Numero, StringComparison.OrdinalIgnoreCase)
+            If c <> 0 Then Return c
+            c = CInt(_TypeTiers).CompareTo(CInt(other._TypeTiers))
+            If c <> 0 Then Return c
+            Return String.Compare(If(_NumeroDetenteur, String.Empty), If(other._NumeroDetenteur, String.Empty), StringComparison.OrdinalIgnoreCase)
+        End Function
+
+        Private Function CompareToObject(obj As Object) As Integer Implements IComparable.CompareTo
+            If obj Is Nothing Then Return 1
+            Dim other = TryCast(obj, IdentifiantTiers)
+            If other Is Nothing Then Throw New ArgumentException("L'objet comparé n'est pas un identifiant de tiers.", NameOf(obj))
+            Return CompareTo(other)
         End Function
 
         Public Shared Operator =(a As IdentifiantTiers, b As IdentifiantTiers) As Boolean
