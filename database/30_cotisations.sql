@@ -304,12 +304,12 @@ BEGIN
         -- A new order takes the next number of its year among the orders of the same accounting set-up.
         INSERT INTO dbo.fac_cde_commande AS x (numcommande, cdannee, cdprestation, typetiers, numerotiers, numdetenteur, dtcreation, cdfabricant, typefacture, typepaiement, detailpaiement, commentaire, cdorganisme, cdlotcommandes, moiscl, sectcl, dtvaleur, dtrealisationprestation, boncommandeuid, tauxremise)
         VALUES (coalesce(nullif($3, 0), (SELECT coalesce(max(c.numcommande), 0) + 1 FROM dbo.fac_cde_commande c
-                   JOIN interservices.organisme o ON o.cdorganisme = c.cdorganisme
-                  WHERE c.cdannee = $4 AND o.cdcomptabilite = (SELECT o2.cdcomptabilite FROM interservices.organisme o2 WHERE o2.cdorganisme = $15))), $4, $5, $6, $7, $8, $9, nullif($10, ''), $11, nullif($12, ''), $13, $14, $15, nullif($16, 0), $17, $18, $19, $20, $21, $22)
+                   JOIN interservices.organisme o ON trim(o.cdorganisme) = trim(c.cdorganisme)
+                  WHERE c.cdannee = $4 AND o.cdcomptabilite = (SELECT o2.cdcomptabilite FROM interservices.organisme o2 WHERE trim(o2.cdorganisme) = trim($15)))), $4, $5, $6, $7, $8, $9, nullif($10, ''), $11, nullif($12, ''), $13, $14, $15, nullif($16, 0), $17, $18, $19, $20, $21, $22)
         RETURNING x.idcommande INTO nid;
         n := 1;
     ELSIF $1 = 'U' THEN
-        UPDATE dbo.fac_cde_commande AS x SET numcommande = $3, cdannee = $4, cdprestation = $5, typetiers = $6, numerotiers = $7, numdetenteur = $8, dtcreation = $9, cdfabricant = nullif($10, ''), typefacture = $11, typepaiement = nullif($12, ''), detailpaiement = $13, commentaire = $14, cdorganisme = $15, cdlotcommandes = nullif($16, 0), moiscl = $17, sectcl = $18, dtvaleur = $19, dtrealisationprestation = $20, boncommandeuid = $21, tauxremise = $22
+        UPDATE dbo.fac_cde_commande AS x SET numcommande = coalesce(nullif($3, 0), x.numcommande), cdannee = $4, cdprestation = $5, typetiers = $6, numerotiers = $7, numdetenteur = $8, dtcreation = $9, cdfabricant = nullif($10, ''), typefacture = $11, typepaiement = nullif($12, ''), detailpaiement = $13, commentaire = $14, cdorganisme = $15, cdlotcommandes = nullif($16, 0), moiscl = $17, sectcl = $18, dtvaleur = $19, dtrealisationprestation = $20, boncommandeuid = $21, tauxremise = $22
          WHERE x.idcommande = $2;
         GET DIAGNOSTICS n = ROW_COUNT;
     ELSE
@@ -328,7 +328,7 @@ CREATE FUNCTION dbo.sp_get_fac_type_cotisation(cdcampagne text DEFAULT NULL, esp
     departementselection text DEFAULT NULL, soustypecotisation text DEFAULT NULL) RETURNS SETOF dbo.fac_type_cotisation
 LANGUAGE sql STABLE AS $$
     SELECT * FROM dbo.fac_type_cotisation x
-     WHERE x.cdcampagne = $1 AND trim(x.espece) = trim($2) AND x.cdorganisme = $3
+     WHERE x.cdcampagne = $1 AND trim(x.espece) = trim($2) AND trim(x.cdorganisme) = trim($3)
        AND trim(x.departementselection) LIKE coalesce($4, '%')
        AND ($5 IS NULL OR trim(coalesce(x.soustypecotisation, '')) = trim($5))
      ORDER BY x.idtypecotisation LIMIT 1 $$;
@@ -365,7 +365,7 @@ LANGUAGE sql STABLE AS $$
                     WHERE f.cdcomplcotisation = x.idcomplcotisation AND p.cdbordereau = $1)
      ORDER BY x.idcomplcotisation $$;
 CREATE FUNCTION dbo.sp_getcol_fac_compl_cotisation_organismeannee(cdorganisme text DEFAULT NULL, cdannee text DEFAULT NULL) RETURNS SETOF dbo.fac_compl_cotisation
-LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_compl_cotisation x WHERE x.cdorganisme = $1 AND x.cdannee = $2 ORDER BY x.idcomplcotisation $$;
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_compl_cotisation x WHERE trim(x.cdorganisme) = trim($1) AND x.cdannee = $2 ORDER BY x.idcomplcotisation $$;
 CREATE FUNCTION dbo.sp_getcol_fac_compl_cotisation_typecotisation(cdtypecotisation integer DEFAULT NULL) RETURNS SETOF dbo.fac_compl_cotisation
 LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_compl_cotisation x WHERE x.cdtypecotisation = $1 ORDER BY x.idcomplcotisation $$;
 CREATE FUNCTION dbo.sp_getcol_fac_compl_cotisation_transfertdetteatm(cdtransfertdetteatm integer DEFAULT NULL) RETURNS SETOF dbo.fac_compl_cotisation
@@ -458,12 +458,12 @@ LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_cde_commande x WHERE x.idcommand
 -- An order number is unique in a year among the organisations of one accounting set-up.
 CREATE FUNCTION dbo.sp_get_fac_cde_commande_num(numcommande smallint DEFAULT NULL, cdannee text DEFAULT NULL, codecomptabilite text DEFAULT NULL) RETURNS SETOF dbo.fac_cde_commande
 LANGUAGE sql STABLE AS $$
-    SELECT x.* FROM dbo.fac_cde_commande x JOIN interservices.organisme o ON o.cdorganisme = x.cdorganisme
+    SELECT x.* FROM dbo.fac_cde_commande x JOIN interservices.organisme o ON trim(o.cdorganisme) = trim(x.cdorganisme)
      WHERE x.numcommande = $1 AND x.cdannee = $2 AND o.cdcomptabilite = $3 ORDER BY x.idcommande LIMIT 1 $$;
 CREATE FUNCTION dbo.sp_getcol_fac_cde_commande_tiers(typetiers integer DEFAULT NULL, numerotiers text DEFAULT NULL) RETURNS SETOF dbo.fac_cde_commande
 LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_cde_commande x WHERE trim(x.typetiers) = $1::text AND x.numerotiers = $2 ORDER BY x.cdannee DESC, x.numcommande $$;
 CREATE FUNCTION dbo.sp_getcol_fac_cde_commande_anneetypeorganisme(cdannee text DEFAULT NULL, cdorganisme text DEFAULT NULL, typefacture text DEFAULT NULL) RETURNS SETOF dbo.fac_cde_commande
-LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_cde_commande x WHERE x.cdannee = $1 AND x.cdorganisme = $2 AND x.typefacture = $3 ORDER BY x.numcommande $$;
+LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_cde_commande x WHERE x.cdannee = $1 AND trim(x.cdorganisme) = trim($2) AND x.typefacture = $3 ORDER BY x.numcommande $$;
 CREATE FUNCTION dbo.sp_getcol_fac_cde_commande_lot(cdlotcommandes integer DEFAULT NULL) RETURNS SETOF dbo.fac_cde_commande
 LANGUAGE sql STABLE AS $$ SELECT * FROM dbo.fac_cde_commande x WHERE x.cdlotcommandes = $1 ORDER BY x.numcommande $$;
 -- Orders whose invoice belongs to the payment batch.
@@ -481,7 +481,7 @@ LANGUAGE sql STABLE AS $$
     SELECT x.* FROM dbo.fac_cde_commande x
       JOIN dbo.fac_prestations p ON p.idprestation = x.cdprestation
       LEFT JOIN dbo.fac_facture f ON f.cdcommande = x.idcommande
-     WHERE trim(p.cdcategorie) = trim($1) AND x.cdorganisme = $2 AND x.cdannee = $3 AND x.cdlotcommandes IS NULL
+     WHERE trim(p.cdcategorie) = trim($1) AND trim(x.cdorganisme) = trim($2) AND x.cdannee = $3 AND x.cdlotcommandes IS NULL
        AND NOT coalesce(f.annule, false)
        AND ((x.typefacture = 'F' AND $4) OR (x.typefacture = 'R' AND $5) OR (x.typefacture = 'P' AND $6)
             OR (x.typefacture = 'G' AND $7) OR (x.typefacture = 'O' AND $8))

@@ -1,4 +1,7 @@
--- ATM batches, debt transfers, direct-debit memberships and SEPA records (tables, Action procedures, read procedures).
+-- Payment bordereaux, ATM reversal bordereaux and their yearly lines, payment and order lots, CVO debt transfers,
+-- direct-debit memberships and due dates, Muse titles with their SEPA records and balance lines: tables, Action
+-- procedures (rowsaffected, newid) and read procedures of the classes Bordereau, BordereauAtm(+Detail), LotPaiements,
+-- LotCde, BordereauTransDetteAtm(+Envoi), AdhesionPrelAuto, EcheancePrelAuto, TitreMuse, SepaMuse and ResteMuse.
 
 -- BordereauAtmDetail (FAC_BORDEREAU_ATM_DETAIL)
 CREATE TABLE dbo.fac_bordereau_atm_detail (
@@ -329,17 +332,48 @@ CREATE FUNCTION dbo.sp_getcol_fac_bordereau_atm_detail(cdbordereauatm integer) R
     LANGUAGE sql STABLE AS $$
     SELECT * FROM dbo.fac_bordereau_atm_detail x WHERE x.cdbordereauatm = $1 ORDER BY x.cdannee $$;
 
--- CVO balances of the bordereaux of an ATM bordereau, and of those available for a reversal (type 2 = Bordereau)
-CREATE FUNCTION dbo.sp_getcol_v_fac_bilan_cvo_bordereau_bordereauatm(cdbordereauatm integer) RETURNS SETOF dbo.v_fac_bilan_cvo
+-- CVO balance of a bordereau (type 2): the sum of the balances of its invoices (those of its payments), species by
+-- species ("K=ht;tva;ttc;ube;nb|..."), as Bordereau.BilanCvo sums them; the campaign is its contribution type's.
+CREATE VIEW dbo.v_fac_bilan_cvo_bordereau AS
+    WITH fb AS (SELECT DISTINCT p.cdbordereau, p.cdfacture FROM dbo.fac_paiement p WHERE p.cdbordereau IS NOT NULL),
+    bil AS (SELECT fb.cdbordereau, v.* FROM fb JOIN dbo.v_fac_bilan_cvo v ON v.typepiece = 1 AND v.codeexterne = fb.cdfacture),
+    esp AS (SELECT bil.cdbordereau, split_part(seg, '=', 1) AS k,
+                   sum(split_part(split_part(seg, '=', 2), ';', 1)::numeric) AS ht, sum(split_part(split_part(seg, '=', 2), ';', 2)::numeric) AS tva,
+                   sum(split_part(split_part(seg, '=', 2), ';', 3)::numeric) AS ttc, sum(split_part(split_part(seg, '=', 2), ';', 4)::numeric) AS ube,
+                   sum(split_part(split_part(seg, '=', 2), ';', 5)::integer) AS nb
+              FROM bil, regexp_split_to_table(nullif(bil.especes, ''), '\|') AS seg GROUP BY 1, 2),
+    espagg AS (SELECT e.cdbordereau, string_agg(e.k || '=' || e.ht || ';' || e.tva || ';' || e.ttc || ';' || e.ube || ';' || e.nb, '|' ORDER BY e.k) AS especes
+                 FROM esp e GROUP BY 1)
+    SELECT 0 AS idbilancvo, 2 AS typepiece, x.idbordereau AS codeexterne, 'Bordereau'::varchar(100) AS libelletypepiece,
+           x.dtemission AS datepiece, ('BO' || lpad(x.numordre::text, 3, '0') || '-' || o.cdcomptabilite || x.anneecompta)::varchar(100) AS libellepiece,
+           coalesce(t.cdcampagne, x.anneecompta)::varchar(4) AS campagne,
+           coalesce(sum(b.cvobovinht), 0) AS cvobovinht, coalesce(sum(b.cvobovintva), 0) AS cvobovintva, coalesce(sum(b.cvobovinttc), 0) AS cvobovinttc, coalesce(sum(b.cvobovinube), 0) AS cvobovinube, coalesce(sum(b.cvobovinnbpieces), 0)::integer AS cvobovinnbpieces,
+           coalesce(sum(b.cvoforfaitbovinht), 0) AS cvoforfaitbovinht, coalesce(sum(b.cvoforfaitbovintva), 0) AS cvoforfaitbovintva, coalesce(sum(b.cvoforfaitbovinttc), 0) AS cvoforfaitbovinttc, coalesce(sum(b.cvoforfaitbovinube), 0) AS cvoforfaitbovinube, coalesce(sum(b.cvoforfaitbovinnbpieces), 0)::integer AS cvoforfaitbovinnbpieces,
+           coalesce(sum(b.cvoovinht), 0) AS cvoovinht, coalesce(sum(b.cvoovintva), 0) AS cvoovintva, coalesce(sum(b.cvoovinttc), 0) AS cvoovinttc, coalesce(sum(b.cvoovinube), 0) AS cvoovinube, coalesce(sum(b.cvoovinnbpieces), 0)::integer AS cvoovinnbpieces,
+           coalesce(sum(b.cvocaprinht), 0) AS cvocaprinht, coalesce(sum(b.cvocaprintva), 0) AS cvocaprintva, coalesce(sum(b.cvocaprinttc), 0) AS cvocaprinttc, coalesce(sum(b.cvocaprinube), 0) AS cvocaprinube, coalesce(sum(b.cvocaprinnbpieces), 0)::integer AS cvocaprinnbpieces,
+           coalesce(sum(b.cvoovincaprinht), 0) AS cvoovincaprinht, coalesce(sum(b.cvoovincaprintva), 0) AS cvoovincaprintva, coalesce(sum(b.cvoovincaprinttc), 0) AS cvoovincaprinttc, coalesce(sum(b.cvoovincaprinube), 0) AS cvoovincaprinube, coalesce(sum(b.cvoovincaprinnbpieces), 0)::integer AS cvoovincaprinnbpieces,
+           coalesce(sum(b.cvoforfaitocht), 0) AS cvoforfaitocht, coalesce(sum(b.cvoforfaitoctva), 0) AS cvoforfaitoctva, coalesce(sum(b.cvoforfaitocttc), 0) AS cvoforfaitocttc, coalesce(sum(b.cvoforfaitocube), 0) AS cvoforfaitocube, coalesce(sum(b.cvoforfaitocnbpieces), 0)::integer AS cvoforfaitocnbpieces,
+           coalesce(sum(b.cvoequinht), 0) AS cvoequinht, coalesce(sum(b.cvoequintva), 0) AS cvoequintva, coalesce(sum(b.cvoequinttc), 0) AS cvoequinttc, coalesce(sum(b.cvoequinube), 0) AS cvoequinube, coalesce(sum(b.cvoequinnbpieces), 0)::integer AS cvoequinnbpieces,
+           coalesce(sum(b.cvovolailleht), 0) AS cvovolailleht, coalesce(sum(b.cvovolailletva), 0) AS cvovolailletva, coalesce(sum(b.cvovolaillettc), 0) AS cvovolaillettc, coalesce(sum(b.cvovolailleube), 0) AS cvovolailleube, coalesce(sum(b.cvovolaillenbpieces), 0)::integer AS cvovolaillenbpieces,
+           coalesce(sum(b.cvototalht), 0) AS cvototalht, coalesce(sum(b.cvototaltva), 0) AS cvototaltva, coalesce(sum(b.cvototalttc), 0) AS cvototalttc, coalesce(sum(b.cvototalube), 0) AS cvototalube, coalesce(sum(b.cvototalnbpieces), 0)::integer AS cvototalnbpieces,
+           (SELECT a.especes FROM espagg a WHERE a.cdbordereau = x.idbordereau)::varchar(2000) AS especes,
+           x.cdbordereauatm, x.cdorganisme, x.anneecompta, x.dtvalidation, x.numordre
+      FROM dbo.fac_bordereau x
+      JOIN interservices.organisme o ON o.cdorganisme = x.cdorganisme
+      LEFT JOIN dbo.fac_type_cotisation t ON t.idtypecotisation = x.cdtypecotisation
+      LEFT JOIN bil b ON b.cdbordereau = x.idbordereau
+     GROUP BY x.idbordereau, o.cdcomptabilite, t.cdcampagne;
+-- The CVO balances of the bordereaux of an ATM bordereau, and of those available for a reversal (validated up to a
+-- date, of the year, not reversed yet, with CVO)
+CREATE FUNCTION dbo.sp_getcol_v_fac_bilan_cvo_bordereau_bordereauatm(cdbordereauatm integer) RETURNS SETOF dbo.v_fac_bilan_cvo_bordereau
     LANGUAGE sql STABLE AS $$
-    SELECT v.* FROM dbo.v_fac_bilan_cvo v JOIN dbo.fac_bordereau b ON b.idbordereau = v.codeexterne
-     WHERE v.typepiece = 2 AND b.cdbordereauatm = $1 ORDER BY b.anneecompta, b.numordre $$;
+    SELECT v.* FROM dbo.v_fac_bilan_cvo_bordereau v WHERE v.cdbordereauatm = $1 ORDER BY v.anneecompta, v.numordre $$;
 CREATE FUNCTION dbo.sp_getcol_v_fac_bilan_cvo_bordereau_disponibleatm(cdorganisme text, dtmaxbordereau timestamp, anneecompta text)
-    RETURNS SETOF dbo.v_fac_bilan_cvo LANGUAGE sql STABLE AS $$
-    SELECT v.* FROM dbo.v_fac_bilan_cvo v JOIN dbo.fac_bordereau b ON b.idbordereau = v.codeexterne
-     WHERE v.typepiece = 2 AND b.cdorganisme = $1 AND b.dtvalidation IS NOT NULL AND b.dtvalidation <= $2::date
-       AND b.anneecompta = $3 AND b.cdbordereauatm IS NULL AND v.cvototalnbpieces > 0
-     ORDER BY b.numordre $$;
+    RETURNS SETOF dbo.v_fac_bilan_cvo_bordereau LANGUAGE sql STABLE AS $$
+    SELECT v.* FROM dbo.v_fac_bilan_cvo_bordereau v
+     WHERE v.cdorganisme = $1 AND v.dtvalidation IS NOT NULL AND v.dtvalidation <= $2::date AND v.anneecompta = $3
+       AND v.cdbordereauatm IS NULL AND v.cvototalnbpieces > 0
+     ORDER BY v.numordre $$;
 -- CVO balances of the invoices (type 1) of an organisation whose title is of the year (two digits), not reversed to the
 -- ATM yet, of a billing request or all (-1). Called by BilanCvoFactureCollection (@Exercice, @FilterCdDemFact) and by
 -- BilanCvoCotisationCollection (@AnneeTitre): one function for both forms.
@@ -450,12 +484,13 @@ CREATE FUNCTION dbo.sp_getcol_fac_transfert_dette_atm_envoi(cdtransfertdetteatm 
     LANGUAGE sql STABLE AS $$
     SELECT * FROM dbo.fac_transfert_dette_atm_envoi x WHERE x.cdtransfertdetteatm = $1 ORDER BY x.dtenvoi $$;
 -- CVO balances (type 6 = contribution) of the contributions of a type that can be transferred (not transferred yet,
--- no ATM twin); @TestTitre: filter on the invoice having a Muse title (@EstTitre).
+-- no ATM twin, with CVO and an invoice still to be paid); @TestTitre: filter on the invoice having a Muse title (@EstTitre).
 CREATE FUNCTION dbo.sp_getcol_v_fac_bilan_cvo_complementcotisation_encoursfortransfertdetteatm(cdtypecotisation integer,
     testtitre boolean, esttitre boolean) RETURNS SETOF dbo.v_fac_bilan_cvo LANGUAGE sql STABLE AS $$
     SELECT v.* FROM dbo.v_fac_bilan_cvo v JOIN dbo.fac_compl_cotisation c ON c.idcomplcotisation = v.codeexterne
      WHERE v.typepiece = 6 AND c.cdtypecotisation = $1 AND c.cdtransfertdetteatm IS NULL AND c.cdcomplcotistrfatm IS NULL
        AND v.cvototalnbpieces > 0
+       AND EXISTS (SELECT 1 FROM dbo.fac_facture f WHERE f.cdcomplcotisation = c.idcomplcotisation AND f.resteapayer > 0)
        AND (NOT coalesce($2, false) OR EXISTS (SELECT 1 FROM dbo.fac_facture f WHERE f.cdcomplcotisation = c.idcomplcotisation
                                                   AND f.cdmusetitre IS NOT NULL) = coalesce($3, false))
      ORDER BY c.numerotiers, c.idcomplcotisation $$;
@@ -595,13 +630,13 @@ CREATE TABLE dbo.fac_muse_reste (
     debit numeric(18,4) NOT NULL DEFAULT 0,
     credit numeric(18,4) NOT NULL DEFAULT 0,
     niveaurelance integer NOT NULL DEFAULT 0,
-    dtdernierelance timestamp NULL,
+    dtderniererelance timestamp NULL,
     commentairerelance varchar(255) NULL,
     observations varchar(255) NULL);
 CREATE FUNCTION dbo.action_fac_muse_reste(mode text, idmusereste integer, cdmusetitre integer, cdcomptabilite text, etablissement text,
     comptabilite text, exercice text, codejournal text, numbrouillard text, moiscomptable text, libelleecriture text, compteimpute text,
     libellecompte text, lettrage text, naturetiers text, codetiers text, raisonsociale text, dtecriture timestamp, debit numeric,
-    credit numeric, niveaurelance integer, dtdernierelance timestamp, commentairerelance text, observations text)
+    credit numeric, niveaurelance integer, dtderniererelance timestamp, commentairerelance text, observations text)
 RETURNS TABLE(rowsaffected integer, newid integer) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 DECLARE n integer; nid integer;
@@ -609,7 +644,7 @@ BEGIN
     IF $1 = 'A' THEN
         INSERT INTO dbo.fac_muse_reste AS x (cdmusetitre, cdcomptabilite, etablissement, comptabilite, exercice, codejournal, numbrouillard,
             moiscomptable, libelleecriture, compteimpute, libellecompte, lettrage, naturetiers, codetiers, raisonsociale, dtecriture,
-            debit, credit, niveaurelance, dtdernierelance, commentairerelance, observations)
+            debit, credit, niveaurelance, dtderniererelance, commentairerelance, observations)
         VALUES ($3, $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15, $16, $17, $18, coalesce($19, 0), coalesce($20, 0),
             coalesce($21, 0), $22, $23, $24)
         RETURNING x.idmusereste INTO nid;
@@ -618,7 +653,7 @@ BEGIN
         UPDATE dbo.fac_muse_reste AS x SET cdmusetitre = $3, cdcomptabilite = $4, etablissement = $5, comptabilite = $6, exercice = $7,
             codejournal = $8, numbrouillard = $9, moiscomptable = $10, libelleecriture = $11, compteimpute = $12, libellecompte = $13,
             lettrage = $14, naturetiers = $15, codetiers = $16, raisonsociale = $17, dtecriture = $18, debit = coalesce($19, 0),
-            credit = coalesce($20, 0), niveaurelance = coalesce($21, 0), dtdernierelance = $22, commentairerelance = $23, observations = $24
+            credit = coalesce($20, 0), niveaurelance = coalesce($21, 0), dtderniererelance = $22, commentairerelance = $23, observations = $24
          WHERE x.idmusereste = $2;
         GET DIAGNOSTICS n = ROW_COUNT;
     ELSE

@@ -85,13 +85,15 @@ CREATE FUNCTION dbo.sp_getcol_fac_paiement_valideforbordereau(cdtypevalidation t
      WHERE p.cdtypevalidation = $1 AND c.cdtypecotisation = $2 AND p.dtvalidation IS NOT NULL AND p.cdbordereau IS NULL
      ORDER BY p.dtpaiement, p.idpaiement $$;
 
--- Receipts (type R) of a year and prestation to print in mass, for at most @MaxTiers tiers
+-- Receipts (type R) of a year and prestation not cancelled and not yet printed with the model @idEdit (edition history of
+-- 50_editions.sql), to print in mass for at most @MaxTiers tiers (0: all)
 CREATE FUNCTION dbo.sp_cherche_edit_masse_recu(maxtiers integer, idedit integer, cdannee text, typeprest text)
     RETURNS SETOF dbo.fac_facture LANGUAGE sql STABLE AS $$
     SELECT (x.f).* FROM (
         SELECT f, dense_rank() OVER (ORDER BY f.typetiers, f.numerotiers) AS rang
           FROM dbo.fac_facture f
-         WHERE f.annee = $3 AND f.cdprestation = trim($4)::integer AND f.typefacture = 'R' AND coalesce(f.annule, false) = false) x
+         WHERE f.annee = $3 AND f.cdprestation = trim($4)::integer AND f.typefacture = 'R' AND coalesce(f.annule, false) = false
+           AND NOT EXISTS (SELECT 1 FROM dbo.fac_edi_histo h WHERE h.extlinktype = 1 AND h.extlinkid = f.idfacture AND h.cdmodele = $2)) x
      WHERE $1 <= 0 OR x.rang <= $1
      ORDER BY (x.f).numerotiers, (x.f).idfacture $$;
 

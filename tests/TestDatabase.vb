@@ -108,6 +108,7 @@ Public MustInherit Class DatabaseTest
         Lordaren.Facturation.Objets.CompteBudgetaire.ResetDictionary()
         Lordaren.Facturation.Objets.OffreService.ResetDictionary()
         Lordaren.Facturation.Objets.TypeCotisation.ResetDictionary()
+        Lordaren.Facturation.Editions.FacturationModeleEdition.ResetDictionary()
         Lordaren.InterServices.Objets.Organisme.ClearCache()
         Lordaren.InterServices.Objets.Comptabilite.ClearCache()
     End Sub

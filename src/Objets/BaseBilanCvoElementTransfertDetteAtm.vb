@@ -83,20 +83,33 @@ Namespace Objets
 #Region "Méthodes"
 
         ''' <summary>
-        ''' Transfère la dette de C.V.O de la pièce dans le bordereau (sans enregistrer la pièce).
+        ''' Transfère la dette de C.V.O de la pièce dans le bordereau : le bilan est alors modifié, et son
+        ''' enregistrement enregistre la pièce.
         ''' </summary>
         Public Function TransfererDetteCvoAtm(bord As BordereauTransDetteAtm) As Boolean
             ArgumentNullException.ThrowIfNull(bord, NameOf(bord))
-            If ElementTransDette Is Nothing Then Return False
-            Return ElementTransDette.TransfererDetteCvoAtm(bord)
+            If ElementTransDette Is Nothing OrElse Not ElementTransDette.TransfererDetteCvoAtm(bord) Then Return False
+            OnPropertyChanged(NameOf(HasDetteCvoTransfereAtm))
+            Return True
         End Function
 
         ''' <summary>
-        ''' Ote le transfert de dette de C.V.O de la pièce (sans enregistrer la pièce).
+        ''' Ote le transfert de dette de C.V.O de la pièce : le bilan est alors modifié, et son enregistrement
+        ''' enregistre la pièce.
         ''' </summary>
         Public Function OterTransfertDetteCvoAtm() As Boolean
-            If ElementTransDette Is Nothing Then Return False
-            Return ElementTransDette.OterTransfertDetteCvoAtm()
+            If ElementTransDette Is Nothing OrElse Not ElementTransDette.OterTransfertDetteCvoAtm() Then Return False
+            OnPropertyChanged(NameOf(HasDetteCvoTransfereAtm))
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' Enregistre d'abord la pièce quand son transfert a changé.
+        ''' </summary>
+        Protected Overrides Function DependanceUpdateBeforeModifying() As Boolean
+            Dim cot = TryCast(_Element, Cotisation)
+            If cot IsNot Nothing AndAlso cot.IsDirty AndAlso Not cot.SaveToDatabase() Then Return False
+            Return MyBase.DependanceUpdateBeforeModifying()
         End Function
 
         ''' <summary>

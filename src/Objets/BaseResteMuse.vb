@@ -447,10 +447,9 @@ Namespace Objets
                 Dim suite As String = _Lettrage.Substring(pos + ex.Length)
                 Dim numeroMandat As String = If(suite.StartsWith("M", StringComparison.Ordinal), suite.Substring(1), suite)
 
-                Dim compta As Comptabilite = Me.InternalComptabilite
-                If compta Is Nothing AndAlso Not String.IsNullOrEmpty(_ComptabiliteMuse) AndAlso Lordaren.InterServices.Objets.Comptabilite.ComptabiliteExists(_ComptabiliteMuse) Then
-                    compta = Lordaren.InterServices.Objets.Comptabilite.GetComptabilite(_ComptabiliteMuse)
-                End If
+                ' The file gives the Muse codes of the accounting: its Lordaren accounting is the one Muse keeps them for.
+                Dim compta As Comptabilite = If(Me.InternalComptabilite,
+                    Lordaren.ComptaMuse.Objets.IdentifiantTitreMuse.ComptabiliteDe(_Etablissement, _ComptabiliteMuse))
                 ' Sans comptabilité Lordaren, le titre ne peut être recherché.
                 If compta Is Nothing Then Return Nothing
                 Return New Lordaren.ComptaMuse.Objets.IdentifiantTitreMuse(compta, _Etablissement, _ComptabiliteMuse, typeLiquidation,

@@ -421,7 +421,13 @@ Namespace Objets
                 New SqlParameter("@DtRealisationPrestation", SqlDbType.VarChar) With {.Value = FillParameter(_DtRealisationPrestation)},
                 New SqlParameter("@BonCommandeUid", SqlDbType.VarChar) With {.Value = FillParameter(_BonCommandeUid)},
                 New SqlParameter("@TauxRemise", SqlDbType.Decimal) With {.Value = FillParameter(_TauxRemise)})
-            Return ProcessEntityWithUpdateResults(queryResult)
+            If Not ProcessEntityWithUpdateResults(queryResult) Then Return False
+            ' A new order is numbered by the procedure (next number of its year): the number is read back.
+            If mode = "A" Then
+                Dim dRow As DataRow = ReadData(IdCommande)
+                If dRow IsNot Nothing Then _NumCommande = CShort(dRow("NumCommande"))
+            End If
+            Return True
         End Function
 
         ''' <summary>

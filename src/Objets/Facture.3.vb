@@ -221,9 +221,9 @@ Partial Public Class Facture
         End Get
     End Property
 
-    Public ReadOnly Property DateCreationWithTime() As DateOnly
+    Public ReadOnly Property DateCreationWithTime() As Date
         Get
-            Return Me._DtCreation
+            Return Me._DtCreation.ToDateTime(TimeOnly.MinValue)
         End Get
     End Property
 

@@ -14,6 +14,8 @@ Namespace Objets
         ''' <summary>Ouvre le regroupement sur la facture <paramref name="fact"/>.</summary>
         Public Sub New(fact As Facture)
             MyBase.New(ReadData(fact.IdFacture), 0)
+            ' Le regroupement porte l'identifiant de sa première facture : ses statistiques ne sont jamais enregistrées.
+            VerrouillerEnregistrementStatistiques()
             AjouterCote(fact)
         End Sub
 

@@ -67,6 +67,11 @@ Namespace Bordereaux
             Assert.Equal("Banque de l'Ill", ligne.Substring(44, 30).Trim())
             Assert.Equal("0000000000193", ligne.Substring(74, 13))
             Assert.Equal("Earl Vergers", ligne.Substring(87, 30).Trim())
+
+            ' Its SEPA RIB in Muse: the farm's direct-debit RIB of the same IBAN.
+            Assert.Null(relue.RibSepaMuse)
+            Sql("INSERT INTO muse.rib (coetab, natier, cotier, nurib, tyrib, iban, bic, libban, rum) VALUES ('067', 'M', 'OCT002', 4, 'PR', $1, 'BILLFRPPXXX', 'Banque de l''Ill', 'RUM-OCT002-4')", relue.Iban)
+            Assert.Equal("RUM-OCT002-4", relue.RibSepaMuse.NumeroMandatSepa)
         End Sub
 
         <Fact>
@@ -84,7 +89,7 @@ Namespace Bordereaux
 
             adh = NouvelleAdhesion(New DateOnly(2020, 1, 1), New DateOnly(2019, 1, 1))
             Assert.False(adh.SaveToDatabase())
-            AssertMessage("la date de fin de validit")
+            AssertMessage("La date de fin de validit")
 
             ' Before the farm's start of activity (2010-01-01).
             adh = NouvelleAdhesion(New DateOnly(2009, 1, 1), DateOnly.MinValue)
@@ -115,6 +120,18 @@ Namespace Bordereaux
             Assert.Equal(New DateOnly(2026, 2, 16), EcheancePrelAuto.LoadNext(New Date(2026, 1, 16)).DateEchange)
             Assert.Equal(New DateOnly(2026, 3, 16), EcheancePrelAuto.LoadNext(New Date(2026, 3, 16)).DateEchange)
             Assert.Null(EcheancePrelAuto.LoadNext(New Date(2026, 3, 17)))
+
+            ' The same exchange date twice, or a settlement not after the exchange, is refused.
+            Dim doublon As New EcheancePrelAuto()
+            doublon.DateEchange = New DateOnly(2026, 3, 16)
+            doublon.DateReglement = New DateOnly(2026, 3, 25)
+            Assert.False(doublon.SaveToDatabase())
+            AssertMessage("existe d")
+            Dim inversee As New EcheancePrelAuto()
+            inversee.DateEchange = New DateOnly(2026, 4, 20)
+            inversee.DateReglement = New DateOnly(2026, 4, 20)
+            Assert.False(inversee.SaveToDatabase())
+            AssertMessage("date de r")
 
             Assert.Equal(3, EcheancePrelAutoCollection.Load().Count)
             Dim periode = EcheancePrelAutoCollection.Load(New DateOnly(2026, 2, 1), New DateOnly(2026, 3, 31))

@@ -55,6 +55,11 @@ Namespace Cotisations
             Assert.Equal({id}, CotisationCollection.Load(TiersEarl, False).Select(Function(c) c.IdComplementCotisation))
             Assert.Equal({id}, CotisationCollection.Load(Orga, New Annee(2026), False).Select(Function(c) c.IdComplementCotisation))
             Assert.Empty(CotisationCollection.Load(Orga, New Annee(2025), False))
+            ' The contributions paid on a payment slip.
+            Dim idBord = CInt(Sql("INSERT INTO dbo.fac_bordereau (cdorganisme, anneecompta, numordre, dtemission, cdtypecotisation) VALUES ('CA67 ', '26', 1, '2026-04-01', 1) RETURNING idbordereau"))
+            Assert.Empty(CotisationCollection.Load(Bordereau.Load(idBord)))
+            Sql("INSERT INTO dbo.fac_paiement (cdfacture, dtpaiement, montantpaye, cdtypepaiement, cdbordereau, estautomatique) VALUES ($1, '2026-04-01', 10, 'C', $2, false)", cotis.Facture.IdFacture, idBord)
+            Assert.Equal({id}, CotisationCollection.Load(Bordereau.Load(idBord)).Select(Function(c) c.IdComplementCotisation))
             Dim parType = CotisationCollection.Load(TypeIpg, True)
             Assert.Equal({id}, parType.Select(Function(c) c.IdComplementCotisation))
             parType.ForceLoadItemsRelatedElements()
@@ -106,6 +111,45 @@ Namespace Cotisations
             Assert.Equal(0L, CLng(Sql("SELECT count(*) FROM dbo.fac_facture WHERE idfacture = $1", idFact)))
             Assert.Equal(0L, CLng(Sql("SELECT count(*) FROM dbo.fac_article WHERE cdfacture = $1", idFact)))
             Assert.Equal(0L, CLng(Sql("SELECT count(*) FROM dbo.fac_bilan_cvo WHERE typepiece = 6 AND codeexterne = $1", id)))
+        End Sub
+
+        ''' <summary>
+        ''' Job 2.3, the rules: the tiers must exist, the value date may not follow the entry date, an exceptional
+        ''' discount needs its quantity; nothing is written when they fail.
+        ''' </summary>
+        <Fact>
+        Public Sub Regles_Validation()
+            Dim sansTiers = NouvelleCotisation(New Lordaren.InterServices.Objets.IdentifiantTiers("67999999", Lordaren.Core.Entities.TypeTiersEnum.Exploitation))
+            Assert.False(sansTiers.SaveToDatabase())
+
+            Dim dateFuture = NouvelleCotisation(TiersEarl)
+            dateFuture.DateValeur = DateOnly.FromDateTime(Date.Today).AddDays(1)
+            Assert.False(dateFuture.SaveToDatabase())
+
+            Dim remiseSansQuantite = NouvelleCotisation(TiersEarl)
+            remiseSansQuantite.AvecRemise = True
+            Assert.False(remiseSansQuantite.SaveToDatabase())
+
+            Assert.Equal(0L, CLng(Sql("SELECT count(*) FROM dbo.fac_compl_cotisation")))
+            Assert.Equal(0L, CLng(Sql("SELECT count(*) FROM dbo.fac_facture")))
+        End Sub
+
+        ''' <summary>Job 2.4, the rule: once a real payment is recorded the invoice is no longer regenerated.</summary>
+        <Fact>
+        Public Sub RegenererFacture_RefuseeApresUnPaiement()
+            Dim cotis = NouvelleCotisation(TiersEarl)
+            Assert.True(cotis.SaveToDatabase())
+            Dim idFact = cotis.Facture.IdFacture
+            Dim lue = Cotisation.Load(cotis.IdComplementCotisation)
+            lue.NombreBovins = 20D
+            Assert.True(lue.RegenererFacture())
+            Assert.True(lue.SaveToDatabase())
+            ' A cheque blocks it.
+            Sql("INSERT INTO dbo.fac_paiement (cdfacture, dtpaiement, montantpaye, cdtypepaiement, estautomatique) VALUES ($1, '2026-04-02', 50, 'C', false)", idFact)
+            lue = Cotisation.Load(cotis.IdComplementCotisation)
+            lue.NombreBovins = 30D
+            Assert.False(lue.RegenererFacture())
+            Assert.Equal(20D, CDec(Sql("SELECT a.nbelement FROM dbo.fac_article a JOIN dbo.fac_tarif_article t ON t.idtarifarticle = a.cdtarifarticle WHERE a.cdfacture = $1 AND t.cdreference = 'BOUCLE'", idFact)))
         End Sub
 
         ''' <summary>Job 2.12: the payment delay after a reminder shortens with its rank; rank 0 is no reminder.</summary>

@@ -46,6 +46,35 @@ Namespace Cotisations
             Assert.False(lue.ScinderCvo())
         End Sub
 
+        ''' <summary>
+        ''' Job 2.7: an existing contribution is attached as the ATM twin of another: it is moved under ATMRU and the ATM type,
+        ''' its invoice takes the next ATM order number of the year, and the contribution loses its CVO.
+        ''' </summary>
+        <Fact>
+        Public Sub UpdateCotisationPourTransfertAtm_RattacheUneCotisationExistante()
+            Dim cotis = NouvelleCotisation(TiersEarl)
+            Assert.True(cotis.SaveToDatabase())
+            Dim jumelle = NouvelleCotisation(TiersEarl)
+            jumelle.AvecNombreBovins = False
+            Assert.True(jumelle.SaveToDatabase())
+            Assert.Throws(Of ArgumentNullException)(Function() cotis.UpdateCotisationPourTransfertAtm(Nothing))
+            ' Without an ATM transfer type nothing is attached.
+            Assert.False(cotis.UpdateCotisationPourTransfertAtm(jumelle))
+            Assert.Equal("CA67", CStr(Sql("SELECT trim(cdorganisme) FROM dbo.fac_compl_cotisation WHERE idcomplcotisation = $1", jumelle.IdComplementCotisation)))
+
+            Assert.True(TypeIpg.CreateTypeCotisationPourTransfertAtm())
+            Assert.True(cotis.UpdateCotisationPourTransfertAtm(jumelle))
+
+            Dim idJumelle = jumelle.IdComplementCotisation
+            Assert.Equal("ATMRU", CStr(Sql("SELECT cdorganisme FROM dbo.fac_compl_cotisation WHERE idcomplcotisation = $1", idJumelle)))
+            Assert.Equal(TypeIpg.CodeTypeCotisationTransfertAtm, CInt(Sql("SELECT cdtypecotisation FROM dbo.fac_compl_cotisation WHERE idcomplcotisation = $1", idJumelle)))
+            Assert.Equal("CA67", CStr(Sql("SELECT trim(cdorganismeprest) FROM dbo.fac_compl_cotisation WHERE idcomplcotisation = $1", idJumelle)))
+            Assert.Equal("ATMRU", CStr(Sql("SELECT cdorganisme FROM dbo.fac_facture WHERE cdcomplcotisation = $1", idJumelle)))
+            Assert.Equal(1, CInt(Sql("SELECT numordre FROM dbo.fac_facture WHERE cdcomplcotisation = $1", idJumelle)))
+            Assert.Equal(idJumelle, CInt(Sql("SELECT cdcomplcotistrfatm FROM dbo.fac_compl_cotisation WHERE idcomplcotisation = $1", cotis.IdComplementCotisation)))
+            Assert.Equal(0, CInt(Sql("SELECT aveccvobovins FROM dbo.fac_compl_cotisation WHERE idcomplcotisation = $1", cotis.IdComplementCotisation)))
+        End Sub
+
         ''' <summary>Job 2.6: the reasons a split is refused, checked before any database work.</summary>
         <Fact>
         Public Sub ScinderCvo_Refus()

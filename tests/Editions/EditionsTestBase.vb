@@ -22,10 +22,11 @@ Namespace Editions
         Protected Shared ReadOnly TiersEarl As New IdentifiantTiers("67456002", TypeTiersEnum.Exploitation)
 
         Protected Sub New()
-            Lordaren.Facturation.Editions.FacturationModeleEdition.ResetDictionary()
-            ' The letter model of the test mail merges (IdModele 101: a cheque return letter).
+            ' The letter models of the test mail merges (101: a cheque return letter, 102: a manufacturer order letter).
             TestDatabase.Scalar("INSERT INTO dbo.fac_edi_modele (idmodele, typedocument, libmodele) VALUES ($1, $2, $3)",
                                 ModelesTest.CodeLettreFacture, CInt(Lordaren.Facturation.Editions.TypeDocEdit.RenvoiCheque), "Lettre de renvoi de chèque (test)")
+            TestDatabase.Scalar("INSERT INTO dbo.fac_edi_modele (idmodele, typedocument, libmodele) VALUES ($1, $2, $3)",
+                                ModelesTest.CodeBonFabricant, CInt(Lordaren.Facturation.Editions.TypeDocEdit.BonCommandeFabricant), "Bon de commande fabricant (test)")
         End Sub
 
         Protected Shared ReadOnly Property Orga As Organisme
@@ -62,6 +63,26 @@ Namespace Editions
         Protected Shared Function Sql(query As String, ParamArray values As Object()) As Object
             Return TestDatabase.Scalar(query, values)
         End Function
+
+        ''' <summary>
+        ''' Gives the accounting set-up of the chamber (067 in 90_example_data.sql) the code the reports know it by, CAB
+        ''' (Chambre d'agriculture du Bas-Rhin: its logo and header), everywhere the code is stored. Run before any data
+        ''' of the test is read.
+        ''' </summary>
+        Protected Shared Sub CoderComptabiliteChambreCAB()
+            For Each t In {"interservices.comptabilite", "muse.comptabilite"}
+                Sql($"INSERT INTO {t} SELECT (jsonb_populate_record(c, jsonb_build_object('cdcomptabilite', $2::text))).* FROM {t} c WHERE c.cdcomptabilite = $1", "067", "CAB")
+            Next
+            For Each t In {"interservices.options_comptabilite", "interservices.organisme", "dbo.fac_secteur_tva", "dbo.fac_compte_budgetaire",
+                           "dbo.fac_compte_analytique", "dbo.fac_muse_titre", "dbo.fac_muse_reste"}
+                Sql($"UPDATE {t} SET cdcomptabilite = $2 WHERE cdcomptabilite = $1", "067", "CAB")
+            Next
+            For Each t In {"interservices.comptabilite", "muse.comptabilite"}
+                Sql($"DELETE FROM {t} WHERE cdcomptabilite = $1", "067")
+            Next
+            Lordaren.InterServices.Objets.Organisme.ClearCache()
+            Lordaren.InterServices.Objets.Comptabilite.ClearCache()
+        End Sub
 
 #Region "PDF queue"
 
@@ -111,7 +132,8 @@ Namespace Editions
 
         ''' <summary>The text pdftotext reads (layout kept), pages separated by form feeds.</summary>
         Protected Shared Function TextePdf(fichier As String) As String
-            Return Executer("pdftotext", "-layout", fichier, "-")
+            ' The ligatures the fonts draw (ﬁ, ﬂ) are read back as the letters they stand for.
+            Return Executer("pdftotext", "-layout", fichier, "-").Replace("ﬁ", "fi").Replace("ﬂ", "fl")
         End Function
 
         Private Shared Function Executer(programme As String, ParamArray args As String()) As String
@@ -119,7 +141,7 @@ Namespace Editions
             For Each a In args
                 psi.ArgumentList.Add(a)
             Next
-            Using p = Process.Start(psi)
+            Using p = System.Diagnostics.Process.Start(psi)
                 Dim errTask = p.StandardError.ReadToEndAsync()
                 Dim sortie = p.StandardOutput.ReadToEnd()
                 p.WaitForExit()

@@ -17,6 +17,9 @@ Namespace Editions
         ''' <summary>The cheque return letter of an invoice (file tests/Editions/Modeles/101.txt).</summary>
         Public Const CodeLettreFacture As Integer = 101
 
+        ''' <summary>The manufacturer order letter of an order (file tests/Editions/Modeles/102.txt).</summary>
+        Public Const CodeBonFabricant As Integer = 102
+
         Public Shared Function CheminModele(code As Integer) As String
             Return Path.Combine(TestDatabase.RepositoryFolder(), "tests", "Editions", "Modeles", code.ToString(Globalization.CultureInfo.InvariantCulture) & ".txt")
         End Function
@@ -134,6 +137,105 @@ Namespace Editions
             ArgumentNullException.ThrowIfNull(fact)
             Return GetType(LettreFactureTest)
         End Function
+    End Class
+
+    ''' <summary>
+    ''' An assembly that serves the order-form file tests/Editions/Modeles/BonsCommandeTest.xml as its only resource, as
+    ''' an application's assembly ships its order forms.
+    ''' </summary>
+    Public NotInheritable Class AssemblyBonsCommandeTest
+        Inherits Reflection.Assembly
+
+        Public Const NomRessource As String = "BonsCommandeTest.xml"
+
+        Public Overrides Function GetManifestResourceNames() As String()
+            Return {"Lordaren.Facturation.Tests." & NomRessource}
+        End Function
+
+        Public Overrides Function GetManifestResourceStream(name As String) As IO.Stream
+            If Not String.Equals(name, GetManifestResourceNames()(0), StringComparison.Ordinal) Then Return Nothing
+            Return IO.File.OpenRead(IO.Path.Combine(TestDatabase.RepositoryFolder(), "tests", "Editions", "Modeles", NomRessource))
+        End Function
+    End Class
+
+    ''' <summary>The order forms of the application's test assembly: each form becomes a <see cref="BonCommandeTest"/>.</summary>
+    Public NotInheritable Class GroupeBonsTest
+        Inherits Lordaren.Facturation.Objets.ModeleCommande.BaseGroupeBons
+
+        Public Sub New()
+            MyBase.New(New AssemblyBonsCommandeTest(), AssemblyBonsCommandeTest.NomRessource)
+        End Sub
+
+        Protected Overrides Function TransformBonMoreSpecific(bon As Lordaren.Facturation.Objets.ModeleCommande.BonCommande) As Lordaren.Facturation.Objets.ModeleCommande.BonCommande
+            Return New BonCommandeTest(bon)
+        End Function
+    End Class
+
+    ''' <summary>An order form of the application: its manufacturer order letter is the model 102; it has no other letter.</summary>
+    Public NotInheritable Class BonCommandeTest
+        Inherits Lordaren.Facturation.Objets.ModeleCommande.PublipostageBonCommande
+
+        Public Sub New(bon As Lordaren.Facturation.Objets.ModeleCommande.BonCommande)
+            MyBase.New(bon)
+        End Sub
+
+        Protected Overrides Function LoadBonCommandeFabricant(cde As Commande) As Type
+            ArgumentNullException.ThrowIfNull(cde)
+            Return GetType(BonFabricantTest)
+        End Function
+    End Class
+
+    ''' <summary>The group of documents of the manufacturer order letters (model 102).</summary>
+    Public NotInheritable Class GrpBonFabricantTest
+        Inherits GrpBaseCommande
+
+        Public Sub New(annee As Annee)
+            MyBase.New(annee)
+        End Sub
+
+        Protected Overrides ReadOnly Property InternalCodeModele As Integer
+            Get
+                Return ModelesTest.CodeBonFabricant
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property Annees As AnneeCollection
+            Get
+                Return New AnneeCollection(New Annee(2025), New Annee(2027))
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property TypeDocument As TypeDocEdit
+            Get
+                Return TypeDocEdit.BonCommandeFabricant
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property CodeOrganisme As String
+            Get
+                Return "CA67 "
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>The mail merge of the manufacturer order letters (one-off letters of orders), on its single group.</summary>
+    Public NotInheritable Class BonFabricantTest
+        Inherits FacturationBaseMonoGroupPublipostage(Of Commande)
+        Implements IEditionPonctuelle(Of Commande)
+
+        Public Sub New(annee As Annee)
+            MyBase.New(New GrpBonFabricantTest(annee), Nothing)
+        End Sub
+
+        Protected Overrides ReadOnly Property CheminModele As String
+            Get
+                Return ModelesTest.CheminModele(ModelesTest.CodeBonFabricant)
+            End Get
+        End Property
+
+        Public Sub AjouterElement(element As Commande) Implements IEditionPonctuelle(Of Commande).AjouterElement
+            InternalAjouterElement(element)
+        End Sub
     End Class
 
 End Namespace

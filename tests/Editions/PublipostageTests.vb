@@ -7,7 +7,7 @@ Imports Xunit
 
 Namespace Editions
 
-    ''' <summary>Mail merges of invoice letters printed to the PDF queue, with their edit history (job 16).</summary>
+    ''' <summary>Mail merges of invoice and order letters printed to the PDF queue, with their edit history (jobs 16.1-16.4).</summary>
     Public Class PublipostageTests
         Inherits EditionsTestBase
 
@@ -56,6 +56,10 @@ Namespace Editions
                 Assert.Equal(CByte(0), suivi.Rang)
                 Assert.True(suivi.SuiviReponse)
                 Assert.False(suivi.HasReponse)
+                ' The invoice finds the letter among its editions.
+                Dim relue = Lordaren.Facturation.Objets.Facture.Load(f.IdFacture)
+                Assert.True(relue.HasEditionLettreAnomalie)
+                Assert.Equal(h.Id, relue.EditionLettreAnomalie.Id)
             Next
 
             ' A reprint of a historised letter prints it again without a new history.
@@ -149,6 +153,82 @@ Namespace Editions
             bon.AjouterElement(f1)
             bon.Print(New ChoosePrinterEventArgs(Imprimante))
             Assert.Empty(Historiques(f1))
+        End Sub
+
+        <Fact>
+        Public Sub MassReceiptSearch_FindsTheReceiptsOfTheYearAndPrestation_ForAtMostTheTiersAsked()
+            Dim recus As New List(Of Lordaren.Facturation.Objets.Facture)
+            For Each t In {TiersGaec, TiersGaec, TiersEarl, TiersEarl}
+                Dim f = NouvelleFacture(t, 1, 0)
+                f.TypeFacture = "R"
+                Assert.True(f.SaveToDatabase())
+                recus.Add(f)
+            Next
+            ' An invoice that is no receipt, and a cancelled receipt, are never searched.
+            NouvelleFactureEnregistree(TiersGaec, 2, 0)
+            recus(3).Annule = True
+            recus(3).MotifAnnulation = "Doublon"
+            Assert.True(recus(3).SaveToDatabase())
+            Dim prest = Lordaren.Facturation.Objets.Prestation.GetPrestation(1)
+
+            Dim tous = Lordaren.Facturation.Objets.FactureCollection.LoadForRecu(0, ModelesTest.CodeLettreFacture, New Annee(2026), prest)
+            Assert.Equal(recus.Take(3).Select(Function(f) f.IdFacture).OrderBy(Function(i) i), tous.Select(Function(f) f.IdFacture).OrderBy(Function(i) i))
+            ' At most one tiers: all the receipts of that tiers.
+            Dim unTiers = Lordaren.Facturation.Objets.FactureCollection.LoadForRecu(1, ModelesTest.CodeLettreFacture, New Annee(2026), prest)
+            Assert.Single(unTiers.Select(Function(f) f.NumeroTiers.Numero).Distinct())
+            Assert.Empty(Lordaren.Facturation.Objets.FactureCollection.LoadForRecu(0, ModelesTest.CodeLettreFacture, New Annee(2025), prest))
+        End Sub
+
+        <Fact>
+        Public Sub OrderFormLetters_OfTwoOrders_ArePrinted_AndHistorisedOnTheOrders()
+            ' The order form the application ships (read from its assembly's resource), with its mail merge.
+            Dim bon = Assert.IsType(Of BonCommandeTest)(New GroupeBonsTest().Bons.Single())
+            Assert.Equal("BON-IPG-2026", bon.UniqueId)
+            Dim commandes As New List(Of Lordaren.Facturation.Objets.Commande)
+            For Each t In {TiersEarl, TiersGaec}
+                Dim cde As New Lordaren.Facturation.Objets.Commande()
+                cde.Annee = New Annee(2026)
+                cde.Organisme = Orga
+                cde.NumeroTiers = t
+                cde.Prestation = Lordaren.Facturation.Objets.Prestation.GetPrestation(Orga, "IPG")
+                cde.TypeFacture = "F"
+                cde.DateValeur = New DateOnly(2026, 3, 2)
+                cde.Articles.Add(New Lordaren.Facturation.Objets.CdeArticle With {.TarifArticle = Lordaren.Facturation.Objets.TarifArticle.GetTarifArticle(1), .NombreElement = 3D})
+                Assert.True(cde.SaveToDatabase())
+                ' Read back: the order saved has its number (given by the database) only once reloaded.
+                commandes.Add(Lordaren.Facturation.Objets.Commande.Load(cde.IdCommande))
+            Next
+
+            bon.LoadPublipostageBonFabricant(commandes(0))
+            Assert.IsType(Of BonFabricantTest)(bon.Publipostage)
+            Assert.Equal(ModelesTest.CodeBonFabricant, bon.Publipostage.CodeModele)
+            For Each cde In commandes
+                bon.AjouterElement(cde)
+            Next
+            Dim avant = FichiersPdf()
+            bon.Print(New ChoosePrinterEventArgs(Imprimante))
+            Dim pdf = AttendrePdf(avant, "Bon de commande fabricant")
+            Assert.Equal(2, PagesPdf(pdf))
+            Dim pages = TextePdf(pdf).Split(ChrW(12))
+            Assert.Contains("commande n° " & CInt(Sql("SELECT numcommande FROM dbo.fac_cde_commande WHERE idcommande = $1", commandes(0).IdCommande)), pages(0))
+            Assert.Contains("commande n° " & CInt(Sql("SELECT numcommande FROM dbo.fac_cde_commande WHERE idcommande = $1", commandes(1).IdCommande)), pages(1))
+            Assert.Contains("Earl des Vergers", pages(0))
+            Assert.Contains("36,00", pages(0))
+            Assert.Contains("GAEC du Tilleul", pages(1))
+
+            ' Each letter is historised on its order.
+            For Each cde In commandes
+                Dim h = EditHistoFactCollection.Load(New EditLinkedObjectFact(cde.IdCommande, LinkedObject.Commande)).Single()
+                Assert.Equal(ModelesTest.CodeBonFabricant, h.CodeModele)
+                Assert.Equal(cde.IdCommande, h.LinkedCommande.IdCommande)
+                Assert.Single(h.Suivis)
+            Next
+            ' Reset, the form has no mail merge: adding and printing do nothing.
+            bon.ResetPublipostage()
+            Assert.Null(bon.Publipostage)
+            bon.AjouterElement(commandes(0))
+            bon.Print(New ChoosePrinterEventArgs(Imprimante))
+            Assert.Equal(2L, CLng(Sql("SELECT count(*) FROM dbo.fac_edi_histo")))
         End Sub
 
     End Class

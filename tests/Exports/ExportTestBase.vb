@@ -69,9 +69,10 @@ Namespace Exports
             End Get
         End Property
 
-        Protected Shared ReadOnly Property Compta067 As Comptabilite
+        ''' <summary>The accounting of CA67 (067, or CAB after <see cref="ComptabiliteCab"/>).</summary>
+        Protected Shared ReadOnly Property ComptaCA67 As Comptabilite
             Get
-                Return Comptabilite.GetComptabilite("067")
+                Return Orga.Comptabilite
             End Get
         End Property
 
@@ -79,24 +80,23 @@ Namespace Exports
             Return TestDatabase.Scalar(query, values)
         End Function
 
-        ''' <summary>
-        ''' Gives the two example tariffs the technical identifiers of their products, known to Octagri (same price from
-        ''' 2020) and to Muse accounting 067: BOUCLE-ID (10 € HT) and CVO-BOV (3 € HT).
-        ''' </summary>
+        Protected Shared Sub ComptabiliteCab()
+            DonneesExport.ComptabiliteCab()
+        End Sub
+
         Protected Shared Sub ProduitsConnus()
-            Sql("UPDATE dbo.fac_tarif_article SET identifianttechnique = CASE cdreference WHEN 'BOUCLE' THEN 'BOUCLE-ID' ELSE 'CVO-BOV' END")
-            Sql("INSERT INTO octagri.produit (idproduit, identifianttechnique, libelle, codetva, libelletva) VALUES (1, 'BOUCLE-ID', 'Boucle', 'T20', 'TVA 20'), (2, 'CVO-BOV', 'CVO bovine', 'T55', 'TVA 5,5')")
-            Sql("INSERT INTO octagri.tarif_produit (idproduit, dtdebut, dtfin, prixunitaireht) VALUES (1, '2020-01-01', NULL, 10), (2, '2020-01-01', NULL, 3)")
-            Sql("INSERT INTO muse.produit (coetab, cocomp, coprod, libell) VALUES ('067', '01', 'BOUCLE-ID', 'Boucle'), ('067', '01', 'CVO-BOV', 'CVO bovine')")
+            DonneesExport.ProduitsConnus()
         End Sub
 
         ''' <summary>
-        ''' A new invoice of the prestation IPG for a tiers, of 2026, value date 2 March 2026, saved, with
+        ''' A new invoice of the prestation IPG for a tiers at its billing address, of 2026, value date 2 March 2026, saved, with
         ''' <paramref name="nbBoucles"/> tags and <paramref name="nbCvo"/> CVO units.
         ''' </summary>
-        Protected Shared Function FactureEnregistree(tiers As IdentifiantTiers, typeFacture As String, nbBoucles As Decimal, nbCvo As Decimal) As Facture
+        Protected Shared Function FactureEnregistree(tiers As IdentifiantTiers, typeFacture As String, nbBoucles As Decimal, nbCvo As Decimal, Optional tauxRemise As Decimal = 0D) As Facture
             Dim fact As New Facture()
             fact.NumeroTiers = tiers
+            ' Billed at the tiers' billing address.
+            fact.SetCompleteAdresse(fact.Tiers.AdresseFacturation)
             fact.Prestation = Lordaren.Facturation.Objets.Prestation.GetPrestation(1)
             fact.Annee = New Annee(2026)
             fact.Organisme = Orga
@@ -105,7 +105,7 @@ Namespace Exports
             fact.TypeFacture = typeFacture
             For Each ligne In {(1, nbBoucles), (2, nbCvo)}
                 If ligne.Item2 <> 0 Then
-                    fact.Articles.Add(New Article With {.CodeFacture = -1, .NombreElement = ligne.Item2, .TarifArticle = TarifArticle.GetTarifArticle(ligne.Item1)})
+                    fact.Articles.Add(New Article With {.CodeFacture = -1, .NombreElement = ligne.Item2, .TauxRemise = tauxRemise, .TarifArticle = TarifArticle.GetTarifArticle(ligne.Item1)})
                 End If
             Next
             fact.RecalculTotaux()
@@ -115,7 +115,7 @@ Namespace Exports
 
         ''' <summary>
         ''' A billing request of CA67 for 2026 (grouped by company), made as the application makes one: the invoices put into
-        ''' it (DemanderFacturationCA67), the request saved with them, then read back from the database.
+        ''' it (DemanderFacturationCA67) and the request saved with them.
         ''' </summary>
         Protected Shared Function DemandeEnregistree(typeFacture As String, objet As String, ParamArray factures As Facture()) As DemandeFacturation
             Dim dem As New DemandeFacturation()
@@ -124,22 +124,31 @@ Namespace Exports
             dem.TypeFacture = typeFacture
             dem.LibelleObjet = objet
             dem.ModeRegroupementFactures = "COMP"
+            If typeFacture = "P" Then
+                ' A direct-debit request falls due before its settlement.
+                dem.DateEcheance = GallaTor.TimeDateHelpers.DateOnlyHelper.Now.AddDays(20)
+                dem.DateReglement = GallaTor.TimeDateHelpers.DateOnlyHelper.Now.AddDays(30)
+            End If
             For Each fact In factures
-                If Not fact.DemanderFacturationCA67(dem, Nothing) Then Throw New InvalidOperationException("The invoice could not be put into the request.")
+                ' An invoice with CVO is billed with the CVO settings.
+                If Not fact.DemanderFacturationCA67(dem, If(fact.HasCvo, ParamCvo.NewInstance(), Nothing)) Then Throw New InvalidOperationException("The invoice could not be put into the request.")
                 dem.Factures.Add(fact)
             Next
             If Not dem.SaveToDatabase() Then Throw New InvalidOperationException("The test billing request could not be saved.")
-            Return DemandeFacturation.Load(dem.IdDemandeFacturation)
+            Return dem
         End Function
 
-        ''' <summary>The entries of a zip, by name, with their text (UTF-8).</summary>
+        ''' <summary>
+        ''' The entries of a zip, by name, with their content. An entry is named after its file's name (see the class: a
+        ''' temporary file "out\temp_zip\FACTU.TXT" gives that entry name); the key is the part after the last "\".
+        ''' </summary>
         Protected Shared Function LireZip(zipFile As String) As Dictionary(Of String, Byte())
             Dim res As New Dictionary(Of String, Byte())
             Using archive = System.IO.Compression.ZipFile.OpenRead(zipFile)
                 For Each entry In archive.Entries
                     Using s = entry.Open(), ms As New MemoryStream()
                         s.CopyTo(ms)
-                        res.Add(entry.FullName, ms.ToArray())
+                        res.Add(entry.FullName.Substring(entry.FullName.LastIndexOf("\"c) + 1), ms.ToArray())
                     End Using
                 Next
             End Using
@@ -151,5 +160,36 @@ Namespace Exports
         End Function
 
     End Class
+
+    ''' <summary>The rows the export tests add to the example data (shared by the tests' bases).</summary>
+    Friend Module DonneesExport
+
+        ''' <summary>
+        ''' Gives the organisation CA67 the accounting code the module's reports know it by (CAB, with the logo of the
+        ''' Chambre 67): the example's code 067 has no logo, and the lists the exports print refuse it. Same settings,
+        ''' same Muse establishment, same VAT sectors and accounts.
+        ''' </summary>
+        Public Sub ComptabiliteCab()
+            TestDatabase.Scalar("INSERT INTO interservices.comptabilite SELECT (jsonb_populate_record(NULL::interservices.comptabilite, to_jsonb(c) || '{""cdcomptabilite"": ""CAB""}')).* FROM interservices.comptabilite c WHERE c.cdcomptabilite = '067';" &
+                "INSERT INTO interservices.options_comptabilite SELECT (jsonb_populate_record(NULL::interservices.options_comptabilite, to_jsonb(o) || '{""cdcomptabilite"": ""CAB""}')).* FROM interservices.options_comptabilite o WHERE o.cdcomptabilite = '067';" &
+                "UPDATE interservices.organisme SET cdcomptabilite = 'CAB' WHERE cdcomptabilite = '067';" &
+                "UPDATE muse.comptabilite SET cdcomptabilite = 'CAB' WHERE cdcomptabilite = '067';" &
+                "UPDATE dbo.fac_secteur_tva SET cdcomptabilite = 'CAB' WHERE cdcomptabilite = '067';" &
+                "UPDATE dbo.fac_compte_budgetaire SET cdcomptabilite = 'CAB' WHERE cdcomptabilite = '067';" &
+                "UPDATE dbo.fac_compte_analytique SET cdcomptabilite = 'CAB' WHERE cdcomptabilite = '067'")
+        End Sub
+
+        ''' <summary>
+        ''' Gives the two example tariffs the technical identifiers of their products, known to Octagri (same price from
+        ''' 2020) and to Muse accounting 067: BOUCLE-ID (10 € HT) and CVO-BOV (3 € HT).
+        ''' </summary>
+        Public Sub ProduitsConnus()
+            TestDatabase.Scalar("UPDATE dbo.fac_tarif_article SET identifianttechnique = CASE cdreference WHEN 'BOUCLE' THEN 'BOUCLE-ID' ELSE 'CVO-BOV' END")
+            TestDatabase.Scalar("INSERT INTO octagri.produit (idproduit, identifianttechnique, libelle, codetva, libelletva) VALUES (1, 'BOUCLE-ID', 'Boucle', 'T20', 'TVA 20'), (2, 'CVO-BOV', 'CVO bovine', 'T55', 'TVA 5,5')")
+            TestDatabase.Scalar("INSERT INTO octagri.tarif_produit (idproduit, dtdebut, dtfin, prixunitaireht) VALUES (1, '2020-01-01', NULL, 10), (2, '2020-01-01', NULL, 3)")
+            TestDatabase.Scalar("INSERT INTO muse.produit (coetab, cocomp, coprod, libell) VALUES ('067', '01', 'BOUCLE-ID', 'Boucle'), ('067', '01', 'CVO-BOV', 'CVO bovine')")
+        End Sub
+
+    End Module
 
 End Namespace

@@ -115,13 +115,16 @@ Namespace Factures
             ' Type P: due two months later.
             Assert.Equal(DateOnly.FromDateTime(Date.Now.AddMonths(2)), f.DateLimitePaiement)
             dem.Factures.Add(f)
+            ' A direct-debit request needs its due date before its settlement date, even before validation.
+            Assert.False(dem.SaveToDatabase())
+            dem.DateEcheance = GallaTor.TimeDateHelpers.DateOnlyHelper.Now
+            dem.DateReglement = GallaTor.TimeDateHelpers.DateOnlyHelper.Now.AddDays(20)
             Assert.True(dem.SaveToDatabase())
 
+            ' Validated today: the due date must come later.
             Assert.False(dem.ValiderDemande())
-            dem.DateEcheance = GallaTor.TimeDateHelpers.DateOnlyHelper.Now
-            Assert.False(dem.ValiderDemande())
+            Assert.False(dem.HasValidation)
             dem.DateEcheance = GallaTor.TimeDateHelpers.DateOnlyHelper.Now.AddDays(10)
-            dem.DateReglement = GallaTor.TimeDateHelpers.DateOnlyHelper.Now.AddDays(20)
             Assert.True(dem.ValiderDemande())
             Assert.True(dem.SaveToDatabase())
 
@@ -134,6 +137,38 @@ Namespace Factures
             dem = DemandeFacturation.Load(dem.IdDemandeFacturation)
             Assert.Equal(1, dem.NombreTitresRenseignes)
             Assert.False(dem.OterValidationDemande())
+        End Sub
+
+        <Fact>
+        Public Sub Statistics_GroupTheInvoicesOfAHerd_WithoutTouchingTheInvoices()
+            Dim f1 = NouvelleFacture(TiersGaec, "F", 2, 0) : Assert.True(f1.SaveToDatabase())
+            Dim f2 = NouvelleFacture(TiersGaec, "F", 1, 0) : Assert.True(f2.SaveToDatabase())
+            Dim f3 = NouvelleFacture(TiersEarl, "F", 1, 0) : Assert.True(f3.SaveToDatabase())
+            Dim dem = NouvelleDemande("F")
+            dem.ModeRegroupementFactures = "CHEP"
+            For Each f In {f1, f2, f3}
+                Assert.True(f.DemanderFacturationCA67(dem, Nothing))
+                dem.Factures.Add(f)
+            Next
+            Assert.True(dem.SaveToDatabase())
+
+            dem = DemandeFacturation.Load(dem.IdDemandeFacturation)
+            dem.LoadStatitiques(True)
+            Assert.Equal(3, dem.NombreFactures)
+            Assert.Equal(2, dem.NombreTiers)
+            Assert.Equal(48D, dem.TotalTtc, 2)
+            Assert.Equal(4D, dem.Tarifications.Values.Sum(Function(t) t.Nombre))
+            ' The grouping of the herd's two invoices is never written over the first one.
+            Assert.Equal(24D, CDec(Sql("SELECT totalttc FROM dbo.fac_facture WHERE idfacture = $1", f1.IdFacture)))
+            Assert.Equal(1L, CLng(Sql("SELECT count(*) FROM dbo.fac_article WHERE cdfacture = $1", f1.IdFacture)))
+            Assert.Equal(1L, CLng(Sql("SELECT count(*) FROM dbo.fac_article WHERE cdfacture = $1", f2.IdFacture)))
+            Assert.Equal(1, CInt(Sql("SELECT nbarticles FROM dbo.fac_facture WHERE idfacture = $1", f1.IdFacture)))
+
+            ' Grouped by Octagri company instead (no company row: each invoice's own tiers), the statistics are saved with the request.
+            dem.ModeRegroupementFactures = "COMP"
+            dem.LoadStatitiques(True)
+            Assert.Equal(2, dem.NombreTiers)
+            Assert.Equal("COMP", CStr(Sql("SELECT moderegroupementfact FROM dbo.fac_demande_facturation WHERE iddemfact = $1", dem.IdDemandeFacturation)))
         End Sub
 
         <Fact>

@@ -66,6 +66,12 @@ Namespace Factures
             Assert.Equal(4.66D, fact.Brut.Tva)
             Assert.Equal(36.66D, fact.Net.Ttc)
             Assert.Equal(2, fact.GroupesTva.Count)
+            Dim groupe20 = fact.GroupesTva.Values.Single(Function(g) g.TauxTva = 0.2D)
+            Assert.Equal(20D, groupe20.TotalHT)
+            Assert.Equal(4D, groupe20.TotalTva)
+            Dim groupe55 = fact.GroupesTva.Values.Single(Function(g) g.TauxTva = 0.055D)
+            Assert.Equal(12D, groupe55.TotalHT)
+            Assert.Equal(0.66D, groupe55.TotalTva)
             Assert.True(fact.SaveToDatabase())
             Assert.True(fact.IdFacture > 0)
             Assert.Equal(1S, fact.NumeroOrdre)
@@ -87,6 +93,34 @@ Namespace Factures
             Dim seconde = NouvelleFacture(TiersEarl, "F", 1, 0)
             Assert.True(seconde.SaveToDatabase())
             Assert.Equal(2S, seconde.NumeroOrdre)
+        End Sub
+
+        <Fact>
+        Public Sub InvoiceOfAContribution_LoadsByItsContribution_AndByItsAtmTwin()
+            Dim cotisations As New List(Of Cotisation)
+            For Each tiers In {TiersGaec, TiersEarl}
+                Dim cotis As New Cotisation(TypeCotisation.GetTypeCotisation(1))
+                cotis.NumeroTiers = tiers
+                cotis.Organisme = Orga
+                cotis.CodeOrganismePrestation = Orga.IdOrganisme
+                cotis.TypeFacture = "F"
+                cotis.DateValeur = New DateOnly(2026, 3, 2)
+                cotis.ModeNombreBovins = "SQ"
+                cotis.NombreBovins = 12D
+                cotis.AvecNombreBovins = True
+                Assert.True(cotis.SaveToDatabase())
+                cotisations.Add(cotis)
+            Next
+            Dim fact = Facture.Load(cotisations(0))
+            Assert.Equal(cotisations(0).IdComplementCotisation, fact.CodeComplementCotisation)
+            Assert.Equal(144D, fact.MontantTotal)
+
+            ' The second contribution is the ATM twin of the first one.
+            Sql("UPDATE dbo.fac_compl_cotisation SET cdcomplcotistrfatm = $1 WHERE idcomplcotisation = $2",
+                cotisations(1).IdComplementCotisation, cotisations(0).IdComplementCotisation)
+            Dim jumelle = Cotisation.Load(cotisations(1).IdComplementCotisation)
+            Assert.Equal(fact.IdFacture, Facture.LoadFromTrfAtm(New BilanCvoCotisation(jumelle)).IdFacture)
+            Assert.Null(Facture.LoadFromTrfAtm(New BilanCvoCotisation(Cotisation.Load(cotisations(0).IdComplementCotisation))))
         End Sub
 
         <Fact>

@@ -32,6 +32,11 @@ Namespace Lordaren.ComptaMuse.Objets
         End Sub
 
         ''' <summary>The Lordaren accounting of the title.</summary>
+        ''' <summary>The Lordaren accounting kept in Muse under this establishment and Muse accounting; Nothing when none.</summary>
+        Public Shared Function ComptabiliteDe(codeEtablissement As String, codeComptabiliteMuse As String) As Comptabilite
+            Return SourceDb.ComptabiliteOf(codeEtablissement, codeComptabiliteMuse)
+        End Function
+
         Public ReadOnly Property Comptabilite As Comptabilite
             Get
                 If _Comptabilite Is Nothing AndAlso Not String.IsNullOrEmpty(_CdComptabilite) Then _Comptabilite = Lordaren.InterServices.Objets.Comptabilite.GetComptabilite(_CdComptabilite)
