@@ -52,11 +52,7 @@ Namespace Cotisations
             Assert.Single(CotisationCollection.LoadForTransfertDetteCvo(TypeIpg, GallaTor.Objets.Core.TriState.Faux, False))
             Assert.Empty(CotisationCollection.LoadForTransfertDetteCvo(TypeIpg, GallaTor.Objets.Core.TriState.Vrai, False))
 
-            ' What BordereauTransDetteAtm.MajElement does for each contribution, then for the slip.
-            Assert.True(cotis.TransfererDetteCvoAtm(bord))
-            Assert.True(cotis.SaveToDatabase())
-            bord.CalculerTotaux()
-            Assert.True(bord.SaveToDatabase())
+            Assert.True(bord.MajElement(BilanCvoCotisation.Load(cotis.IdComplementCotisation), ActionTransfertAtm.TranfererAtm))
 
             Assert.Equal(bord.IdBordereauTransDetteAtm, CInt(Sql("SELECT cdtransfertdetteatm FROM dbo.fac_compl_cotisation WHERE idcomplcotisation = $1", cotis.IdComplementCotisation)))
             Assert.Equal({cotis.IdComplementCotisation}, CotisationCollection.Load(bord, False).Select(Function(c) c.IdComplementCotisation))

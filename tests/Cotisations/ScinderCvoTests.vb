@@ -75,6 +75,26 @@ Namespace Cotisations
             Assert.Equal(0, CInt(Sql("SELECT aveccvobovins FROM dbo.fac_compl_cotisation WHERE idcomplcotisation = $1", cotis.IdComplementCotisation)))
         End Sub
 
+        ''' <summary>
+        ''' Job 2.6: the split runs in one transaction: when the ATM twin cannot be written, the ATM type created before it is
+        ''' rolled back and the contribution keeps its CVO.
+        ''' </summary>
+        <Fact>
+        Public Sub ScinderCvo_EchecDeLaJumelle_AnnuleToutLeTravail()
+            Dim cotis = NouvelleCotisation(TiersEarl)
+            Assert.True(cotis.SaveToDatabase())
+            ' The database refuses any contribution of the ATM.
+            Sql("ALTER TABLE dbo.fac_compl_cotisation ADD CONSTRAINT pas_d_atm CHECK (trim(cdorganisme) <> 'ATMRU')")
+
+            Assert.False(cotis.ScinderCvo())
+
+            Assert.Equal(1L, CLng(Sql("SELECT count(*) FROM dbo.fac_type_cotisation")))
+            Assert.True(Sql("SELECT cdtypecotistrfatm FROM dbo.fac_type_cotisation WHERE idtypecotisation = 1") Is DBNull.Value)
+            Assert.Equal(1L, CLng(Sql("SELECT count(*) FROM dbo.fac_compl_cotisation")))
+            Assert.Equal(1, CInt(Sql("SELECT aveccvobovins FROM dbo.fac_compl_cotisation WHERE idcomplcotisation = $1", cotis.IdComplementCotisation)))
+            Assert.Equal(1L, CLng(Sql("SELECT count(*) FROM dbo.fac_facture")))
+        End Sub
+
         ''' <summary>Job 2.6: the reasons a split is refused, checked before any database work.</summary>
         <Fact>
         Public Sub ScinderCvo_Refus()

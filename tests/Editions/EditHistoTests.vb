@@ -137,6 +137,36 @@ Namespace Editions
             Assert.Single(EditHistoFactCollection.Load(fact.Tiers))
         End Sub
 
+        <Fact>
+        Public Sub DocumentGroups_OfContributionsAndTiers_LinkTheirHistoryToTheInvoice_OrToNothing()
+            Dim cotis = CotisationEnregistree(TiersEarl, 2)
+            Dim grpCotis As New GrpAppelCotisationTest(New Annee(2026))
+            ' The call for contribution: linked to the contribution's invoice, which finds it among its editions.
+            Dim appel = DirectCast(grpCotis.HistoriserEdition(cotis, ModeEdition.Masse, True), EditHistoFact)
+            Assert.Equal(LinkedObject.Facture, appel.ExternalLink.TypeObjet)
+            Assert.Equal(cotis.Facture.IdFacture, appel.ExternalLink.Id)
+            Assert.Equal(appel.Id, Lordaren.Facturation.Objets.Facture.Load(cotis.Facture.IdFacture).EditionAppelCotisation.Id)
+            Assert.Equal(Date.MinValue, Lordaren.Facturation.Objets.Facture.Load(cotis.Facture.IdFacture).DateDerniereRelance)
+            ' Reminded: the invoice's last reminder is that one.
+            grpCotis.HistoriserRelance(appel, True)
+            Dim relue = Lordaren.Facturation.Objets.Facture.Load(cotis.Facture.IdFacture)
+            Assert.Equal(Date.Today, relue.DateDerniereRelance)
+            Assert.Equal("Rappel cotisation n°1", relue.LibelleTypeDerniereRelance)
+
+            ' A letter to the tiers: linked to nothing, found through the tiers; no answer awaited.
+            Dim grpTiers As New GrpCourrierTiersTest(New Annee(2026))
+            Dim courrier = DirectCast(grpTiers.HistoriserEdition(cotis.Tiers, ModeEdition.Ponctuelle, False), EditHistoFact)
+            Assert.Equal(LinkedObject.NoLink, courrier.ExternalLink.TypeObjet)
+            Assert.Equal(0L, CLng(Sql("SELECT extlinkid FROM dbo.fac_edi_histo WHERE idedithisto = $1", courrier.Id)))
+            Assert.Equal({appel.Id, courrier.Id}, EditHistoFactCollection.Load(cotis.Tiers).Select(Function(h) h.Id).OrderBy(Function(i) i).ToArray())
+            ' One view a rank, the newest first.
+            Dim vues = EditHistoViewFactCollection.Load(cotis.Tiers)
+            Assert.Equal(3, vues.Count)
+            Assert.Equal(vues.OrderByDescending(Function(v) v.DateHeureEdition).Select(Function(v) (v.Id, v.Rang)), vues.Select(Function(v) (v.Id, v.Rang)))
+            Assert.Empty(EditHistoViewFactCollection.LoadAttenteReponse(Date.Now.AddMinutes(1), ModelesTest.CodeCourrierTiers, New Annee(2026), Departement.Aucun))
+            Assert.Single(EditHistoViewFactCollection.LoadAttenteReponse(Date.Now.AddMinutes(1), ModelesTest.CodeAppelCotisation, New Annee(2026), Departement.Aucun))
+        End Sub
+
     End Class
 
 End Namespace

@@ -22,11 +22,15 @@ Namespace Editions
         Protected Shared ReadOnly TiersEarl As New IdentifiantTiers("67456002", TypeTiersEnum.Exploitation)
 
         Protected Sub New()
-            ' The letter models of the test mail merges (101: a cheque return letter, 102: a manufacturer order letter).
+            ' The letter models of the test mail merges (101: a cheque return letter, 102: a manufacturer order letter, 103: a call for contribution, 104: a letter to a tiers).
             TestDatabase.Scalar("INSERT INTO dbo.fac_edi_modele (idmodele, typedocument, libmodele) VALUES ($1, $2, $3)",
                                 ModelesTest.CodeLettreFacture, CInt(Lordaren.Facturation.Editions.TypeDocEdit.RenvoiCheque), "Lettre de renvoi de chèque (test)")
             TestDatabase.Scalar("INSERT INTO dbo.fac_edi_modele (idmodele, typedocument, libmodele) VALUES ($1, $2, $3)",
                                 ModelesTest.CodeBonFabricant, CInt(Lordaren.Facturation.Editions.TypeDocEdit.BonCommandeFabricant), "Bon de commande fabricant (test)")
+            TestDatabase.Scalar("INSERT INTO dbo.fac_edi_modele (idmodele, typedocument, libmodele) VALUES ($1, $2, $3)",
+                                ModelesTest.CodeAppelCotisation, CInt(Lordaren.Facturation.Editions.TypeDocEdit.AppelCotisationBovin), "Appel de cotisation bovine (test)")
+            TestDatabase.Scalar("INSERT INTO dbo.fac_edi_modele (idmodele, typedocument, libmodele) VALUES ($1, $2, $3)",
+                                ModelesTest.CodeCourrierTiers, CInt(Lordaren.Facturation.Editions.TypeDocEdit.NonDefini), "Courrier au tiers (test)")
         End Sub
 
         Protected Shared ReadOnly Property Orga As Organisme
@@ -58,6 +62,21 @@ Namespace Editions
             Dim fact = NouvelleFacture(tiers, nbBoucles, nbCvo)
             Assert.True(fact.SaveToDatabase())
             Return fact
+        End Function
+
+        ''' <summary>A contribution of the type 1 (91_example_cotisation.sql: bovine identification 2026 of CA67), billed on save.</summary>
+        Protected Shared Function CotisationEnregistree(tiers As Lordaren.InterServices.Objets.IdentifiantTiers, nbBovins As Decimal) As Cotisation
+            Dim cotis As New Cotisation(TypeCotisation.GetTypeCotisation(1))
+            cotis.NumeroTiers = tiers
+            cotis.Organisme = Orga
+            cotis.CodeOrganismePrestation = Orga.IdOrganisme
+            cotis.TypeFacture = "F"
+            cotis.DateValeur = New DateOnly(2026, 3, 2)
+            cotis.ModeNombreBovins = "SQ"
+            cotis.NombreBovins = nbBovins
+            cotis.AvecNombreBovins = True
+            Assert.True(cotis.SaveToDatabase())
+            Return cotis
         End Function
 
         Protected Shared Function Sql(query As String, ParamArray values As Object()) As Object

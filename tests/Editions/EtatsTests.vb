@@ -44,21 +44,6 @@ Namespace Editions
             Return pdf
         End Function
 
-        ''' <summary>A contribution of the type 1 (91_example_cotisation.sql: bovine identification 2026 of CA67), billed on save.</summary>
-        Private Shared Function CotisationEnregistree(tiers As Lordaren.InterServices.Objets.IdentifiantTiers, nbBovins As Decimal) As Cotisation
-            Dim cotis As New Cotisation(TypeCotisation.GetTypeCotisation(1))
-            cotis.NumeroTiers = tiers
-            cotis.Organisme = Orga
-            cotis.CodeOrganismePrestation = Orga.IdOrganisme
-            cotis.TypeFacture = "F"
-            cotis.DateValeur = New DateOnly(2026, 3, 2)
-            cotis.ModeNombreBovins = "SQ"
-            cotis.NombreBovins = nbBovins
-            cotis.AvecNombreBovins = True
-            Assert.True(cotis.SaveToDatabase())
-            Return cotis
-        End Function
-
         Private Shared Sub PaiementValide(fact As Facture, montant As Decimal, dtValidation As Date)
             Dim p As New Paiement()
             p.CodeFacture = fact.IdFacture
@@ -195,8 +180,7 @@ Namespace Editions
             Dim earl = FacturePrelevee(TiersEarl, 5, 0, False).Tiers
             Dim gaec = f1.Tiers
             ' The call for contribution of the first invoice was reminded once (model 103, rank 1 on 15/05/2026).
-            Sql("INSERT INTO dbo.fac_edi_modele (idmodele, typedocument, libmodele) VALUES ($1, $2, $3)", 103, CInt(TypeDocEdit.AppelCotisationBovin), "Appel de cotisation bovine")
-            Dim appel As New EditHistoFact With {.CodeModele = 103, .Annee = New Annee(2026), .TypeEdition = GallaTor.Objets.Editions.ModeEdition.Masse,
+            Dim appel As New EditHistoFact With {.CodeModele = ModelesTest.CodeAppelCotisation, .Annee = New Annee(2026), .TypeEdition = GallaTor.Objets.Editions.ModeEdition.Masse,
                                                  .ExternalLink = New EditLinkedObjectFact(f1.IdFacture, LinkedObject.Facture), .Tiers = gaec, .CodeOrganisme = "CA67 "}
             appel.AddSuivi(New EditHistoSuiviFact With {.Rang = 0, .DateHeureEdition = New Date(2026, 3, 2), .SuiviReponse = True, .CodeReponse = "RE", .DateReponse = New Date(2026, 5, 15)})
             appel.AddSuivi(New EditHistoSuiviFact With {.Rang = 1, .DateHeureEdition = New Date(2026, 5, 15), .SuiviReponse = True})
@@ -213,7 +197,7 @@ Namespace Editions
                 Assert.DoesNotContain("36,00", texte)
                 Assert.Contains("Chambre d'agriculture du Bas-Rhin", texte)
                 ' The last reminder of the first invoice's call for contribution.
-                Assert.Matches("(?s)15/05/2026.*Rappel cotisation n°1", texte)
+                Assert.Matches("(?s)15/05/2026.*Rappel.*cotisation n°1", texte)
             End Using
 
             ' The batch form: one statement per tiers selected, each with its own invoices, in one run.

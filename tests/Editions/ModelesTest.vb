@@ -20,6 +20,12 @@ Namespace Editions
         ''' <summary>The manufacturer order letter of an order (file tests/Editions/Modeles/102.txt).</summary>
         Public Const CodeBonFabricant As Integer = 102
 
+        ''' <summary>The call for a bovine contribution (its reminders show on the unpaid statements).</summary>
+        Public Const CodeAppelCotisation As Integer = 103
+
+        ''' <summary>A letter to a tiers, linked to no entity.</summary>
+        Public Const CodeCourrierTiers As Integer = 104
+
         Public Shared Function CheminModele(code As Integer) As String
             Return Path.Combine(TestDatabase.RepositoryFolder(), "tests", "Editions", "Modeles", code.ToString(Globalization.CultureInfo.InvariantCulture) & ".txt")
         End Function
@@ -236,6 +242,72 @@ Namespace Editions
         Public Sub AjouterElement(element As Commande) Implements IEditionPonctuelle(Of Commande).AjouterElement
             InternalAjouterElement(element)
         End Sub
+    End Class
+
+    ''' <summary>The group of documents of the calls for a bovine contribution (model 103), linked to the contribution's invoice.</summary>
+    Public NotInheritable Class GrpAppelCotisationTest
+        Inherits GrpBaseCotisation
+
+        Public Sub New(annee As Annee)
+            MyBase.New(annee)
+        End Sub
+
+        Protected Overrides ReadOnly Property InternalCodeModele As Integer
+            Get
+                Return ModelesTest.CodeAppelCotisation
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property Annees As AnneeCollection
+            Get
+                Return New AnneeCollection(New Annee(2025), New Annee(2027))
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property TypeDocument As TypeDocEdit
+            Get
+                Return TypeDocEdit.AppelCotisationBovin
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property CodeOrganisme As String
+            Get
+                Return "CA67 "
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>The group of documents of the letters to a tiers (model 104), linked to no entity.</summary>
+    Public NotInheritable Class GrpCourrierTiersTest
+        Inherits GrpBaseTiers
+
+        Public Sub New(annee As Annee)
+            MyBase.New(annee)
+        End Sub
+
+        Protected Overrides ReadOnly Property InternalCodeModele As Integer
+            Get
+                Return ModelesTest.CodeCourrierTiers
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property Annees As AnneeCollection
+            Get
+                Return New AnneeCollection(New Annee(2025), New Annee(2027))
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property TypeDocument As TypeDocEdit
+            Get
+                Return TypeDocEdit.NonDefini
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property CodeOrganisme As String
+            Get
+                Return "CA67 "
+            End Get
+        End Property
     End Class
 
 End Namespace

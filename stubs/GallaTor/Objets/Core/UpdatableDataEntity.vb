@@ -82,7 +82,8 @@ Namespace GallaTor.Objets.Core
         ''' refused it.
         ''' </summary>
         Public Overridable Function SaveToDatabase() As Boolean Implements IEntitySaveSupport.SaveToDatabase
-            If _IsDataSaving Then Return True
+            ' A save asked for while the entity is being validated for a save, or saved, is that same save.
+            If _IsDataSaving OrElse _IsValidatingForSave Then Return True
             Dim mode As String
             Select Case DataState
                 Case DataState.Deleted
@@ -101,9 +102,18 @@ Namespace GallaTor.Objets.Core
                 GallaTor.UI.Core.UserMessage.MessageWarning(WarnTitleSauvegardeImpossible, "Cet objet est en lecture seule : il ne peut pas être enregistré.")
                 Return False
             End If
-            If Not Validate() Then Return False
+            _IsValidatingForSave = True
+            Dim valide As Boolean
+            Try
+                valide = Validate()
+            Finally
+                _IsValidatingForSave = False
+            End Try
+            If Not valide Then Return False
             Return RunSave(mode)
         End Function
+
+        <NonSerialized()> Private _IsValidatingForSave As Boolean
 
         ''' <summary>
         ''' Deletes the entity from the database now (a new entity is only marked deleted). Gives False when the
