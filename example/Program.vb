@@ -40,7 +40,8 @@ Namespace Global.Lordaren.Facturation.Example
             Dim cotis As New Cotisation(typeCotis) With {
                 .Organisme = orga, .CodeOrganismePrestation = orga.IdOrganisme, .TypeFacture = "F",
                 .DateValeur = DateOnly.FromDateTime(Date.Today),
-                .NumeroTiers = New IdentifiantTiers("67123001", Lordaren.Core.Entities.TypeTiersEnum.Cheptel, "FR67001")}
+                .NumeroTiers = New IdentifiantTiers("67123001", Lordaren.Core.Entities.TypeTiersEnum.Cheptel, "FR67001"),
+                .ModeNombreBovins = "SQ", .NombreBovins = 12D, .AvecNombreBovins = True, .UbeVache = 11.7D, .AvecCvoBovins = True}
             If Not cotis.SaveToDatabase() Then Return Fail("la cotisation n'a pas été enregistrée")
             Dim fact = cotis.Facture
             Console.WriteLine("Cotisation {0} enregistrée, facture {1} : {2:0.00} TTC", cotis.IdComplementCotisation, fact.IdFacture, fact.Total.Ttc)
@@ -49,8 +50,13 @@ Namespace Global.Lordaren.Facturation.Example
             Dim demFact As New DemandeFacturation With {.Organisme = orga, .Annee = fact.Annee, .TypeFacture = fact.TypeFacture,
                                                          .LibelleObjet = "Cotisations " & fact.Annee.Notation4Chiffres,
                                                          .ModeRegroupementFactures = "NORG"}
+            Dim pCvo = ParamCvo.NewInstance()
+            Dim today = DateOnly.FromDateTime(Date.Today)
+            If Not fact.MettreFacturation(today, today.AddMonths(1), pCvo) OrElse Not fact.DemanderFacturationCA67(demFact, pCvo) Then
+                Return Fail("la facture n'a pas été mise en facturation")
+            End If
+            demFact.Factures.Add(fact)
             If Not demFact.SaveToDatabase() Then Return Fail("la demande de facturation n'a pas été enregistrée")
-            If Not fact.DemanderFacturationCA67(demFact, ParamCvo.NewInstance()) OrElse Not fact.SaveToDatabase() Then Return Fail("la facture n'a pas été mise en facturation")
             If Not demFact.ValiderDemande() OrElse Not demFact.SaveToDatabase() Then Return Fail("la demande de facturation n'a pas été validée")
             Console.WriteLine("Demande de facturation {0} validée : {1} facture(s)", demFact.IdDemandeFacturation, demFact.Factures.Count)
 
