@@ -1,19 +1,19 @@
 -- The small set of rows the example runs on, and that the tests build on: one accounting set-up (Muse), two
 -- organisations (a chamber of agriculture and the ATM levy body), two tiers, VAT sectors, accounts, a prestation
--- with its category, two article references and their tariffs.
+-- with its category, two article references and their tariffs, known as products in Octagri and Muse.
 INSERT INTO interservices.comptabilite (cdcomptabilite, libelle, dtdebutvalidite) VALUES
-    ('067', 'Comptabilité Chambre 67', '2000-01-01'),
+    ('CAB', 'Comptabilité Chambre 67', '2000-01-01'),
     ('ATM', 'Comptabilité ATM Ruminants', '2000-01-01');
 INSERT INTO interservices.options_comptabilite (cdcomptabilite, dtdebvalidite, estcomptabilitemuse, estcomptabilitequaliac,
     ordrecheque, domiciliationrib, releveidentitebancaire, iban, bic, octagriprefixecodeexterne) VALUES
-    ('067', '2000-01-01', 1, 0, 'Agent comptable de la Chambre 67', 'Banque de l''Ill', 'RIB Chambre 67',
+    ('CAB', '2000-01-01', 1, 0, 'Agent comptable de la Chambre 67', 'Banque de l''Ill', 'RIB Chambre 67',
      'FR7612345000010000000000178', 'BILLFRPPXXX', 'CA67'),
     ('ATM', '2000-01-01', 1, 0, 'Agent comptable ATM', 'Banque de l''Ill', 'RIB ATM', 'FR7612345000010000000000275', 'BILLFRPPXXX', 'ATM');
 INSERT INTO interservices.organisme (cdorganisme, libelle, libellelong, cdcomptabilite, nomservice, estatm, estede, estgds,
     identifiantchambreoctagri, prefixeserviceoctagri, serviceoctagri) VALUES
-    ('CA67 ', 'Chambre 67', 'Chambre d''agriculture du Bas-Rhin', '067', 'Service identification', 0, 1, 0, 'CH67', 'CA67', 'IDENT'),
+    ('CA67 ', 'Chambre 67', 'Chambre d''agriculture du Bas-Rhin', 'CAB', 'Service identification', 0, 1, 0, 'CH67', 'CA67', 'IDENT'),
     ('ATMRU', 'ATM Ruminants', 'Association des travaux et missions ruminants', 'ATM', 'Service CVO', 1, 0, 0, 'CH67', 'ATM', 'CVO');
-INSERT INTO muse.comptabilite (cdcomptabilite, coetab, cocomp) VALUES ('067', '067', '01'), ('ATM', 'ATM', '01');
+INSERT INTO muse.comptabilite (cdcomptabilite, coetab, cocomp) VALUES ('CAB', '067', '01'), ('ATM', 'ATM', '01');
 
 INSERT INTO interservices.tiers (typetiers, numerotiers, numdetenteur, uniqueid, denomination, denominationcourte,
     destinataire1, adressevoie, codepostal, commune, pays, telephone1, mail, codeoctagri, dtdebutactivite) VALUES
@@ -23,12 +23,12 @@ INSERT INTO interservices.tiers (typetiers, numerotiers, numdetenteur, uniqueid,
      'Earl des Vergers', '3 chemin du Moulin', '67100', 'Strasbourg', 'France', '0388000002', 'earl.vergers@localhost', 'OCT002', '2010-01-01');
 
 INSERT INTO dbo.fac_secteur_tva (cdcomptabilite, codetva, tauxtva, libelle, dtdebvalidite, dtfinvalidite, typesecteurtva) VALUES
-    ('067', 'T20', 0.2, 'TVA normale 20 %', '2000-01-01', NULL, NULL),
-    ('067', 'T55', 0.055, 'TVA réduite 5,5 %', '2000-01-01', NULL, NULL);
+    ('CAB', 'T20', 0.2, 'TVA normale 20 %', '2000-01-01', NULL, NULL),
+    ('CAB', 'T55', 0.055, 'TVA réduite 5,5 %', '2000-01-01', NULL, NULL);
 INSERT INTO dbo.fac_compte_budgetaire (cdcomptabilite, numcompte, libelle, dtdebvalidite, dtfinvalidite) VALUES
-    ('067', '706100', 'Prestations de services', '2000-01-01', NULL);
+    ('CAB', '706100', 'Prestations de services', '2000-01-01', NULL);
 INSERT INTO dbo.fac_compte_analytique (cdcomptabilite, numcompte, libelle, dtdebvalidite, dtfinvalidite) VALUES
-    ('067', 'IDENT', 'Identification', '2000-01-01', NULL);
+    ('CAB', 'IDENT', 'Identification', '2000-01-01', NULL);
 
 INSERT INTO dbo.fac_categorie_prestations (idcategorie, cdorganisme, libcategorie, esttypespecial, prefixecategorieoctagri) VALUES
     ('IDEN', 'CA67 ', 'Identification', false, 'ID');
@@ -42,5 +42,10 @@ INSERT INTO dbo.fac_reference_articles (idreference, cdorganisme, cdcategorie, l
     ('CVOBOV', 'CA67 ', 'IDEN', 'CVO bovine', NULL, 'CVOB', true, NULL, 'CA67-CVOBOV');
 INSERT INTO dbo.fac_tarif_article (cdorganisme, libelle, montantunitht, dtdebvalidite, dtfinvalidite, cdcategorie, cdreference,
     remisable, cdcomptebudgetaire, cdcompteanalytique, cdsecteurtva, identifianttechnique, rythmefacturation) VALUES
-    ('CA67 ', 'Boucle d''identification', 10, '2000-01-01', NULL, 'IDEN', 'BOUCLE', true, 1, 1, 1, NULL, 'A'),
-    ('CA67 ', 'CVO bovine', 3, '2000-01-01', NULL, 'IDEN', 'CVOBOV', false, 1, 1, 2, NULL, 'A');
+    ('CA67 ', 'Boucle d''identification', 10, '2000-01-01', NULL, 'IDEN', 'BOUCLE', true, 1, 1, 1, 'BOUCLE-ID', 'A'),
+    ('CA67 ', 'CVO bovine', 3, '2000-01-01', NULL, 'IDEN', 'CVOBOV', false, 1, 1, 2, 'CVO-BOV', 'A');
+-- The same two products in Octagri (with their prices) and in the Muse accounting.
+INSERT INTO octagri.produit (idproduit, identifianttechnique, libelle, codetva, libelletva) VALUES
+    (1, 'BOUCLE-ID', 'Boucle', 'T20', 'TVA 20'), (2, 'CVO-BOV', 'CVO bovine', 'T55', 'TVA 5,5');
+INSERT INTO octagri.tarif_produit (idproduit, dtdebut, dtfin, prixunitaireht) VALUES (1, '2020-01-01', NULL, 10), (2, '2020-01-01', NULL, 3);
+INSERT INTO muse.produit (coetab, cocomp, coprod, libell) VALUES ('067', '01', 'BOUCLE-ID', 'Boucle'), ('067', '01', 'CVO-BOV', 'CVO bovine');

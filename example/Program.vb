@@ -61,15 +61,25 @@ Namespace Global.Lordaren.Facturation.Example
             Console.WriteLine("Demande de facturation {0} validée : {1} facture(s)", demFact.IdDemandeFacturation, demFact.Factures.Count)
 
             ' The billing-request report, to the printer given.
+            ' The PDF queue (cups-pdf) writes each job it prints into the PDF folder of the user's home.
+            Dim pdfFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
+            Dim before = If(Directory.Exists(pdfFolder), Directory.GetFiles(pdfFolder), Array.Empty(Of String)())
             Dim etat As New ListeDemandeFacturation(demFact, printer, 1, False)
-            etat.Print()
+            If Not etat.Print() Then Return Fail("la liste de la demande n'a pas été imprimée")
             Console.WriteLine("Liste de la demande imprimée sur '{0}'", printer)
+            For i = 1 To 30
+                Dim written = If(Directory.Exists(pdfFolder), Directory.GetFiles(pdfFolder).Except(before).ToArray(), Array.Empty(Of String)())
+                If written.Length > 0 Then
+                    Console.WriteLine("PDF : {0}", written(0))
+                    Exit For
+                End If
+                Threading.Thread.Sleep(500)
+            Next
 
             ' The Muse export of the request.
             Dim result = New ExportMuse(demFact).ExporterInterfaceFacture(exportFolder, 0)
-            For Each f In Directory.GetFiles(exportFolder)
-                Console.WriteLine("Export : {0}", f)
-            Next
+            If result Is Nothing OrElse Not result.Passed Then Return Fail("l'export Muse n'a pas été fait")
+            Console.WriteLine("Export Muse : {0} ({1} octets)", result.ZipFile.FullName, result.ZipFile.Length)
             Return 0
         End Function
 

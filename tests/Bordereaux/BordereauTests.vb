@@ -23,7 +23,7 @@ Namespace Bordereaux
             Assert.Equal(36D, bord.MontantTotal)
             Assert.True(bord.SaveToDatabase())
             Assert.Equal(1S, bord.NumeroOrdre)
-            Assert.Equal("BO001-06726", bord.LibelleNumeroBordereauComplet)
+            Assert.Equal("BO001-CAB26", bord.LibelleNumeroBordereauComplet)
             Assert.Equal(3L, CLng(Sql("SELECT count(*) FROM dbo.fac_paiement WHERE cdbordereau = $1", bord.IdBordereau)))
             ' Its payments are no longer candidates for another bordereau.
             Assert.Equal(0, PaiementCollection.Load("C", typCot).Count)
@@ -59,13 +59,13 @@ Namespace Bordereaux
             Assert.Empty(FactureCollection.LoadCotisationsPayeBordereauPeriode(New Annee(2026), Orga, bovins, New Date(2026, 5, 1), New Date(2026, 5, 31)))
 
             ' Bordereaux whose invoices all hold a Muse title: none until the titles are entered.
-            Assert.Empty(BordereauCollection.LoadTitresCompletes(New Annee(2026), Compta067, False, False))
+            Assert.Empty(BordereauCollection.LoadTitresCompletes(New Annee(2026), ComptaCab, False, False))
             For Each c In {c1, c2}
                 MettreSousTitre(c.Facture, 900 + c.IdComplementCotisation)
             Next
-            Assert.Equal({bord.IdBordereau}, BordereauCollection.LoadTitresCompletes(New Annee(2026), Compta067, False, False).Select(Function(b) b.IdBordereau).ToArray())
+            Assert.Equal({bord.IdBordereau}, BordereauCollection.LoadTitresCompletes(New Annee(2026), ComptaCab, False, False).Select(Function(b) b.IdBordereau).ToArray())
             ' With the Muse invoice number required, they wait for Muse.
-            Assert.Empty(BordereauCollection.LoadTitresCompletes(New Annee(2026), Compta067, True, False))
+            Assert.Empty(BordereauCollection.LoadTitresCompletes(New Annee(2026), ComptaCab, True, False))
         End Sub
 
         <Fact>

@@ -38,9 +38,9 @@ Namespace Bordereaux
             End Get
         End Property
 
-        Protected Shared ReadOnly Property Compta067 As Comptabilite
+        Protected Shared ReadOnly Property ComptaCab As Comptabilite
             Get
-                Return Comptabilite.GetComptabilite("067")
+                Return Comptabilite.GetComptabilite("CAB")
             End Get
         End Property
 
@@ -117,7 +117,7 @@ Namespace Bordereaux
                                  "dtecheance, moderegroupementfact) VALUES ('CA67 ', '26', $1, '2026-03-05', '2026-03-05', 'F', '2026-04-30', 'NORG') " &
                                  "RETURNING iddemfact", CShort(numTitre)))
             Dim idTitre = CInt(Sql("INSERT INTO dbo.fac_muse_titre (cdcomptabilite, typefacture, exercice, numtitre, dttitre, totalht, totalttc, " &
-                                   "resteapayer) VALUES ('067', 'F', '2026', $1, '2026-03-10', $2, $3, $3) RETURNING idmusetitre",
+                                   "resteapayer) VALUES ('CAB', 'F', '2026', $1, '2026-03-10', $2, $3, $3) RETURNING idmusetitre",
                                    numTitre, fact.Total.HT, fact.Total.Ttc))
             Sql("UPDATE dbo.fac_facture SET cddemandefact = $1, cdmusetitre = $2, dtmiseenfact = '2026-03-05', dtlimitepaiement = '2026-04-30' WHERE idfacture = $3", idDem, idTitre, fact.IdFacture)
             Return idTitre

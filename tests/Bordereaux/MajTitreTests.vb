@@ -29,7 +29,7 @@ Namespace Bordereaux
                 Assert.Equal(ActionFactureTitreMuse.RattacherTitreMuse, f.SaveAction)
             Next
             AssertSaved(col.SaveToDatabase())
-            Dim t801 = TitreMuse.Load(Compta067, New Annee(2026), 801)
+            Dim t801 = TitreMuse.Load(ComptaCab, New Annee(2026), 801)
             Assert.NotNull(t801)
             Assert.Equal(36D, t801.TotalTtc)
             Assert.Equal(2L, CLng(Sql("SELECT count(*) FROM dbo.fac_facture WHERE cdmusetitre = $1", t801.IdMuseTitre)))
@@ -47,7 +47,7 @@ Namespace Bordereaux
             Assert.Equal(ActionFactureTitreMuse.RemplacerTitreMuse, m2.SaveAction)
             Assert.Equal(ActionFactureTitreMuse.RienFaire, m1.SaveAction)
             AssertSaved(col.SaveToDatabase())
-            Dim t802 = TitreMuse.Load(Compta067, New Annee(2026), 802)
+            Dim t802 = TitreMuse.Load(ComptaCab, New Annee(2026), 802)
             Assert.Equal(t802.IdMuseTitre, CInt(Sql("SELECT cdmusetitre FROM dbo.fac_facture WHERE idfacture = $1", f2.IdFacture)))
             Assert.Equal(24D, TitreMuse.Load(t801.IdMuseTitre).TotalTtc)
 

@@ -11,12 +11,12 @@ Namespace Bordereaux
 
         <Fact>
         Public Sub BalanceFile_IsImported_ItsLinesFindTheirTitle_AndTheTitleMarksItsInvoiceUnpaidWithThePartPaid()
-            ' The balance lines name their accounting by the code Lordaren.Facturation reads as the Lordaren one
-            ' (BaseResteMuse.IdentifiantTitre): here Muse numbers the accounting 067 as 067/067.
-            Sql("UPDATE muse.comptabilite SET cocomp = '067' WHERE cdcomptabilite = '067'")
+            ' The balance lines give the Muse establishment and accounting of their title (here 067/067), from which
+            ' Muse knows the Lordaren accounting.
+            Sql("UPDATE muse.comptabilite SET cocomp = '067' WHERE cdcomptabilite = 'CAB'")
             ' A title of June 2026 (no longer recent), issued by Muse for 24.00 TTC.
             Dim fact = FactureEnregistree(2, 0)
-            Dim titre As New TitreMuse(Compta067, FacturePaiementMuse.Load(fact.IdFacture), New DateOnly(2026, 6, 1), 704)
+            Dim titre As New TitreMuse(ComptaCab, FacturePaiementMuse.Load(fact.IdFacture), New DateOnly(2026, 6, 1), 704)
             TitreMuseTests.TitreDansMuse(New DateOnly(2026, 6, 1), 704, 20D, 24D)
             titre.LoadFromMuse()
             AssertSaved(titre.SaveToDatabase())

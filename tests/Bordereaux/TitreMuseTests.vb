@@ -16,10 +16,10 @@ Namespace Bordereaux
         Friend Shared Sub TitreDansMuse(dtTitre As DateOnly, numTitre As Integer, montantHt As Decimal, montantTtc As Decimal)
             Sql("INSERT INTO muse.liquidation (coetab, cocomp, tyliqu, exerci, joliqu, nuliqu, numand, nutitr, dtliqu, natier, cotier, nufact, " &
                 "mtht, mtttc, lettra, nupiec) SELECT c.coetab, c.cocomp, 'TR', $1, 'VT', $2, $3, $4, $5, 'M', 'OCT002', $6, $7, $8, NULL, 12 " &
-                "FROM muse.comptabilite c WHERE c.cdcomptabilite = '067'",
+                "FROM muse.comptabilite c WHERE c.cdcomptabilite = 'CAB'",
                 dtTitre.Year, "L" & numTitre, CStr(numTitre), numTitre, dtTitre.ToDateTime(TimeOnly.MinValue), "F-" & numTitre, montantHt, montantTtc)
             Sql("INSERT INTO muse.piece_vente (coetab, cocomp, exerci, nupiec, dtpiec, natier, cotier, nurib) SELECT c.coetab, c.cocomp, $1, 12, $2, 'M', " &
-                "'OCT002', 3 FROM muse.comptabilite c WHERE c.cdcomptabilite = '067'",
+                "'OCT002', 3 FROM muse.comptabilite c WHERE c.cdcomptabilite = 'CAB'",
                 dtTitre.Year, dtTitre.ToDateTime(TimeOnly.MinValue))
             Sql("INSERT INTO muse.rib (coetab, natier, cotier, nurib, tyrib, iban, bic, libban, rum) VALUES " &
                 "('067', 'M', 'OCT002', 3, 'PR', 'FR7612345000010000000000193', 'BILLFRPPXXX', 'Banque de l''Ill', 'RUM-OCT002-3')")
@@ -30,7 +30,7 @@ Namespace Bordereaux
             Dim f1 = FactureEnregistree(2, 0)       ' 24.00 TTC
             Dim f2 = FactureEnregistree(1, 4)       ' 12.00 + 12.66 TTC
             Dim dtTitre = DateOnlyHelper.Now.AddDays(-5)
-            Dim titre As New TitreMuse(Compta067, FacturePaiementMuse.Load(f1.IdFacture), dtTitre, 701)
+            Dim titre As New TitreMuse(ComptaCab, FacturePaiementMuse.Load(f1.IdFacture), dtTitre, 701)
             titre.AjouterFacture(FacturePaiementMuse.Load(f2.IdFacture))
             Assert.Equal(48.66D, titre.TotalTtc)
             Assert.Equal(42D, titre.TotalHT)
@@ -44,9 +44,9 @@ Namespace Bordereaux
             Assert.Equal(48.66D, relu.TotalTtc)
             Assert.True(relu.TitreRecent)
             Assert.True(relu.EstUtilise)
-            Assert.Equal(titre.IdMuseTitre, TitreMuse.Load(Compta067, New Annee(dtTitre), 701).IdMuseTitre)
-            Assert.True(TitreMuse.NumTitreExists(Compta067, New Annee(dtTitre), 701, 0))
-            Assert.False(TitreMuse.NumTitreExists(Compta067, New Annee(dtTitre), 701, titre.IdMuseTitre))
+            Assert.Equal(titre.IdMuseTitre, TitreMuse.Load(ComptaCab, New Annee(dtTitre), 701).IdMuseTitre)
+            Assert.True(TitreMuse.NumTitreExists(ComptaCab, New Annee(dtTitre), 701, 0))
+            Assert.False(TitreMuse.NumTitreExists(ComptaCab, New Annee(dtTitre), 701, titre.IdMuseTitre))
             Assert.True(Facture.TitreExists(Facture.Load(f1.IdFacture)))
             Assert.Equal(0, TitreMuse.GetCountPaiements(relu, "MUSE"))
 
@@ -87,7 +87,7 @@ Namespace Bordereaux
         Public Sub DirectDebitTitle_RefreshedFromMuse_KeepsItsSepaMandate()
             Dim fact = FactureEnregistree(1, 0, "P")
             Dim dtTitre = DateOnlyHelper.Now.AddDays(-3)
-            Dim titre As New TitreMuse(Compta067, FacturePaiementMuse.Load(fact.IdFacture), dtTitre, 702)
+            Dim titre As New TitreMuse(ComptaCab, FacturePaiementMuse.Load(fact.IdFacture), dtTitre, 702)
             AssertSaved(titre.SaveToDatabase())
             TitreDansMuse(dtTitre, 702, 10D, 12D)
 
@@ -114,7 +114,7 @@ Namespace Bordereaux
             ' A direct-debit title older than two months takes no SEPA data from Muse.
             Dim ancienne = FactureEnregistree(2, 0, "P")
             Dim dtAncien = DateOnlyHelper.Now.AddMonths(-3)
-            Dim titreAncien As New TitreMuse(Compta067, FacturePaiementMuse.Load(ancienne.IdFacture), dtAncien, 705)
+            Dim titreAncien As New TitreMuse(ComptaCab, FacturePaiementMuse.Load(ancienne.IdFacture), dtAncien, 705)
             AssertSaved(titreAncien.SaveToDatabase())
             Sql("INSERT INTO muse.liquidation (coetab, cocomp, tyliqu, exerci, joliqu, nuliqu, numand, nutitr, dtliqu, natier, cotier, nufact, mtht, mtttc, nupiec) " &
                 "VALUES ('067', '01', 'TR', $1, 'VT', 'L705', '705', 705, $2, 'M', 'OCT002', 'F-705', 20, 24, 12)", dtAncien.Year, dtAncien.ToDateTime(TimeOnly.MinValue))
@@ -128,12 +128,12 @@ Namespace Bordereaux
         Public Sub Title_Rules_RefuseADuplicateNumber_AnInvoiceOfAnotherType_AndTheDeletionOfAUsedTitle()
             Dim f1 = FactureEnregistree(2, 0)
             Dim dtTitre = New DateOnly(2026, 6, 1)
-            Dim titre As New TitreMuse(Compta067, FacturePaiementMuse.Load(f1.IdFacture), dtTitre, 703)
+            Dim titre As New TitreMuse(ComptaCab, FacturePaiementMuse.Load(f1.IdFacture), dtTitre, 703)
             AssertSaved(titre.SaveToDatabase())
 
             ' The same number again in the same accounting and year.
             Dim f2 = FactureEnregistree(1, 0)
-            Dim doublon As New TitreMuse(Compta067, FacturePaiementMuse.Load(f2.IdFacture), dtTitre, 703)
+            Dim doublon As New TitreMuse(ComptaCab, FacturePaiementMuse.Load(f2.IdFacture), dtTitre, 703)
             Assert.False(doublon.SaveToDatabase())
             AssertMessage("Il existe d")
 

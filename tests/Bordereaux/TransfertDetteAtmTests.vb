@@ -46,7 +46,7 @@ Namespace Bordereaux
             Assert.Equal({cotis.IdComplementCotisation}, CotisationCollection.Load(relu, False).Select(Function(c) c.IdComplementCotisation).ToArray())
             Assert.Equal({cotis.Facture.IdFacture}, FactureCollection.Load(relu).Select(Function(f) f.IdFacture).ToArray())
             Assert.Single(BordereauTransDetteAtmCollection.Load(Orga, New Annee(2026)))
-            Assert.Single(BordereauTransDetteAtmCollection.Load(Compta067, New Annee(2026)))
+            Assert.Single(BordereauTransDetteAtmCollection.Load(ComptaCab, New Annee(2026)))
             Assert.Single(BordereauTransDetteAtmCollection.Load(Orga))
 
             ' Validated, then unvalidated.

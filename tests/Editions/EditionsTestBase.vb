@@ -83,26 +83,6 @@ Namespace Editions
             Return TestDatabase.Scalar(query, values)
         End Function
 
-        ''' <summary>
-        ''' Gives the accounting set-up of the chamber (067 in 90_example_data.sql) the code the reports know it by, CAB
-        ''' (Chambre d'agriculture du Bas-Rhin: its logo and header), everywhere the code is stored. Run before any data
-        ''' of the test is read.
-        ''' </summary>
-        Protected Shared Sub CoderComptabiliteChambreCAB()
-            For Each t In {"interservices.comptabilite", "muse.comptabilite"}
-                Sql($"INSERT INTO {t} SELECT (jsonb_populate_record(c, jsonb_build_object('cdcomptabilite', $2::text))).* FROM {t} c WHERE c.cdcomptabilite = $1", "067", "CAB")
-            Next
-            For Each t In {"interservices.options_comptabilite", "interservices.organisme", "dbo.fac_secteur_tva", "dbo.fac_compte_budgetaire",
-                           "dbo.fac_compte_analytique", "dbo.fac_muse_titre", "dbo.fac_muse_reste"}
-                Sql($"UPDATE {t} SET cdcomptabilite = $2 WHERE cdcomptabilite = $1", "067", "CAB")
-            Next
-            For Each t In {"interservices.comptabilite", "muse.comptabilite"}
-                Sql($"DELETE FROM {t} WHERE cdcomptabilite = $1", "067")
-            Next
-            Lordaren.InterServices.Objets.Organisme.ClearCache()
-            Lordaren.InterServices.Objets.Comptabilite.ClearCache()
-        End Sub
-
 #Region "PDF queue"
 
         ''' <summary>The folder cups-pdf writes into (Out ${HOME}/PDF of /etc/cups/cups-pdf.conf, for the user printing).</summary>

@@ -19,7 +19,6 @@ Namespace Editions
         Public Sub New()
             _Handler = Sub(sender, e) _Messages.Add(e.Title & " : " & e.Text)
             AddHandler UserMessage.MessageShown, _Handler
-            CoderComptabiliteChambreCAB()
             ' The reports print dates and amounts in the culture of the user, French for the application.
             _Culture = Globalization.CultureInfo.CurrentCulture
             Globalization.CultureInfo.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("fr-FR")

@@ -9,7 +9,7 @@ Imports Lordaren.InterServices.Objets
 Namespace Exports
 
     ''' <summary>
-    ''' Base of the export tests: the database laid anew (90_example_data.sql: organisation CA67 (accounting 067, Muse
+    ''' Base of the export tests: the database laid anew (90_example_data.sql: organisation CA67 (accounting CAB, Muse
     ''' establishment 067), the herd 67123001 (Octagri OCT001) and the farm 67456002 (OCT002), the prestation IPG, the
     ''' tariffs 1 (tag, 10 € HT, VAT 20 %) and 2 (CVO, 3 € HT, VAT 5.5 %); 60_exports.sql: their Octagri companies and
     ''' Muse tiers and the export parameters), a folder of the test for the files the exports write, and the messages
@@ -69,7 +69,7 @@ Namespace Exports
             End Get
         End Property
 
-        ''' <summary>The accounting of CA67 (067, or CAB after <see cref="ComptabiliteCab"/>).</summary>
+        ''' <summary>The accounting of CA67 (CAB).</summary>
         Protected Shared ReadOnly Property ComptaCA67 As Comptabilite
             Get
                 Return Orga.Comptabilite
@@ -79,14 +79,6 @@ Namespace Exports
         Protected Shared Function Sql(query As String, ParamArray values As Object()) As Object
             Return TestDatabase.Scalar(query, values)
         End Function
-
-        Protected Shared Sub ComptabiliteCab()
-            DonneesExport.ComptabiliteCab()
-        End Sub
-
-        Protected Shared Sub ProduitsConnus()
-            DonneesExport.ProduitsConnus()
-        End Sub
 
         ''' <summary>
         ''' A new invoice of the prestation IPG for a tiers at its billing address, of 2026, value date 2 March 2026, saved, with
@@ -160,36 +152,5 @@ Namespace Exports
         End Function
 
     End Class
-
-    ''' <summary>The rows the export tests add to the example data (shared by the tests' bases).</summary>
-    Friend Module DonneesExport
-
-        ''' <summary>
-        ''' Gives the organisation CA67 the accounting code the module's reports know it by (CAB, with the logo of the
-        ''' Chambre 67): the example's code 067 has no logo, and the lists the exports print refuse it. Same settings,
-        ''' same Muse establishment, same VAT sectors and accounts.
-        ''' </summary>
-        Public Sub ComptabiliteCab()
-            TestDatabase.Scalar("INSERT INTO interservices.comptabilite SELECT (jsonb_populate_record(NULL::interservices.comptabilite, to_jsonb(c) || '{""cdcomptabilite"": ""CAB""}')).* FROM interservices.comptabilite c WHERE c.cdcomptabilite = '067';" &
-                "INSERT INTO interservices.options_comptabilite SELECT (jsonb_populate_record(NULL::interservices.options_comptabilite, to_jsonb(o) || '{""cdcomptabilite"": ""CAB""}')).* FROM interservices.options_comptabilite o WHERE o.cdcomptabilite = '067';" &
-                "UPDATE interservices.organisme SET cdcomptabilite = 'CAB' WHERE cdcomptabilite = '067';" &
-                "UPDATE muse.comptabilite SET cdcomptabilite = 'CAB' WHERE cdcomptabilite = '067';" &
-                "UPDATE dbo.fac_secteur_tva SET cdcomptabilite = 'CAB' WHERE cdcomptabilite = '067';" &
-                "UPDATE dbo.fac_compte_budgetaire SET cdcomptabilite = 'CAB' WHERE cdcomptabilite = '067';" &
-                "UPDATE dbo.fac_compte_analytique SET cdcomptabilite = 'CAB' WHERE cdcomptabilite = '067'")
-        End Sub
-
-        ''' <summary>
-        ''' Gives the two example tariffs the technical identifiers of their products, known to Octagri (same price from
-        ''' 2020) and to Muse accounting 067: BOUCLE-ID (10 € HT) and CVO-BOV (3 € HT).
-        ''' </summary>
-        Public Sub ProduitsConnus()
-            TestDatabase.Scalar("UPDATE dbo.fac_tarif_article SET identifianttechnique = CASE cdreference WHEN 'BOUCLE' THEN 'BOUCLE-ID' ELSE 'CVO-BOV' END")
-            TestDatabase.Scalar("INSERT INTO octagri.produit (idproduit, identifianttechnique, libelle, codetva, libelletva) VALUES (1, 'BOUCLE-ID', 'Boucle', 'T20', 'TVA 20'), (2, 'CVO-BOV', 'CVO bovine', 'T55', 'TVA 5,5')")
-            TestDatabase.Scalar("INSERT INTO octagri.tarif_produit (idproduit, dtdebut, dtfin, prixunitaireht) VALUES (1, '2020-01-01', NULL, 10), (2, '2020-01-01', NULL, 3)")
-            TestDatabase.Scalar("INSERT INTO muse.produit (coetab, cocomp, coprod, libell) VALUES ('067', '01', 'BOUCLE-ID', 'Boucle'), ('067', '01', 'CVO-BOV', 'CVO bovine')")
-        End Sub
-
-    End Module
 
 End Namespace

@@ -50,7 +50,7 @@ Namespace Exports
             Assert.True(New DemFactListeComptaVersXls(fichier, dem).CreateFile())
 
             Dim xls As New ClasseurLu(fichier)
-            Assert.Equal("Demande DF001-06726", xls.NomFeuille)
+            Assert.Equal("Demande DF001-CAB26", xls.NomFeuille)
             Assert.Equal({"Nom Tiers", "Montant", "Objet"}, xls.Ligne(1, 3))
             ' Ordered by Octagri code: OCT001 (2 tags: 24.00 TTC) then OCT002 (12.00 TTC).
             Assert.Equal({"GAEC du Tilleul", "24.00", "Boucles 2026"}, xls.Ligne(2, 3))
@@ -128,8 +128,6 @@ Namespace Exports
 
         <Fact(Skip:="The bordereau's report (BordereauEtat.CheckDataIsValid) copies the invoices through the FastSerializer stand-in, whose copy of a contribution's article dictionary fails (SerializationException: one of the serialized keys is null, Cotisation.InternalDeserializeOwnedData).")>
         Public Sub InvoiceExport_OfABordereau_ZipsTheInvoiceFile_TheListAndThePdf()
-            DonneesExport.ComptabiliteCab()
-            DonneesExport.ProduitsConnus()
             Dim bord = BordereauPaye()
             Dim dest = Path.Combine(_Folder, "out")
 

@@ -23,8 +23,6 @@ Namespace Exports
 
         <Fact>
         Public Sub InvoiceExport_OfABillingRequest_ZipsTheTiersAndInvoiceFiles_TheListAndThePdf()
-            ComptabiliteCab()
-            ProduitsConnus()
             Dim f1 = FactureEnregistree(TiersGaec, "F", 2, 0)
             Dim f2 = FactureEnregistree(TiersEarl, "F", 1, 0, 0.05D)
             Dim dem = DemandeEnregistree("F", "Boucles 2026", f1, f2)
@@ -73,8 +71,6 @@ Namespace Exports
 
         <Fact>
         Public Sub InvoiceExport_RefusesProductsUnknownOrPricedOtherwise_AndTiersWithTwoDiscounts()
-            ComptabiliteCab()
-            ProduitsConnus()
             Dim f1 = FactureEnregistree(TiersGaec, "F", 2, 0)
             Dim dem = DemandeEnregistree("F", "Boucles 2026", f1)
 
@@ -109,8 +105,6 @@ Namespace Exports
 
         <Fact>
         Public Sub InvoiceExport_TiersKnownOnlyAsExternalMuseTiers_IsListedForTheMail()
-            ComptabiliteCab()
-            ProduitsConnus()
             Sql("DELETE FROM muse.tiers WHERE cotier = 'OCT002'")
             Sql("INSERT INTO muse.tiers_externe (coetab, idtiers, natier, cotier, raisoc, commun) VALUES ('067', 4711, 'M', 'OCT002', 'Earl des Vergers', 'Strasbourg')")
             Dim dem = DemandeEnregistree("F", "Boucles 2026", FactureEnregistree(TiersGaec, "F", 2, 0, 0.05D), FactureEnregistree(TiersEarl, "F", 1, 0, 0.05D))

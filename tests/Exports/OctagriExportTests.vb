@@ -16,8 +16,6 @@ Namespace Exports
         ''' into billing, and the products known to Octagri and Muse.
         ''' </summary>
         Private Shared Sub Preparer()
-            ComptabiliteCab()
-            ProduitsConnus()
             Sql("INSERT INTO dbo.prg_utilisateur (iduser, login, nom, courriel, identifiantoctagri) VALUES (1, 'TELLARIO\TEST', 'Utilisateur Test', 'test@localhost', 'OCTUSER1')")
         End Sub
 

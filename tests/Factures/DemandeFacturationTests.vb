@@ -129,7 +129,7 @@ Namespace Factures
             Assert.True(dem.SaveToDatabase())
 
             ' Once the accounting issued a title for the invoice, neither the invoice nor the validation can be taken back.
-            Dim idTitre = CInt(Sql("INSERT INTO dbo.fac_muse_titre (cdcomptabilite, typefacture, exercice, numtitre, dttitre) VALUES ('067', 'P', '2026', 501, '2026-06-01') RETURNING idmusetitre"))
+            Dim idTitre = CInt(Sql("INSERT INTO dbo.fac_muse_titre (cdcomptabilite, typefacture, exercice, numtitre, dttitre) VALUES ('CAB', 'P', '2026', 501, '2026-06-01') RETURNING idmusetitre"))
             Sql("UPDATE dbo.fac_facture SET cdmusetitre = $1 WHERE idfacture = $2", idTitre, f.IdFacture)
             Dim relue = Facture.Load(f.IdFacture)
             Assert.True(relue.HasTitre)

@@ -18,7 +18,7 @@ Namespace Factures
             Assert.True(fact.MettreFacturation(New DateOnly(2026, 3, 10), New DateOnly(2026, 4, 10), Nothing))
             Assert.True(fact.SaveToDatabase())
             Dim idTitre = CInt(Sql("INSERT INTO dbo.fac_muse_titre (cdcomptabilite, typefacture, exercice, numtitre, dttitre, totalht, totalttc, resteapayer) " &
-                                   "VALUES ('067', 'F', '2026', 777, '2026-03-12', 20, 24, 24) RETURNING idmusetitre"))
+                                   "VALUES ('CAB', 'F', '2026', 777, '2026-03-12', 20, 24, 24) RETURNING idmusetitre"))
             Sql("UPDATE dbo.fac_facture SET cdmusetitre = $1 WHERE idfacture = $2", idTitre, fact.IdFacture)
             Return fact
         End Function
@@ -33,7 +33,7 @@ Namespace Factures
             Assert.Equal(fact.IdFacture, lue.IdFacture)
             Assert.Equal(777, lue.NumeroTitre)
             Assert.Single(FactureCollection.LoadTitres(New Annee(2026), Orga, TriState.UseDefault))
-            Assert.Single(FacturePaiementMuseCollection.LoadTitres(Comptabilite.GetComptabilite("067"), TriState.UseDefault))
+            Assert.Single(FacturePaiementMuseCollection.LoadTitres(Comptabilite.GetComptabilite("CAB"), TriState.UseDefault))
             Assert.False(Facture.TitreExists(Facture.Load(fact.IdFacture)))
             Dim titre = Facture.Load(fact.IdFacture).TitreMuse
             Assert.Equal(fact.IdFacture, Assert.Single(FactureCollection.Load(titre)).IdFacture)
@@ -102,7 +102,7 @@ Namespace Factures
             dem.ModeTransmission = "W"
             Assert.True(dem.SaveToDatabase())
             Dim lue = Assert.Single(FacturePaiementOctagriCollection.Load(New Annee(2026), Orga, TriState.False, Nothing))
-            Assert.Single(FacturePaiementOctagriCollection.Load(Comptabilite.GetComptabilite("067"), TriState.UseDefault))
+            Assert.Single(FacturePaiementOctagriCollection.Load(Comptabilite.GetComptabilite("CAB"), TriState.UseDefault))
             Assert.Equal(fact.FactureCleRdoOrEmpty(), lue.FactureCleRDO)
 
             lue.EnregistrePaiementOctagri()

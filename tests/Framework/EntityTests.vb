@@ -66,7 +66,7 @@ Namespace Framework
             Assert.Equal("GAEC du Tilleul", fact.Tiers.Denomination)
             Assert.Equal("67000", fact.Tiers.CodePostal)
             Assert.Equal("Chambre d'agriculture du Bas-Rhin", fact.Organisme.LibelleLong)
-            Assert.Equal("067", fact.Comptabilite.IdComptabilite)
+            Assert.Equal("CAB", fact.Comptabilite.IdComptabilite)
             Assert.Equal("CA67", fact.Comptabilite.GetOptions(DateOnly.FromDateTime(Date.Today)).OctagriPrefixeCodeExterne)
 
             Dim unknown As New Facture With {.NumeroTiers = New IdentifiantTiers("99999999", Lordaren.Core.Entities.TypeTiersEnum.Cheptel)}

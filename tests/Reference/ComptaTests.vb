@@ -10,7 +10,7 @@ Namespace Reference
         <Fact>
         Public Sub VatSector_IsCreatedChangedAndDeleted_AndValidOnlyOnItsPeriod()
             Dim tva As New SecteurTva With {
-                .Comptabilite = Compta067, .CodeTva = "T10", .TauxTva = 0.1D, .Libelle = "TVA intermédiaire 10 %",
+                .Comptabilite = ComptaCab, .CodeTva = "T10", .TauxTva = 0.1D, .Libelle = "TVA intermédiaire 10 %",
                 .DateDebutValidite = New DateOnly(2014, 1, 1), .DateFinValidite = New DateOnly(2025, 12, 31), .TypeSecteurTva = "N"}
             Assert.True(tva.SaveToDatabase())
             Assert.True(tva.IdSecteurTva > 2)
@@ -21,7 +21,7 @@ Namespace Reference
 
             ' The sectors valid on a date, of all accountings or of one.
             Assert.Equal(3, SecteurTvaCollection.Load(New DateOnly(2020, 1, 1)).Count)
-            Assert.Equal({"T20", "T55"}, SecteurTvaCollection.Load(New DateOnly(2026, 1, 1), Compta067).Select(Function(s) s.CodeTva).ToArray())
+            Assert.Equal({"T20", "T55"}, SecteurTvaCollection.Load(New DateOnly(2026, 1, 1), ComptaCab).Select(Function(s) s.CodeTva).ToArray())
             Assert.Equal(3, SecteurTvaCollection.Load().Count)
 
             ' A change seen through the cache, which the save reset.
@@ -32,7 +32,7 @@ Namespace Reference
 
             ' A second T10 over the same years overlaps: refused. One from 2026 is fine.
             Dim suivant As New SecteurTva With {
-                .Comptabilite = Compta067, .CodeTva = "T10", .TauxTva = 0.1D, .Libelle = "TVA 10 %",
+                .Comptabilite = ComptaCab, .CodeTva = "T10", .TauxTva = 0.1D, .Libelle = "TVA 10 %",
                 .DateDebutValidite = New DateOnly(2025, 1, 1), .TypeSecteurTva = "N"}
             Assert.False(suivant.SaveToDatabase())
             Assert.True(MessageShown("les autres p"))
@@ -54,11 +54,11 @@ Namespace Reference
         <Fact>
         Public Sub AnalyticAccount_IsCreatedChangedAndDeleted_OnePeriodPerNumber_AndNotWhileATariffUsesIt()
             Dim cpt As New CompteAnalytique With {
-                .Comptabilite = Compta067, .NumeroCompte = "CONSEIL", .Libelle = "Conseil", .DateDebutValidite = New DateOnly(2020, 1, 1)}
+                .Comptabilite = ComptaCab, .NumeroCompte = "CONSEIL", .Libelle = "Conseil", .DateDebutValidite = New DateOnly(2020, 1, 1)}
             Assert.True(cpt.SaveToDatabase())
-            Assert.Equal(cpt.IdCompteAnalytique, CompteAnalytique.Load(New Date(2024, 5, 1), "067", "CONSEIL").IdCompteAnalytique)
-            Assert.Null(CompteAnalytique.Load(New Date(2019, 5, 1), "067", "CONSEIL"))
-            Assert.Equal(2, CompteAnalytiqueCollection.Load(New DateOnly(2024, 5, 1), Compta067).Count)
+            Assert.Equal(cpt.IdCompteAnalytique, CompteAnalytique.Load(New Date(2024, 5, 1), "CAB", "CONSEIL").IdCompteAnalytique)
+            Assert.Null(CompteAnalytique.Load(New Date(2019, 5, 1), "CAB", "CONSEIL"))
+            Assert.Equal(2, CompteAnalytiqueCollection.Load(New DateOnly(2024, 5, 1), ComptaCab).Count)
             Assert.Single(CompteAnalytiqueCollection.Load(New DateOnly(2019, 5, 1)))
             Assert.Equal(2, CompteAnalytiqueCollection.Load().Count)
 
@@ -67,7 +67,7 @@ Namespace Reference
             Assert.Equal("Conseil d'élevage", CompteAnalytique.GetCompteAnalytique(cpt.IdCompteAnalytique).Libelle)
 
             Dim doublon As New CompteAnalytique With {
-                .Comptabilite = Compta067, .NumeroCompte = "CONSEIL", .Libelle = "Bis", .DateDebutValidite = New DateOnly(2024, 1, 1)}
+                .Comptabilite = ComptaCab, .NumeroCompte = "CONSEIL", .Libelle = "Bis", .DateDebutValidite = New DateOnly(2024, 1, 1)}
             Assert.False(doublon.SaveToDatabase())
             Assert.True(MessageShown("les autres périodes"))
 
@@ -85,12 +85,12 @@ Namespace Reference
         <Fact>
         Public Sub BudgetAccount_IsCreatedChangedAndDeleted_OnePeriodPerNumber_AndNotWhileATariffUsesIt()
             Dim cpt As New CompteBudgetaire With {
-                .Comptabilite = Compta067, .NumeroCompte = "706200", .Libelle = "Ventes", .DateDebutValidite = New DateOnly(2020, 1, 1),
+                .Comptabilite = ComptaCab, .NumeroCompte = "706200", .Libelle = "Ventes", .DateDebutValidite = New DateOnly(2020, 1, 1),
                 .DateFinValidite = New DateOnly(2029, 12, 31)}
             Assert.True(cpt.SaveToDatabase())
-            Assert.Equal(cpt.IdCompteBudgetaire, CompteBudgetaire.Load(New Date(2029, 12, 31), "067", "706200").IdCompteBudgetaire)
-            Assert.Null(CompteBudgetaire.Load(New Date(2030, 1, 1), "067", "706200"))
-            Assert.Equal(2, CompteBudgetaireCollection.Load(New DateOnly(2024, 5, 1), Compta067).Count)
+            Assert.Equal(cpt.IdCompteBudgetaire, CompteBudgetaire.Load(New Date(2029, 12, 31), "CAB", "706200").IdCompteBudgetaire)
+            Assert.Null(CompteBudgetaire.Load(New Date(2030, 1, 1), "CAB", "706200"))
+            Assert.Equal(2, CompteBudgetaireCollection.Load(New DateOnly(2024, 5, 1), ComptaCab).Count)
             Assert.Single(CompteBudgetaireCollection.Load(New DateOnly(2030, 5, 1)))
             Assert.True(cpt.IsValidForDate(New DateOnly(2029, 12, 31)))
             Assert.False(cpt.IsValidForDate(New DateOnly(2030, 1, 1)))
@@ -100,7 +100,7 @@ Namespace Reference
             Assert.Equal("Ventes de matériel", CompteBudgetaire.GetCompteBudgetaire(cpt.IdCompteBudgetaire).Libelle)
 
             Dim suivant As New CompteBudgetaire With {
-                .Comptabilite = Compta067, .NumeroCompte = "706200", .Libelle = "Ventes", .DateDebutValidite = New DateOnly(2029, 6, 1)}
+                .Comptabilite = ComptaCab, .NumeroCompte = "706200", .Libelle = "Ventes", .DateDebutValidite = New DateOnly(2029, 6, 1)}
             Assert.False(suivant.SaveToDatabase())
             Assert.True(MessageShown("les autres périodes"))
             suivant.DateDebutValidite = New DateOnly(2030, 1, 1)

@@ -18,9 +18,9 @@ Namespace Reference
             End Get
         End Property
 
-        Protected Shared ReadOnly Property Compta067 As Comptabilite
+        Protected Shared ReadOnly Property ComptaCab As Comptabilite
             Get
-                Return Comptabilite.GetComptabilite("067")
+                Return Comptabilite.GetComptabilite("CAB")
             End Get
         End Property
 
