@@ -245,13 +245,18 @@ Namespace GallaTor.Extensions
         ''' <summary>String.Format with the invariant culture.</summary>
         <Extension()>
         Public Function ToFormatInvariant(format As String, ParamArray args As Object()) As String
-            Return String.Format(CultureInfo.InvariantCulture, If(format, String.Empty), If(args, New Object() {Nothing}))
+            Return String.Format(CultureInfo.InvariantCulture, LineBreaks(format), If(args, New Object() {Nothing}))
+        End Function
+
+        ''' <summary>The format with its "\n" (written so in Visual Basic strings, which have no escapes) as line breaks.</summary>
+        Private Function LineBreaks(format As String) As String
+            Return If(format, String.Empty).Replace("\n", vbCrLf, StringComparison.Ordinal)
         End Function
 
         ''' <summary>String.Format with the current culture.</summary>
         <Extension()>
         Public Function ToFormat(format As String, ParamArray args As Object()) As String
-            Return String.Format(CultureInfo.CurrentCulture, If(format, String.Empty), If(args, New Object() {Nothing}))
+            Return String.Format(CultureInfo.CurrentCulture, LineBreaks(format), If(args, New Object() {Nothing}))
         End Function
 
         ''' <summary>At most <paramref name="length"/> characters (Nothing gives an empty string).</summary>
