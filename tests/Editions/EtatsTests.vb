@@ -191,7 +191,8 @@ Namespace Editions
                 Dim texte = TextePdf(ImprimerEtat(etat, "GAEC du Tilleul"))
                 Assert.Contains("Liste des factures impayées", texte)
                 ' The two unpaid invoices, oldest first, with what is left to pay; the paid one (36,00) is left out.
-                Assert.Matches("(?s)" & f1.LibelleNumeroOrdreComplet & ".*36,66 €\s+36,66 €.*" & f2.LibelleNumeroOrdreComplet & ".*12,00 €\s+12,00 €", texte)
+                ' Each cell of the invoice holds two lines: its number is under the amounts.
+                Assert.Matches("(?s)36,66 €\s+36,66 €\s+" & f1.LibelleNumeroOrdreComplet & ".*12,00 €\s+12,00 €\s+" & f2.LibelleNumeroOrdreComplet, texte)
                 Assert.Matches("Agent comptable de la Chambre 67.*48,66 €", texte)
                 Assert.DoesNotContain("36,00", texte)
                 Assert.Contains("Chambre d'agriculture du Bas-Rhin", texte)

@@ -126,7 +126,7 @@ Namespace Exports
             Assert.False(aucun.Exists)
         End Sub
 
-        <Fact(Skip:="The bordereau's report (BordereauEtat.CheckDataIsValid) copies the invoices through the FastSerializer stand-in, whose copy of a contribution's article dictionary fails (SerializationException: one of the serialized keys is null, Cotisation.InternalDeserializeOwnedData).")>
+        <Fact>
         Public Sub InvoiceExport_OfABordereau_ZipsTheInvoiceFile_TheListAndThePdf()
             Dim bord = BordereauPaye()
             Dim dest = Path.Combine(_Folder, "out")
