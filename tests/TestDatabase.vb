@@ -87,7 +87,7 @@ Public MustInherit Class DatabaseTest
     Implements IDisposable
 
     Private ReadOnly _Messages As New List(Of String)
-    Private ReadOnly _Handler As EventHandler(Of GallaTor.UI.Core.UserMessageEventArgs) = Sub(sender, e) _Messages.Add(e.Text)
+    Private ReadOnly _Handler As EventHandler(Of GallaTor.UI.Core.UserMessageEventArgs) = Sub(sender, e) _Messages.Add(e.Title & " : " & e.Text)
 
     Protected Sub New()
         AddHandler GallaTor.UI.Core.UserMessage.MessageShown, _Handler
@@ -117,6 +117,13 @@ Public MustInherit Class DatabaseTest
         RemoveHandler GallaTor.UI.Core.UserMessage.MessageShown, _Handler
         Lordaren.Core.UserContext.SignIn(Nothing)
     End Sub
+
+    ''' <summary>The messages the module showed (title : text) since the test began or was last told.</summary>
+    Protected ReadOnly Property Messages As List(Of String)
+        Get
+            Return _Messages
+        End Get
+    End Property
 
     ''' <summary>True when a message shown since the last call contains <paramref name="part"/>; forgets them.</summary>
     Protected Function MessageShown(part As String) As Boolean

@@ -15,22 +15,9 @@ Namespace Bordereaux
     ''' </summary>
     Public MustInherit Class BordereauxTestBase
         Inherits DatabaseTest
-        Implements IDisposable
 
         ''' <summary>The farm of 90_example_data.sql (an exploitation: no holder number needed).</summary>
         Protected Shared ReadOnly TiersEarl As New IdentifiantTiers("67456002", TypeTiersEnum.Exploitation)
-
-        Private ReadOnly _Messages As New List(Of String)
-        Private ReadOnly _Handler As EventHandler(Of UserMessageEventArgs)
-
-        Protected Sub New()
-            _Handler = Sub(sender, e) _Messages.Add(e.Text)
-            AddHandler UserMessage.MessageShown, _Handler
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            RemoveHandler UserMessage.MessageShown, _Handler
-        End Sub
 
         Protected Shared ReadOnly Property Orga As Organisme
             Get
@@ -46,15 +33,15 @@ Namespace Bordereaux
 
         ''' <summary>Checks that a message shown since the last call contains <paramref name="part"/>; forgets them.</summary>
         Protected Sub AssertMessage(part As String)
-            Dim shown = String.Join(" | ", _Messages)
-            _Messages.Clear()
+            Dim shown = String.Join(" | ", Messages)
+            Messages.Clear()
             Assert.True(shown.Contains(part, StringComparison.Ordinal), "Message expected: " & part & "; shown: " & shown)
         End Sub
 
         ''' <summary>Checks that a save went through, telling the messages the module showed when it did not.</summary>
         Protected Sub AssertSaved(saved As Boolean)
-            Dim shown = String.Join(" | ", _Messages)
-            _Messages.Clear()
+            Dim shown = String.Join(" | ", Messages)
+            Messages.Clear()
             Assert.True(saved, "Not saved; messages: " & shown)
         End Sub
 

@@ -11,14 +11,8 @@ Namespace Editions
     ''' <summary>The four printed reports, built from data the tests make, printed to the PDF queue (job 15).</summary>
     Public Class EtatsTests
         Inherits EditionsTestBase
-        Implements IDisposable
-
-        Private ReadOnly _Messages As New List(Of String)
-        Private ReadOnly _Handler As EventHandler(Of UserMessageEventArgs)
 
         Public Sub New()
-            _Handler = Sub(sender, e) _Messages.Add(e.Title & " : " & e.Text)
-            AddHandler UserMessage.MessageShown, _Handler
             ' The reports print dates and amounts in the culture of the user, French for the application.
             _Culture = Globalization.CultureInfo.CurrentCulture
             Globalization.CultureInfo.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("fr-FR")
@@ -26,15 +20,15 @@ Namespace Editions
 
         Private ReadOnly _Culture As Globalization.CultureInfo
 
-        Public Sub Dispose() Implements IDisposable.Dispose
-            RemoveHandler UserMessage.MessageShown, _Handler
+        Public Overrides Sub Dispose()
+            MyBase.Dispose()
             Globalization.CultureInfo.CurrentCulture = _Culture
         End Sub
 
         ''' <summary>Prints a report to the PDF queue and gives the PDF of its job (its text holds <paramref name="marqueur"/>).</summary>
         Private Function ImprimerEtat(etat As GallaTor.Objets.Editions.BaseEtat, marqueur As String) As String
             Dim avant = FichiersPdf()
-            Assert.True(etat.Print(), "Messages : " & String.Join(" | ", _Messages))
+            Assert.True(etat.Print(), "Messages : " & String.Join(" | ", Messages))
             Dim pdf = AttendrePdf(avant, marqueur)
             ' The PDF has the pages the report counted, and printed.
             Assert.True(etat.NombrePages > 0)
@@ -131,12 +125,12 @@ Namespace Editions
             Dim vide As New Bordereau(typCot, "P", New Annee(2026))
             Assert.Equal(0, vide.Factures.Count)
             Dim avant = FichiersPdf()
-            _Messages.Clear()
+            Messages.Clear()
             Using etat As New BordereauEtat(vide, Imprimante, 1)
                 Assert.False(etat.Print())
                 Assert.Equal(0, etat.NombrePagesImprimees)
             End Using
-            Assert.NotEmpty(_Messages)
+            Assert.NotEmpty(Messages)
             Threading.Thread.Sleep(2000)
             Assert.Empty(FichiersPdf().Where(Function(f) Not avant.Contains(f) AndAlso TextePdf(f).Contains("Cotisation identification bovine 2026")))
 
@@ -162,7 +156,7 @@ Namespace Editions
             p.CodeTypePaiement = "P"
             p.Origine = "SERV"
             If Not payee Then p.DateConstatIncidentPaiement = New DateOnly(2026, 4, 10)
-            Assert.True(p.SaveToDatabase(), String.Join(" | ", _Messages))
+            Assert.True(p.SaveToDatabase(), String.Join(" | ", Messages))
             ' Stored as the invoice stores them (written here: saving a payment does not store them on its invoice).
             Dim relue = Facture.Load(f.IdFacture)
             relue.RecalculTotaux()
@@ -232,19 +226,19 @@ Namespace Editions
             cotis.AvecNombreBovins = True
             cotis.UbeVache = 10
             cotis.AvecCvoBovins = True
-            Assert.True(cotis.SaveToDatabase(), String.Join(" | ", _Messages))
+            Assert.True(cotis.SaveToDatabase(), String.Join(" | ", Messages))
             PaiementValide(cotis.Facture, cotis.Facture.Total.Ttc, New Date(2026, 3, 20))
             Dim bord As New Bordereau(TypeCotisation.GetTypeCotisation(1), "C", New Annee(2026))
-            Assert.True(bord.SaveToDatabase(), String.Join(" | ", _Messages))
+            Assert.True(bord.SaveToDatabase(), String.Join(" | ", Messages))
             Assert.True(bord.ValiderBordereau())
 
             Dim bordAtm As New BordereauAtm() With {.Organisme = Orga, .AnneeComptable = New Annee(2026), .DateClotureCompte = New DateOnly(2026, 3, 31),
                                                     .Description = "Reversement CVO 1er trimestre"}
-            Assert.True(bordAtm.SaveToDatabase(), String.Join(" | ", _Messages))
+            Assert.True(bordAtm.SaveToDatabase(), String.Join(" | ", Messages))
             Dim lu = Bordereau.Load(bord.IdBordereau)
-            Assert.True(lu.ReverserAtm(bordAtm), String.Join(" | ", _Messages))
-            Assert.True(lu.SaveToDatabase(), String.Join(" | ", _Messages))
-            Assert.True(New BordereauAtmDetail(bordAtm, New Annee(2026)).SaveToDatabase(), String.Join(" | ", _Messages))
+            Assert.True(lu.ReverserAtm(bordAtm), String.Join(" | ", Messages))
+            Assert.True(lu.SaveToDatabase(), String.Join(" | ", Messages))
+            Assert.True(New BordereauAtmDetail(bordAtm, New Annee(2026)).SaveToDatabase(), String.Join(" | ", Messages))
             bordAtm = BordereauAtm.Load(bordAtm.IdBordereauAtm)
             Assert.Equal(1, bordAtm.NombreElements)
             Dim cvo = bordAtm.CvoTotal.HT.ToString("N2", Globalization.CultureInfo.GetCultureInfo("fr-FR"))
@@ -268,11 +262,11 @@ Namespace Editions
             Assert.Throws(Of InvalidOperationException)(Function() New BordereauAtmEtat(bordAtm, Imprimante, 1, ModeleBordereauAtm.NonDefini))
             Dim vide As New BordereauAtm() With {.Organisme = Orga, .AnneeComptable = New Annee(2026), .DateClotureCompte = New DateOnly(2026, 3, 31)}
             Assert.True(vide.SaveToDatabase())
-            _Messages.Clear()
+            Messages.Clear()
             Using etat As New BordereauAtmEtat(vide, Imprimante, 1, ModeleBordereauAtm.Cheptels)
                 Assert.False(etat.Print())
             End Using
-            Assert.NotEmpty(_Messages)
+            Assert.NotEmpty(Messages)
         End Sub
 
     End Class

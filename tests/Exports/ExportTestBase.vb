@@ -23,13 +23,9 @@ Namespace Exports
         Protected Shared ReadOnly TiersGaec As New IdentifiantTiers("67123001", TypeTiersEnum.Cheptel)
         Protected Shared ReadOnly TiersEarl As New IdentifiantTiers("67456002", TypeTiersEnum.Exploitation)
 
-        Private ReadOnly _Messages As New List(Of String)
-        Private ReadOnly _Handler As EventHandler(Of UserMessageEventArgs)
         Private ReadOnly _Folder As String
 
         Protected Sub New()
-            _Handler = Sub(sender, e) _Messages.Add(e.Title & " | " & e.Text)
-            AddHandler UserMessage.MessageShown, _Handler
             _Folder = Path.Combine(Path.GetTempPath(), "lordaren-exports-" & Guid.NewGuid().ToString("N"))
             Directory.CreateDirectory(_Folder)
             UserMessage.InputReader = New StringReader(String.Empty)
@@ -37,7 +33,6 @@ Namespace Exports
 
         Public Overrides Sub Dispose()
             MyBase.Dispose()
-            RemoveHandler UserMessage.MessageShown, _Handler
             UserMessage.InputReader = Nothing
             If Directory.Exists(_Folder) Then Directory.Delete(_Folder, True)
         End Sub
@@ -53,13 +48,6 @@ Namespace Exports
         Protected ReadOnly Property FichiersEcrits As String()
             Get
                 Return Directory.GetFileSystemEntries(_Folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f, StringComparer.Ordinal).ToArray()
-            End Get
-        End Property
-
-        ''' <summary>The messages shown during the test (title | text).</summary>
-        Protected ReadOnly Property Messages As List(Of String)
-            Get
-                Return _Messages
             End Get
         End Property
 

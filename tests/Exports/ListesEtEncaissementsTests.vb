@@ -67,7 +67,6 @@ Namespace Exports
     ''' </summary>
     Public Class BordereauExportTests
         Inherits Bordereaux.BordereauxTestBase
-        Implements IDisposable
 
         Private ReadOnly _Folder As String = Path.Combine(Path.GetTempPath(), "lordaren-exports-" & Guid.NewGuid().ToString("N"))
 
@@ -75,7 +74,7 @@ Namespace Exports
             Directory.CreateDirectory(_Folder)
         End Sub
 
-        Public Shadows Sub Dispose() Implements IDisposable.Dispose
+        Public Overrides Sub Dispose()
             MyBase.Dispose()
             If Directory.Exists(_Folder) Then Directory.Delete(_Folder, True)
         End Sub
