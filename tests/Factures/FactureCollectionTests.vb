@@ -11,6 +11,19 @@ Namespace Factures
         Inherits FactureTestBase
 
         <Fact>
+        Public Sub Sort_OnAnAmountLabel_ComparesTheAmounts_NotTheText()
+            ' 12,00 €, 120,00 € and 24,00 € as text; the label's SortType (Decimal) orders them as amounts.
+            Dim col = FactureCollection.NewInstance()
+            For Each nb In {10D, 1D, 2D}
+                col.Add(NouvelleFacture(TiersGaec, "F", nb, 0))
+            Next
+            col.Sort(NameOf(Facture.LibelleNetTtc), System.ComponentModel.ListSortDirection.Ascending)
+            Assert.Equal({12D, 24D, 120D}, col.Select(Function(f) f.Net.Ttc).ToArray())
+            col.Sort(NameOf(Facture.LibelleNetTtc), System.ComponentModel.ListSortDirection.Descending)
+            Assert.Equal({120D, 24D, 12D}, col.Select(Function(f) f.Net.Ttc).ToArray())
+        End Sub
+
+        <Fact>
         Public Sub LotTotals_AllocationsTariffsAndCvo_AddUpTheInvoicesArticles()
             Dim f1 = NouvelleFacture(TiersGaec, "F", 2, 4) : Assert.True(f1.SaveToDatabase())
             Dim f2 = NouvelleFacture(TiersEarl, "F", 1, 2) : Assert.True(f2.SaveToDatabase())

@@ -442,7 +442,9 @@ Namespace GallaTor.Objets.Core
         End Function
 
         Private Shared Function ToDecimal(v As Object) As Decimal
-            If TypeOf v Is String Then Return Decimal.Parse(DirectCast(v, String), Globalization.NumberStyles.Any, Globalization.CultureInfo.CurrentCulture)
+            ' A label ("1 234,50 €") is read without its currency or unit text.
+            If TypeOf v Is String Then Return Decimal.Parse(New String(DirectCast(v, String).Where(Function(c) Char.IsDigit(c) OrElse "-.,".Contains(c)).ToArray()),
+                                                            Globalization.NumberStyles.Number, Globalization.CultureInfo.CurrentCulture)
             Return Convert.ToDecimal(v, Globalization.CultureInfo.InvariantCulture)
         End Function
 
