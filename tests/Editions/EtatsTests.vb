@@ -109,7 +109,7 @@ Namespace Editions
             End Using
 
             ' The cover alone, written to a PDF file (ImprimerPdf) instead of the printer.
-            Dim fichier = IO.Path.Combine(IO.Path.GetTempPath(), $"wedit-bordereau-{Guid.NewGuid():N}.pdf")
+            Dim fichier = IO.Path.Combine(IO.Path.GetTempPath(), $"bordereau-{Guid.NewGuid():N}.pdf")
             Try
                 Using etat As New BordereauEtat(bord, Imprimante, 1, "C", True)
                     Assert.True(etat.ImprimerPdf(fichier))
