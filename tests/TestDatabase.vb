@@ -16,12 +16,19 @@ Public NotInheritable Class TestDatabase
     Private Sub New()
     End Sub
 
-    Public Shared ReadOnly Property ConnectionString As String
-        Get
-            Return If(Environment.GetEnvironmentVariable("LORDAREN_CONNECTION_STRING"),
-                      "Host=localhost;Port=5432;Database=lordaren;Username=lordaren;Password=lordaren")
-        End Get
-    End Property
+    ''' <summary>
+    ''' The database of the tests (setting LORDAREN_TEST_CONNECTION_STRING, else the module's own), which the module
+    ''' is pointed at too: the tests leave the database of the application as it is.
+    ''' </summary>
+    Public Shared ReadOnly Property ConnectionString As String = PointModuleAtTestDatabase()
+
+    Private Shared Function PointModuleAtTestDatabase() As String
+        Dim cs = If(Environment.GetEnvironmentVariable("LORDAREN_TEST_CONNECTION_STRING"),
+                    If(Environment.GetEnvironmentVariable("LORDAREN_CONNECTION_STRING"),
+                       "Host=localhost;Port=5432;Database=lordaren;Username=lordaren;Password=lordaren"))
+        Environment.SetEnvironmentVariable("LORDAREN_CONNECTION_STRING", cs)
+        Return cs
+    End Function
 
     ''' <summary>The root folder of the repository (the one that holds database/).</summary>
     Public Shared Function RepositoryFolder() As String
