@@ -165,6 +165,15 @@ Namespace Editions
             Assert.Equal(vues.OrderByDescending(Function(v) v.DateHeureEdition).Select(Function(v) (v.Id, v.Rang)), vues.Select(Function(v) (v.Id, v.Rang)))
             Assert.Empty(EditHistoViewFactCollection.LoadAttenteReponse(Date.Now.AddMinutes(1), ModelesTest.CodeCourrierTiers, New Annee(2026), Departement.Aucun))
             Assert.Single(EditHistoViewFactCollection.LoadAttenteReponse(Date.Now.AddMinutes(1), ModelesTest.CodeAppelCotisation, New Annee(2026), Departement.Aucun))
+
+            ' A letter about a direct-debit membership: linked to nothing either, found through the membership's tiers.
+            Dim adh As New Lordaren.Facturation.Objets.AdhesionPrelAuto(Lordaren.InterServices.Objets.Organisme.GetOrganisme("CA67 "),
+                Lordaren.Facturation.Objets.CategoriePrestation.GetCategoriePrestation(Lordaren.InterServices.Objets.Organisme.GetOrganisme("CA67 "), "IDEN"),
+                cotis.NumeroTiers)
+            Dim lettre = DirectCast(New GrpAdhesionPrelAutoTest(New Annee(2026)).HistoriserEdition(adh, ModeEdition.Ponctuelle, False), EditHistoFact)
+            Assert.Equal(LinkedObject.NoLink, lettre.ExternalLink.TypeObjet)
+            Assert.Equal(ModelesTest.CodeAdhesionPrelAuto, CInt(Sql("SELECT cdmodele FROM dbo.fac_edi_histo WHERE idedithisto = $1", lettre.Id)))
+            Assert.Contains(lettre.Id, EditHistoFactCollection.Load(cotis.Tiers).Select(Function(h) h.Id))
         End Sub
 
     End Class

@@ -25,6 +25,8 @@ Namespace Editions
 
         ''' <summary>A letter to a tiers, linked to no entity.</summary>
         Public Const CodeCourrierTiers As Integer = 104
+        ''' <summary>Letter confirming a direct-debit membership.</summary>
+        Public Const CodeAdhesionPrelAuto As Integer = 105
 
         Public Shared Function CheminModele(code As Integer) As String
             Return Path.Combine(TestDatabase.RepositoryFolder(), "tests", "Editions", "Modeles", code.ToString(Globalization.CultureInfo.InvariantCulture) & ".txt")
@@ -288,6 +290,39 @@ Namespace Editions
         Protected Overrides ReadOnly Property InternalCodeModele As Integer
             Get
                 Return ModelesTest.CodeCourrierTiers
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property Annees As AnneeCollection
+            Get
+                Return New AnneeCollection(New Annee(2025), New Annee(2027))
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property TypeDocument As TypeDocEdit
+            Get
+                Return TypeDocEdit.NonDefini
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property CodeOrganisme As String
+            Get
+                Return "CA67 "
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>The group of documents of the letters confirming a direct-debit membership (model 105).</summary>
+    Public NotInheritable Class GrpAdhesionPrelAutoTest
+        Inherits GrpBaseAdhesionPrelAuto
+
+        Public Sub New(annee As Annee)
+            MyBase.New(annee)
+        End Sub
+
+        Protected Overrides ReadOnly Property InternalCodeModele As Integer
+            Get
+                Return ModelesTest.CodeAdhesionPrelAuto
             End Get
         End Property
 
