@@ -179,7 +179,7 @@ Namespace Editions
         End Function
     End Class
 
-    ''' <summary>An order form of the application: its manufacturer order letter is the model 102; it has no other letter.</summary>
+    ''' <summary>An order form of the application: its manufacturer order letter is the model 102, its CVO abandon letter the invoice letter.</summary>
     Public NotInheritable Class BonCommandeTest
         Inherits Lordaren.Facturation.Objets.ModeleCommande.PublipostageBonCommande
 
@@ -190,6 +190,11 @@ Namespace Editions
         Protected Overrides Function LoadBonCommandeFabricant(cde As Commande) As Type
             ArgumentNullException.ThrowIfNull(cde)
             Return GetType(BonFabricantTest)
+        End Function
+
+        Protected Overrides Function LoadLettreAbandonCvo(fact As Facture) As Type
+            ArgumentNullException.ThrowIfNull(fact)
+            Return GetType(LettreFactureTest)
         End Function
     End Class
 

@@ -199,6 +199,12 @@ Namespace Editions
                 commandes.Add(Lordaren.Facturation.Objets.Commande.Load(cde.IdCommande))
             Next
 
+            ' The CVO abandon letter is for an invoice that still has CVO.
+            bon.LoadPublipostageLettreAbandonCvo(NouvelleFacture(TiersEarl, 1, 0))
+            Assert.Null(bon.Publipostage)
+            bon.LoadPublipostageLettreAbandonCvo(NouvelleFacture(TiersEarl, 1, 4))
+            Assert.IsType(Of LettreFactureTest)(bon.Publipostage)
+
             bon.LoadPublipostageBonFabricant(commandes(0))
             Assert.IsType(Of BonFabricantTest)(bon.Publipostage)
             Assert.Equal(ModelesTest.CodeBonFabricant, bon.Publipostage.CodeModele)

@@ -139,7 +139,7 @@ Public MustInherit Class PublipostageBonCommande
 
     Public Sub LoadPublipostageLettreAbandonCvo(fact As Facture)
         If fact Is Nothing Then Throw New ArgumentNullException(NameOf(fact))
-        If fact.HasCvo Then
+        If Not fact.HasCvo Then
             UserMessage.MessageCritical("Edition non cohérente avec le type de facture", "Un publipostage de type <Lettre d'abandon C.V.O> ne peut être chargé que pour une commande ayant encore de la C.V.O !")
             Exit Sub
         End If
