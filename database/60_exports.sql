@@ -14,7 +14,7 @@ ON CONFLICT (cdparam) DO NOTHING;
 -- The Octagri companies of the example tiers: same name and billing address as in the tiers base.
 INSERT INTO octagri.entreprise (codeoctagri, typetiers, numerotiers, numerodetenteur, raisonsociale, denominationcourte,
     adressevoie, codepostal, commune, pays, telephone1, mail, actif) VALUES
-    ('OCT001', 2, '67123001', NULL, 'GAEC du Tilleul', 'GAEC Tilleul', '12 rue des Prés', '67000', 'Strasbourg', 'France',
+    ('OCT001', 2, '67123001', 'FR67001', 'GAEC du Tilleul', 'GAEC Tilleul', '12 rue des Prés', '67000', 'Strasbourg', 'France',
      '0388000001', 'gaec.tilleul@localhost', 1),
     ('OCT002', 1, '67456002', NULL, 'Earl des Vergers', 'Earl Vergers', '3 chemin du Moulin', '67100', 'Strasbourg', 'France',
      '0388000002', 'earl.vergers@localhost', 1);

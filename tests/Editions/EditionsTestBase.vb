@@ -18,7 +18,7 @@ Namespace Editions
         Public Const Imprimante As String = "PDF"
 
         ''' <summary>The tiers of 90_example_data.sql: GAEC du Tilleul and Earl des Vergers.</summary>
-        Protected Shared ReadOnly TiersGaec As New IdentifiantTiers("67123001", TypeTiersEnum.Cheptel)
+        Protected Shared ReadOnly TiersGaec As New IdentifiantTiers("67123001", TypeTiersEnum.Cheptel, "FR67001")
         Protected Shared ReadOnly TiersEarl As New IdentifiantTiers("67456002", TypeTiersEnum.Exploitation)
 
         Protected Sub New()

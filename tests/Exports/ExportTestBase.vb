@@ -20,7 +20,7 @@ Namespace Exports
     Public MustInherit Class ExportTestBase
         Inherits DatabaseTest
 
-        Protected Shared ReadOnly TiersGaec As New IdentifiantTiers("67123001", TypeTiersEnum.Cheptel)
+        Protected Shared ReadOnly TiersGaec As New IdentifiantTiers("67123001", TypeTiersEnum.Cheptel, "FR67001")
         Protected Shared ReadOnly TiersEarl As New IdentifiantTiers("67456002", TypeTiersEnum.Exploitation)
 
         Private ReadOnly _Folder As String

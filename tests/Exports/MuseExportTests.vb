@@ -16,8 +16,8 @@ Namespace Exports
         End Function
 
         ''' <summary>The start of an article line of FACTU.TXT for a tag tariff (BOUCLE-ID, unit price 10 written).</summary>
-        Private Shared Function DebutLigneArticle(codeOctagri As String, numeroTiers As String, quantite As String) As String
-            Return Space(10) & codeOctagri.PadRight(15) & " " & Space(9) & " " & Space(5) & " " & numeroTiers & " " & " " & " " &
+        Private Shared Function DebutLigneArticle(codeOctagri As String, numeroTiers As String, quantite As String, Optional detenteur As Boolean = False) As String
+            Return If(detenteur, numeroTiers.PadRight(9), Space(9)) & " " & codeOctagri.PadRight(15) & " " & Space(9) & " " & Space(5) & " " & numeroTiers & " " & " " & " " &
                    "02032026" & " " & "BOUCLE-ID".PadRight(15) & " " & quantite & " " & "10.000".PadLeft(13) & " " & Space(13) & " "
         End Function
 
@@ -43,7 +43,7 @@ Namespace Exports
             ' One line per article; the unit price is written (EXP_MUSE_FILL_PX_HT); a holder-less tiers leaves the first zone blank.
             Dim factu = Lignes(zip("FACTU.TXT"))
             Assert.Equal(2, factu.Length)
-            Assert.StartsWith(DebutLigneArticle("OCT001", "67123001", "000002"), factu(0))
+            Assert.StartsWith(DebutLigneArticle("OCT001", "67123001", "000002", True), factu(0))
             Assert.StartsWith(DebutLigneArticle("OCT002", "67456002", "000001"), factu(1))
             Assert.Equal(factu(0).Length, factu(1).Length)
             Assert.Contains("GAEC du Tilleul", Text.Encoding.UTF8.GetString(zip("Liste factures DF001-CAB26.xls")))

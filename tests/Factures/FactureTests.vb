@@ -15,7 +15,7 @@ Namespace Factures
         Inherits DatabaseTest
 
         ''' <summary>The tiers of 90_example_data.sql: GAEC du Tilleul.</summary>
-        Protected Shared ReadOnly TiersGaec As New IdentifiantTiers("67123001", TypeTiersEnum.Cheptel)
+        Protected Shared ReadOnly TiersGaec As New IdentifiantTiers("67123001", TypeTiersEnum.Cheptel, "FR67001")
         Protected Shared ReadOnly TiersEarl As New IdentifiantTiers("67456002", TypeTiersEnum.Exploitation)
 
         Protected Sub New()
@@ -82,6 +82,9 @@ Namespace Factures
             Assert.Equal(36.66D, relue.MontantTotal)
             Assert.Equal(36.66D, relue.RestePayer)
             Assert.Equal("67123001", relue.NumeroTiers.Numero)
+            ' The herd keeps its holder number, and so does the tiers read through it.
+            Assert.Equal("FR67001", relue.NumeroTiers.NumeroDetenteur)
+            Assert.Equal("FR67001", relue.Tiers.NumeroTiers.NumeroDetenteur)
             Assert.Equal(36.66D, CDec(Sql("SELECT totalttc FROM dbo.fac_facture WHERE idfacture = $1", fact.IdFacture)))
 
             Dim parNumero = Facture.Load("1", "26", Orga)

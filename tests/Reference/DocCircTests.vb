@@ -8,7 +8,7 @@ Namespace Reference
     Public Class DocCircTests
         Inherits ReferenceTestBase
 
-        Private Shared ReadOnly TiersGaec As New IdentifiantTiers("67123001", CType(2, Lordaren.Core.Entities.TypeTiersEnum))
+        Private Shared ReadOnly TiersGaec As New IdentifiantTiers("67123001", CType(2, Lordaren.Core.Entities.TypeTiersEnum), "FR67001")
 
         Private Shared Function Mouvement(code As String, sens As SensMvtDocCirc, nombre As Decimal, jour As Date, tiers As IdentifiantTiers) As MvtDocCirc
             Return New MvtDocCirc With {.CodeTypeOperation = code, .Sens = sens, .NombreDocuments = nombre, .DateOperation = jour, .NumeroTiers = tiers}

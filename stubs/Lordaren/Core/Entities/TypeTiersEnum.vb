@@ -6,7 +6,8 @@ Namespace Lordaren.Core.Entities
         Tiers = 0
         Exploitation = 1
         Cheptel = 2
-        Detenteur = 3
+        ''' <summary>The same kind as <see cref="Cheptel"/>: the tiers that carries a holder number.</summary>
+        Detenteur = Cheptel
         CGA = 4
         Adherent = 5
         tiersEts = 6
