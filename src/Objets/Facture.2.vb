@@ -424,6 +424,7 @@ Namespace Objets
         End Function
         Protected Overrides Function DependanceUpdateBeforeModifying() As Boolean
             If _Loaded_Articles AndAlso Articles IsNot Nothing AndAlso Articles.IsDirty Then
+                For Each i In Articles.Where(Function(a) a.DataState <> DataState.Deleted) : i.CodeFacture = IdFacture : Next
                 If Not Articles.SaveToDatabase() Then Return False
             End If
             If _Loaded_Diminutions AndAlso Diminutions IsNot Nothing AndAlso Diminutions.IsDirty Then

@@ -61,16 +61,17 @@ Partial Public Class Facture
 
         End If
 
-        If sender Is _Paiements Then
+        If sender Is _Paiements OrElse sender Is _Diminutions Then
+            Dim nomListe = If(sender Is _Paiements, NameOf(Paiements), NameOf(Diminutions))
 
             If Not IsDataSaving Then
                 RecalculTotaux()
             End If
 
             If isUpdatingData Then
-                OnPropertyChangedWithKeepDatastate(NameOf(Paiements))
+                OnPropertyChangedWithKeepDatastate(nomListe)
             Else
-                OnPropertyChanged(NameOf(Paiements))
+                OnPropertyChanged(nomListe)
             End If
         End If
     End Sub

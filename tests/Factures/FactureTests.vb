@@ -99,6 +99,20 @@ Namespace Factures
         End Sub
 
         <Fact>
+        Public Sub Line_AddedToAStoredInvoice_BelongsToIt_AndCounts()
+            Dim fact = NouvelleFacture(TiersGaec, "F", 2, 4)
+            Assert.True(fact.SaveToDatabase())
+            Dim relue = Facture.Load(fact.IdFacture)
+            relue.Articles.Add(New Article With {.NombreElement = 1, .TarifArticle = TarifArticle.GetTarifArticle(1)})
+            Assert.True(relue.SaveToDatabase())
+            Assert.Equal(0L, CLng(Sql("SELECT count(*) FROM dbo.fac_article WHERE cdfacture = 0")))
+            Dim troisLignes = Facture.Load(fact.IdFacture)
+            Assert.Equal(3, troisLignes.Articles.Count)
+            Assert.Equal(48.66D, troisLignes.MontantTotal)
+            Assert.Equal(48.66D, CDec(Sql("SELECT totalttc FROM dbo.fac_facture WHERE idfacture = $1", fact.IdFacture)))
+        End Sub
+
+        <Fact>
         Public Sub InvoiceOfAContribution_LoadsByItsContribution_AndByItsAtmTwin()
             Dim cotisations As New List(Of Cotisation)
             For Each tiers In {TiersGaec, TiersEarl}

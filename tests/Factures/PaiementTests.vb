@@ -77,17 +77,17 @@ Namespace Factures
         End Sub
 
         <Fact>
-        Public Sub Reduction_LowersTheTotalAndBalance_AndLoadsBack()
-            Dim fact = FactureEnFacturation(TiersGaec)
+        Public Sub Reduction_AddedToAStoredInvoice_LowersTheTotalAndBalance_AndLoadsBack()
+            Dim fact = Facture.Load(FactureEnFacturation(TiersGaec).IdFacture)
             Dim dimi As New Diminution With {.CodeFacture = fact.IdFacture, .Commentaire = "Geste commercial"}
             Dim mt As New Montant With {.HT = 10D}
             mt.AppliqueTva(0.2D)
             dimi.MajDiminution(mt)
             fact.Diminutions.Add(dimi)
-            fact.RecalculTotaux()
             Assert.True(fact.SaveToDatabase())
             Assert.Equal(12D, fact.Diminution.Ttc)
             Assert.Equal(24.66D, fact.RestePayer)
+            Assert.Equal(24.66D, CDec(Sql("SELECT totalttc FROM dbo.fac_facture WHERE idfacture = $1", fact.IdFacture)))
 
             Dim relue = Facture.Load(fact.IdFacture)
             Assert.Equal(24.66D, relue.RestePayer)
