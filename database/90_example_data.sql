@@ -49,3 +49,7 @@ INSERT INTO octagri.produit (idproduit, identifianttechnique, libelle, codetva, 
     (1, 'BOUCLE-ID', 'Boucle', 'T20', 'TVA 20'), (2, 'CVO-BOV', 'CVO bovine', 'T55', 'TVA 5,5');
 INSERT INTO octagri.tarif_produit (idproduit, dtdebut, dtfin, prixunitaireht) VALUES (1, '2020-01-01', NULL, 10), (2, '2020-01-01', NULL, 3);
 INSERT INTO muse.produit (coetab, cocomp, coprod, libell) VALUES ('067', '01', 'BOUCLE-ID', 'Boucle'), ('067', '01', 'CVO-BOV', 'CVO bovine');
+-- The user of the settings (.ci/env: LORDAREN_USER_SHORT_NAME=TEST), signed in on the domain, with the identifier Octagri
+-- knows them by: the creator of the Octagri invoices put into billing.
+INSERT INTO dbo.prg_utilisateur (iduser, login, nom, courriel, identifiantoctagri) VALUES
+    (1, 'TELLARIO\TEST', 'Utilisateur Test', 'test@localhost', 'OCTUSER1');

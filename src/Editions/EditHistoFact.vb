@@ -4,6 +4,7 @@ Imports GallaTor.Objets.Editions
 Imports GallaTor.Objets.References
 Imports Lordaren.Core.Entities
 Imports Lordaren.InterServices.Objets
+Imports Microsoft.Extensions.DependencyInjection
 
 Namespace Editions
     ''' <summary>
@@ -413,12 +414,6 @@ Namespace Editions
             End Get
         End Property
 
-        ''' <summary>
-        ''' Chargeur de tiers utilisé pour retrouver le tiers d'une édition lue ; l'application peut le remplacer par
-        ''' celui de ses services.
-        ''' </summary>
-        Public Shared Property TiersLoader As ITiersLoader = New DatabaseTiersLoader()
-
         ''' <summary>Identifiant du tiers destinataire.</summary>
         Public ReadOnly Property NumeroTiers As IdentifiantTiers
             Get
@@ -431,7 +426,8 @@ Namespace Editions
         Public Property Tiers As Tiers
             Get
                 If Not _Loaded_Tiers Then
-                    _Tiers = If(_NumeroTiers Is Nothing OrElse TiersLoader Is Nothing, Nothing, TiersLoader.LoadTiers(_NumeroTiers))
+                    ' The tiers loader is the one the application registered in its services.
+                    _Tiers = If(_NumeroTiers Is Nothing, Nothing, Global.Lordaren.Core.ApplicationServices.Services.GetRequiredService(Of ITiersLoader)().LoadTiers(_NumeroTiers))
                     _Loaded_Tiers = True
                 End If
                 Return _Tiers

@@ -1,6 +1,8 @@
 Imports GallaTor.Objets.Editions
 Imports GallaTor.Objets.References
 Imports Lordaren.Facturation.Editions
+Imports Lordaren.InterServices.Objets
+Imports Microsoft.Extensions.DependencyInjection
 Imports Xunit
 
 Namespace Editions
@@ -44,6 +46,12 @@ Namespace Editions
             Assert.Equal(edit.Id, EditHistoFactCollection.Load(lien).Single().Id)
             Assert.Empty(EditHistoFactCollection.Load(New EditLinkedObjectFact(fact.IdFacture, LinkedObject.Commande)))
             Dim relue = EditHistoFact.Load(edit.Id)
+            ' Its tiers comes through the loader the application registered, and through no other.
+            Lordaren.Core.ApplicationServices.Initialize(Nothing)
+            Assert.Throws(Of GallaTor.Hosting.DIMissingInitialisationException)(Function() EditHistoFact.Load(edit.Id).Tiers)
+            Lordaren.Core.ApplicationServices.Initialize(New ServiceCollection().
+                AddSingleton(Of ITiersLoader, DatabaseTiersLoader)().BuildServiceProvider())
+            Assert.Equal("GAEC du Tilleul", relue.Tiers.Denomination)
             Assert.Equal(New Byte() {0, 1}, relue.Suivis.Select(Function(s) s.Rang).ToArray())
             Assert.Equal("RE", relue.Suivis(0).CodeReponse)
             Assert.Equal(CByte(1), EditHistoSuiviFact.Load(edit.Id, 0).RangMaximum)

@@ -132,7 +132,7 @@ Namespace Editions
 
     ''' <summary>
     ''' A contribution voucher of the application (sealed subclass of PublipostageBonCotisation): its cheque return
-    ''' letter is the model 101; it has no other letter.
+    ''' letter and its CVO abandon letter are the model 101; it has no other letter.
     ''' </summary>
     Public NotInheritable Class BonCotisationTest
         Inherits PublipostageBonCotisation
@@ -142,6 +142,11 @@ Namespace Editions
         End Sub
 
         Protected Overrides Function LoadRenvoiCheque(fact As Facture) As Type
+            ArgumentNullException.ThrowIfNull(fact)
+            Return GetType(LettreFactureTest)
+        End Function
+
+        Protected Overrides Function LoadLettreAbandonCvo(fact As Facture) As Type
             ArgumentNullException.ThrowIfNull(fact)
             Return GetType(LettreFactureTest)
         End Function

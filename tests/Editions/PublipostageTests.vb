@@ -153,6 +153,14 @@ Namespace Editions
             bon.AjouterElement(f1)
             bon.Print(New ChoosePrinterEventArgs(Imprimante))
             Assert.Empty(Historiques(f1))
+
+            ' The CVO abandon letter of a 2010 contribution is for an invoice that still has CVO.
+            Dim sansCvo = NouvelleFacture(TiersGaec, 1, 0) : sansCvo.Annee = New Annee(2010)
+            bon.LoadPublipostageLettreAbandonCvo(sansCvo)
+            Assert.Null(bon.Publipostage)
+            Dim avecCvo = NouvelleFacture(TiersGaec, 1, 4) : avecCvo.Annee = New Annee(2010)
+            bon.LoadPublipostageLettreAbandonCvo(avecCvo)
+            Assert.IsType(Of LettreFactureTest)(bon.Publipostage)
         End Sub
 
         <Fact>

@@ -11,14 +11,6 @@ Namespace Exports
     Public Class OctagriExportTests
         Inherits ExportTestBase
 
-        ''' <summary>
-        ''' The Octagri identifier of the signed-in user (TEST), which Octagri invoices take as their creator when put
-        ''' into billing, and the products known to Octagri and Muse.
-        ''' </summary>
-        Private Shared Sub Preparer()
-            Sql("INSERT INTO dbo.prg_utilisateur (iduser, login, nom, courriel, identifiantoctagri) VALUES (1, 'TELLARIO\TEST', 'Utilisateur Test', 'test@localhost', 'OCTUSER1')")
-        End Sub
-
         ''' <summary>The article line of the CSV (no tiers number for these tiers types, no unit price, no comment).</summary>
         Private Shared Function LigneArticle(cleRdo As String, titre As String, dateCreation As String, codeExterne As String, quantite As String, utilisateur As String) As String
             Return $"{cleRdo};CH67;AR;;;;;;{titre};{dateCreation};{dateCreation};{codeExterne};{quantite};;;{utilisateur};;IDENT;" & New String(";"c, 21)
@@ -26,7 +18,6 @@ Namespace Exports
 
         <Fact>
         Public Sub OctagriExport_WritesOneCsvLinePerArticle_WithTheListAndThePdf()
-            Preparer()
             Dim f1 = FactureEnregistree(TiersGaec, "O", 2, 0)
             Dim f2 = FactureEnregistree(TiersEarl, "O", 1, 0)
             Dim dem = DemandeEnregistree("O", "Boucles 2026", f1, f2)
@@ -54,7 +45,6 @@ Namespace Exports
 
         <Fact>
         Public Sub OctagriExport_Rules_NoOctagriPrice_TiersAnomaly_LongTitle_AndTheCvoMention()
-            Preparer()
             Dim dem = DemandeEnregistree("O", "Boucles 2026", FactureEnregistree(TiersGaec, "O", 2, 0))
 
             ' A product with no Octagri price at the invoice's value date is refused.

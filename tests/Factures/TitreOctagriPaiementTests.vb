@@ -84,13 +84,13 @@ Namespace Factures
 
         <Fact>
         Public Sub OctagriInvoice_IsBilledWithItsRdoKey_ListedOnceTransmitted_AndPaid()
-            Sql("INSERT INTO dbo.prg_utilisateur (iduser, login, nom, identifiantoctagri, actif) VALUES (1, 'TELLARIO\TEST', 'Test', 'OCT-TEST', 1)")
             Dim fact = NouvelleFacture(TiersGaec, "O", 2, 0)
             Assert.True(fact.SaveToDatabase())
             Dim dem = New DemandeFacturation With {.Organisme = Orga, .Annee = New Annee(2026), .TypeFacture = "O",
                                                    .LibelleObjet = "Octagri 2026", .ModeRegroupementFactures = "NORG"}
             Assert.True(fact.DemanderFacturationCA67(dem, Nothing))
-            Assert.Equal("OCT-TEST", fact.OctagriUserCreation)
+            ' The signed-in user of the settings is registered with their Octagri identifier.
+            Assert.Equal("OCTUSER1", fact.OctagriUserCreation)
             Assert.StartsWith("CA67_", fact.Articles(0).OctagriCleRdo)
             dem.Factures.Add(fact)
             Assert.True(dem.SaveToDatabase())

@@ -135,10 +135,10 @@ Namespace Objets.ModeleCotisation
         Public Sub LoadPublipostageLettreAbandonCvo(fact As Facture)
             If fact Is Nothing Then Throw New ArgumentNullException(NameOf(fact))
 
-            ' Refused only when all three hold: campaign 2010 or earlier, C.V.O present, and no
-            ' title dated 2009. Example: campaign 2010 with C.V.O and a 2009 title passes. Any
+            ' Refused only when all three hold: campaign 2010 or earlier, no C.V.O left, and no
+            ' title dated 2009. Example: campaign 2010 without C.V.O and a 2009 title passes. Any
             ' campaign after 2010 always passes.
-            If fact.Campagne <= 2010 AndAlso fact.HasCvo AndAlso Not (fact.HasTitre And fact.AnneeTitre = 2009) Then
+            If fact.Campagne <= 2010 AndAlso Not fact.HasCvo AndAlso Not (fact.HasTitre And fact.AnneeTitre = 2009) Then
                 GallaTor.UI.Core.UserMessage.MessageCritical("Edition non cohérente avec le type de facture",
                                                     "Un publipostage de type <Lettre d'abandon C.V.O> ne peut être chargé que pour une cotisation ayant encore de la C.V.O !")
                 Return
