@@ -111,13 +111,14 @@ Namespace Objets
         Public Overrides Sub Add(elt As MontantCvo)
             If elt Is Nothing Then Throw New ArgumentNullException(NameOf(elt))
 
+            ' NombrePieces resolves the -1 marker before the HT is added, so an empty total counts
+            ' no piece and two automatic amounts with value give an explicit 2. An element with
+            ' zero HT adds neither pieces nor U.B.E., even if it carries them.
+            Dim nbPieces = Me.NombrePieces
             MyBase.Add(elt)
 
             If elt.HasValue Then
-                ' NombrePieces resolves the -1 marker before adding, so two automatic amounts with
-                ' value give an explicit 2. An element with zero HT adds neither pieces nor
-                ' U.B.E., even if it carries them.
-                _NbPieces = Me.NombrePieces + elt.NombrePieces
+                _NbPieces = nbPieces + elt.NombrePieces
                 Me.TotalUbe += elt.TotalUbe
             End If
         End Sub
@@ -125,11 +126,12 @@ Namespace Objets
         Public Overrides Sub Subtract(elt As MontantCvo)
             If elt Is Nothing Then Throw New ArgumentNullException(NameOf(elt))
 
+            Dim nbPieces = Me.NombrePieces
             MyBase.Subtract(elt)
 
             If elt.HasValue Then
                 ' A result below zero is then read back through the automatic rule.
-                _NbPieces = Me.NombrePieces - elt.NombrePieces
+                _NbPieces = nbPieces - elt.NombrePieces
                 Me.TotalUbe -= elt.TotalUbe
             End If
         End Sub

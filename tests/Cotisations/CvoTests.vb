@@ -22,6 +22,8 @@ Namespace Cotisations
             Dim bilanFact = BilanCvoFacture.Load(cotis.Facture.IdFacture)
             Assert.True(bilanFact.HasCvo)
             Assert.Equal(35.1D, bilanFact.CvoBovin.HT)
+            ' One contribution is one piece.
+            Assert.Equal(1, bilanFact.CvoTotal.NombrePieces)
             Assert.Equal(35.1D, New BilanCvoFacture(cotis.Facture).CvoTotal.HT)
 
             ' Without CVO the contribution's summary is dropped when it is saved again.

@@ -43,6 +43,7 @@ Namespace Factures
 
             Assert.Equal(18D, col.BilanCvo.CvoTotal.HT)
             Assert.Equal(6D, col.BilanCvo.CvoBovin.TotalUbe)
+            Assert.Equal(2, col.BilanCvo.CvoTotal.NombrePieces)
             Assert.Equal(2, col.EtatCompte(Orga.IdOrganisme).NombreFactureTotal)
         End Sub
 
