@@ -295,7 +295,10 @@ Namespace Objets
                 New SqlParameter("@Description", SqlDbType.VarChar) With {.Value = FillParameter(_Description)},
                 New SqlParameter("@NumOrdre", SqlDbType.TinyInt) With {.Value = FillParameter(_NumOrdre)},
                 New SqlParameter("@Campagne", SqlDbType.VarChar) With {.Value = FillParameter(_Campagne.Notation2Chiffres)})
-            Return ProcessEntityWithUpdateResults(queryResult)
+            If Not ProcessEntityWithUpdateResults(queryResult) Then Return False
+            ' The database numbers a new slip: the number is read back from the row created.
+            If mode = "A" AndAlso _NumOrdre = 0 Then _NumOrdre = CByte(ReadData(IdBordereauTransDetteAtm)("NumOrdre"))
+            Return True
         End Function
 
         ''' <summary>

@@ -72,6 +72,19 @@ Namespace Bordereaux
         End Sub
 
         <Fact>
+        Public Sub NewDebtTransferSlip_KeepsTheNumberTheDatabaseGaveIt_AndSavesTheSendingsAddedBeforeItsFirstSave()
+            Dim bord = NouveauBordereau()
+            bord.Envois.Add(New BordereauTransDetteAtmEnvoi(bord, New Date(2026, 5, 4, 10, 30, 0), "TEST"))
+            AssertSaved(bord.SaveToDatabase())
+            Assert.Equal("TDATM001-CAB26", bord.LibelleNumeroBordereauTransDetteAtmComplet)
+            Assert.True(BordereauTransDetteAtmEnvoi.IdExists(bord, New Date(2026, 5, 4, 10, 30, 0)))
+
+            bord.Description = "Transfert CVO 2026"
+            AssertSaved(bord.SaveToDatabase())
+            Assert.Equal(CByte(1), BordereauTransDetteAtm.Load(bord.IdBordereauTransDetteAtm).NumeroOrdre)
+        End Sub
+
+        <Fact>
         Public Sub DebtTransferSlip_Rules_RefuseACampaignAfterTheYear_AContributionWithoutCvo_AndDeletingAUsedSlip()
             Dim bord = NouveauBordereau()
             bord.Campagne = New Annee(2027)

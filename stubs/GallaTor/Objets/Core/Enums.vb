@@ -15,7 +15,6 @@ Namespace GallaTor.Objets.Core
         Inserted = 0
         IsNew = 0
         Added = 0
-        AddedNew = 0
         ''' <summary>Loaded from (or saved to) the database and unchanged since.</summary>
         Ready = 1
         Unchanged = 1
@@ -31,6 +30,8 @@ Namespace GallaTor.Objets.Core
         WasDeleted = 3
         ''' <summary>No longer valid (e.g. its row could not be read back from the database).</summary>
         Invalide = 4
+        ''' <summary>A state of its own, told apart from <see cref="[New]"/>: no entity of the stand-in is ever in it.</summary>
+        AddedNew = 5
     End Enum
 
     ''' <summary>
