@@ -197,7 +197,7 @@ Namespace Objets
             Dim params As SqlParameter() = {
                 New SqlParameter("@MODE", SqlDbType.Char, 1) With {.Value = FillParameter(mode)},
                 New SqlParameter("@IdMuseReste", SqlDbType.Int) With {.Value = FillParameter(CInt(If(Me.DatabasePrimaryKeyValue, 0)))},
-                New SqlParameter("@CdMuseTitre", SqlDbType.Int) With {.Value = If(cdTitre > 0, CObj(cdTitre), DBNull.Value)},
+                New SqlParameter("@CdMuseTitre", SqlDbType.Int) With {.Value = cdTitre},
                 txt("@CdComptabilite", 3, _CdComptabilite),
                 txt("@Etablissement", 10, _Etablissement),
                 txt("@Comptabilite", 10, _ComptabiliteMuse),

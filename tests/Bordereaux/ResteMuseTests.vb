@@ -63,6 +63,14 @@ Namespace Bordereaux
             relu = TitreMuse.Load(titre.IdMuseTitre)
             relu.NettoyerRestes()
             Assert.Equal(0L, CLng(Sql("SELECT count(*) FROM dbo.fac_muse_reste")))
+
+            ' The line of the unknown title is kept, and reads back with no title.
+            Dim sansTitre = restes(2)
+            sansTitre.DeterminerTitre()
+            AssertSaved(sansTitre.SaveToDatabase())
+            Dim sansTitreLu = ResteMuse.Load(sansTitre.IdMuseReste)
+            Assert.False(sansTitreLu.HasTitre)
+            Assert.Equal("TR2026M999", sansTitreLu.MuseLettrage)
         End Sub
 
     End Class
