@@ -377,13 +377,13 @@ CREATE FUNCTION dbo.sp_getcol_v_fac_bilan_cvo_bordereau_disponibleatm(cdorganism
 -- CVO balances of the invoices (type 1) of an organisation whose title is of the year (two digits), not reversed to the
 -- ATM yet, of a billing request or all (-1). Called by BilanCvoFactureCollection (@Exercice, @FilterCdDemFact) and by
 -- BilanCvoCotisationCollection (@AnneeTitre): one function for both forms.
-CREATE FUNCTION dbo.sp_getcol_v_fac_bilan_cvo_facture_disponibleatm(cdorganisme text, exercice text DEFAULT NULL,
-    filtercddemfact integer DEFAULT -1, anneetitre text DEFAULT NULL)
+CREATE FUNCTION dbo.sp_getcol_v_fac_bilan_cvo_facture_disponibleatm(cdorganisme text, exercice text,
+    filtercddemfact integer DEFAULT -1)
     RETURNS SETOF dbo.v_fac_bilan_cvo LANGUAGE sql STABLE AS $$
     SELECT v.* FROM dbo.v_fac_bilan_cvo v
       JOIN dbo.fac_facture f ON f.idfacture = v.codeexterne
       JOIN dbo.fac_muse_titre t ON t.idmusetitre = f.cdmusetitre
-     WHERE v.typepiece = 1 AND f.cdorganisme = $1 AND right(t.exercice, 2) = coalesce($2, $4) AND f.cdbordereauatm IS NULL
+     WHERE v.typepiece = 1 AND f.cdorganisme = $1 AND right(t.exercice, 2) = $2 AND f.cdbordereauatm IS NULL
        AND coalesce(f.annule, false) = false AND (coalesce($3, -1) = -1 OR f.cddemandefact = $3) AND v.cvototalnbpieces > 0
      ORDER BY f.numerotiers, f.idfacture $$;
 
@@ -493,6 +493,17 @@ CREATE FUNCTION dbo.sp_getcol_v_fac_bilan_cvo_complementcotisation_encoursfortra
        AND EXISTS (SELECT 1 FROM dbo.fac_facture f WHERE f.cdcomplcotisation = c.idcomplcotisation AND f.resteapayer > 0)
        AND (NOT coalesce($2, false) OR EXISTS (SELECT 1 FROM dbo.fac_facture f WHERE f.cdcomplcotisation = c.idcomplcotisation
                                                   AND f.cdmusetitre IS NOT NULL) = coalesce($3, false))
+     ORDER BY c.numerotiers, c.idcomplcotisation $$;
+-- The contributions available for reversal to the ATM: as the invoices above, the CVO summaries (type 6) of the
+-- contributions whose invoice has a Muse title of the year (@AnneeTitre) and is neither reversed nor cancelled.
+CREATE FUNCTION dbo.sp_getcol_v_fac_bilan_cvo_complementcotisation_disponibleatm(cdorganisme text, anneetitre text)
+    RETURNS SETOF dbo.v_fac_bilan_cvo LANGUAGE sql STABLE AS $$
+    SELECT v.* FROM dbo.v_fac_bilan_cvo v
+      JOIN dbo.fac_compl_cotisation c ON c.idcomplcotisation = v.codeexterne
+      JOIN dbo.fac_facture f ON f.cdcomplcotisation = c.idcomplcotisation
+      JOIN dbo.fac_muse_titre t ON t.idmusetitre = f.cdmusetitre
+     WHERE v.typepiece = 6 AND f.cdorganisme = $1 AND right(t.exercice, 2) = $2 AND f.cdbordereauatm IS NULL
+       AND coalesce(f.annule, false) = false AND v.cvototalnbpieces > 0
      ORDER BY c.numerotiers, c.idcomplcotisation $$;
 
 -- ===================================================================================================================

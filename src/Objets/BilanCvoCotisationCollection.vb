@@ -238,7 +238,7 @@ Namespace Objets
             ' The campaign year is sent as @AnneeTitre in its Notation2Chiffres form.
             dt = oDataWorker.GetDataTable(handler,
                                           CommandType.StoredProcedure,
-                                          "dbo.sp_getcol_V_FAC_BILAN_CVO_Facture_DisponibleATM",
+                                          "dbo.sp_getcol_V_FAC_BILAN_CVO_ComplementCotisation_DisponibleATM",
                                           New SqlParameter("@CdOrganisme", orga.IdOrganisme),
                                           New SqlParameter("@AnneeTitre", campagne.Notation2Chiffres))
 

@@ -18,6 +18,16 @@ Namespace Bordereaux
         End Function
 
         <Fact>
+        Public Sub ContributionsAvailableForReversal_AreTheContributionsWhoseInvoiceHasATitleOfTheYear()
+            Dim cotis = CotisationEnregistree(12, 10)
+            Assert.Empty(BilanCvoCotisationCollection.LoadDispoForReversementAtm(New Annee(2026), Orga))
+            MettreSousTitre(cotis.Facture, 502)
+            Dim dispo = Assert.Single(BilanCvoCotisationCollection.LoadDispoForReversementAtm(New Annee(2026), Orga))
+            Assert.Equal(TypeBilanCvo.Cotisation, dispo.TypePiece)
+            Assert.Equal(cotis.IdComplementCotisation, dispo.Cotisation.IdComplementCotisation)
+        End Sub
+
+        <Fact>
         Public Sub AtmBordereau_WithAYearlyLine_TakesAnInvoiceReversedIntoIt_AndSumsItsCvo()
             Dim bordAtm = NouveauBordereauAtm()
             Assert.True(bordAtm.SaveToDatabase())
