@@ -117,12 +117,12 @@ Namespace Exports
             Dim ex = Assert.Throws(Of InvalidOperationException)(Function() New ExportMuse(Bordereau.Load(bord.IdBordereau)).ExporterInterfaceEncaissements(dest))
             Assert.Contains("doit avoir un titre rattaché qui comporte un numéro de facture", ex.Message)
 
-            ' A bordereau with no invoice writes no file, yet the file is returned (jobs.md 14.3, left as it is): it does not exist.
+            ' A bordereau with no invoice writes no file, returns none and tells of none.
             Dim vide As New Bordereau(TypeCotisation.GetTypeCotisation(1), "P", New Annee(2026))
             Assert.Empty(vide.Factures)
-            Dim aucun = New ExportMuse(vide).ExporterInterfaceEncaissements(dest & "-vide")
-            Assert.NotNull(aucun)
-            Assert.False(aucun.Exists)
+            Messages.Clear()
+            Assert.Null(New ExportMuse(vide).ExporterInterfaceEncaissements(dest & "-vide"))
+            Assert.False(MessageShown("a été créé"))
         End Sub
 
         <Fact>

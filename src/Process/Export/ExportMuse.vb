@@ -872,8 +872,7 @@ Nettoyage:
             Dim ligneFacture As String
             Try
                 ' The guard tests the invoices, not the payments. With no invoice, no file is
-                ' written, yet True is returned and the caller returns a FileInfo for a file that
-                ' does not exist.
+                ' written and False is returned, so the caller returns Nothing.
                 If _Bord.Factures.Count > 0 Then
                     Using swFacture As New StreamWriter(encaissementFileName, False, Encoding.Default)
                         ' Payments are written in validation-date order, which fixes the
@@ -891,6 +890,8 @@ Nettoyage:
 
                         swFacture.Flush()
                     End Using
+                Else
+                    Return False
                 End If
 
             Catch ex As IOException
