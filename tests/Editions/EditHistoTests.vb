@@ -1,8 +1,6 @@
 Imports GallaTor.Objets.Editions
 Imports GallaTor.Objets.References
 Imports Lordaren.Facturation.Editions
-Imports Lordaren.InterServices.Objets
-Imports Microsoft.Extensions.DependencyInjection
 Imports Xunit
 
 Namespace Editions
@@ -47,10 +45,10 @@ Namespace Editions
             Assert.Empty(EditHistoFactCollection.Load(New EditLinkedObjectFact(fact.IdFacture, LinkedObject.Commande)))
             Dim relue = EditHistoFact.Load(edit.Id)
             ' Its tiers comes through the loader the application registered, and through no other.
+            Dim services = Lordaren.Core.ApplicationServices.Services
             Lordaren.Core.ApplicationServices.Initialize(Nothing)
             Assert.Throws(Of GallaTor.Hosting.DIMissingInitialisationException)(Function() EditHistoFact.Load(edit.Id).Tiers)
-            Lordaren.Core.ApplicationServices.Initialize(New ServiceCollection().
-                AddSingleton(Of ITiersLoader, DatabaseTiersLoader)().BuildServiceProvider())
+            Lordaren.Core.ApplicationServices.Initialize(services)
             Assert.Equal("GAEC du Tilleul", relue.Tiers.Denomination)
             Assert.Equal(New Byte() {0, 1}, relue.Suivis.Select(Function(s) s.Rang).ToArray())
             Assert.Equal("RE", relue.Suivis(0).CodeReponse)
