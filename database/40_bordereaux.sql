@@ -375,8 +375,7 @@ CREATE FUNCTION dbo.sp_getcol_v_fac_bilan_cvo_bordereau_disponibleatm(cdorganism
        AND v.cdbordereauatm IS NULL AND v.cvototalnbpieces > 0
      ORDER BY v.numordre $$;
 -- CVO balances of the invoices (type 1) of an organisation whose title is of the year (two digits), not reversed to the
--- ATM yet, of a billing request or all (-1). Called by BilanCvoFactureCollection (@Exercice, @FilterCdDemFact) and by
--- BilanCvoCotisationCollection (@AnneeTitre): one function for both forms.
+-- ATM yet, of a billing request or all (-1). Called by BilanCvoFactureCollection (@Exercice, @FilterCdDemFact).
 CREATE FUNCTION dbo.sp_getcol_v_fac_bilan_cvo_facture_disponibleatm(cdorganisme text, exercice text,
     filtercddemfact integer DEFAULT -1)
     RETURNS SETOF dbo.v_fac_bilan_cvo LANGUAGE sql STABLE AS $$
