@@ -47,10 +47,13 @@ Namespace Editions
         ''' </summary>
         Protected Overrides Sub OnListChanged(ByVal e As System.ComponentModel.ListChangedEventArgs)
             Dim lock As Guid = MyBase.LockListChangedEvent()
-            For Each es As EditHistoSuiviFact In MyBase.ActiveItems
-                es.ForceReloadRangMaximum()
-            Next
-            MyBase.UnlockListChangedEvent(lock)
+            Try
+                For Each es As EditHistoSuiviFact In MyBase.ActiveItems
+                    es.ForceReloadRangMaximum()
+                Next
+            Finally
+                MyBase.UnlockListChangedEvent(lock)
+            End Try
             MyBase.OnListChanged(e)
         End Sub
 
