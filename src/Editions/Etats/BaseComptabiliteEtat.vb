@@ -467,7 +467,7 @@ Namespace Editions.Etats
                     currentTarifOffset += 1
 
                     '- Vérifier si on peut encore afficher un article dans cette page
-                    If (yPos + 70 > printableHeight) Then
+                    If (yPos + 70 > printableHeight - HauteurPiedPage) Then
                         '- Non => On arrête de boucler les articles
                         Exit For
                         '- Oui => Incrémentation du numéro d'article courant
@@ -561,7 +561,7 @@ Namespace Editions.Etats
                     currentTarifOffset += 1
 
                     '- Vérifier si on peut encore afficher un article dans cette page
-                    If (yPos + 55 > printableHeight) Then
+                    If (yPos + 55 > printableHeight - HauteurPiedPage) Then
                         '- Non => On arrête de boucler les articles
                         Exit For
                         '- Oui => Incrémentation du numéro d'article courant
