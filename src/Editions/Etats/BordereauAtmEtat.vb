@@ -197,7 +197,7 @@ Public NotInheritable Class BordereauAtmEtat
 		End If
 
 		' Calcul final
-		nbPagesTotal = resultat + nbPagesBordereaux + nbPagesFactures + nbPagesCheptels
+		nbPagesTotal = resultat + If(_OnlyPageDeGarde, 0, nbPagesBordereaux + nbPagesFactures + nbPagesCheptels)
 
 		Return nbPagesTotal
 	End Function
@@ -491,8 +491,8 @@ Public NotInheritable Class BordereauAtmEtat
 			End If
 			yPos += 10.0F
 			' Stops as soon as one more 130-high table (six rows of 20 plus 10) would pass the
-			' bottom of the margin area. The remaining years go to the next cover page.
-			If (yPos + hauteurBilan > h) Then Exit While
+			' top of the footer. The remaining years go to the next cover page.
+			If (yPos + hauteurBilan > h - HauteurPiedPage) Then Exit While
 		End While
 	End Sub
 
