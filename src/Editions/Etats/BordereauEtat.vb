@@ -194,13 +194,14 @@ Namespace Editions.Etats
 
          ' This sum mirrors the vertical steps of the first cover page: the header, a 30 gap, the
          ' 50-point title band, the general block, the allocations table, a 10 gap before the
-         ' frame, a spacing allowance, and the footer. Keep it in step with PrintPageDeGarde and
-         ' PrintPageDeGarde_CaractGenerale.
-         Dim espacePageGardeRequis As Single = HauteurEntetePageGarde + 30 + _HEntetePagePaysage + _HCaractGeneralSansTableau + GetHauteurTableauImputationComptables(_Imputations) + 10 + 30 + HauteurPiedPage
+         ' frame, a spacing allowance with the tariff table's title, and the footer. Keep it in
+         ' step with PrintPageDeGarde and PrintPageDeGarde_CaractGenerale.
+         Dim espacePageGardeRequis As Single = HauteurEntetePageGarde + 30 + _HEntetePagePaysage + _HCaractGeneralSansTableau + GetHauteurTableauImputationComptables(_Imputations) + 10 + 50 + HauteurPiedPage
          Dim maxLignesPageGarde As Integer = CInt(Math.Floor((e.MarginBounds.Height - espacePageGardeRequis) / GetHauteurTarification(TarificationPrintMode.Bordereau)))
          ' Continuation cover pages skip the general block and the allocations table, so they hold
-         ' more tariff lines than the first one.
-         Dim maxLignesPageDetails As Integer = CInt(Math.Floor((e.MarginBounds.Height - HauteurEntetePageGarde - 30.0F - HauteurPiedPage) / GetHauteurTarification(TarificationPrintMode.Bordereau)))
+         ' more tariff lines than the first one. They keep the 30 gap and the 30 the tariff table's
+         ' title and frame add to its lines.
+         Dim maxLignesPageDetails As Integer = CInt(Math.Floor((e.MarginBounds.Height - HauteurEntetePageGarde - 30.0F - 30.0F - HauteurPiedPage) / GetHauteurTarification(TarificationPrintMode.Bordereau)))
 
          If _Tarifications.Count <= maxLignesPageGarde Then
             nbPagesDetails = 1
@@ -208,7 +209,7 @@ Namespace Editions.Etats
             Dim nbToutesLignes As Integer = _Tarifications.Count - maxLignesPageGarde
             ' Lines beyond the first cover page spill onto continuation cover pages. When they
             ' divide evenly, for example 30 extra lines at 10 per page, this gives 1 + 3 = 4.
-            nbPagesDetails = If(nbToutesLignes Mod maxLignesPageDetails = 0, 1 + CInt(Math.Round(nbToutesLignes / maxLignesPageDetails)), 1 + CInt(Math.Round(nbToutesLignes / maxLignesPageDetails)) + 1)
+            nbPagesDetails = 1 + CInt(Math.Ceiling(nbToutesLignes / maxLignesPageDetails))
          End If
 
          ' ajout des pages paysages avec d�tail des factures (moins la premi�re qui est sur la page de garde)
@@ -220,7 +221,7 @@ Namespace Editions.Etats
          For Each fact As Facture In _Factures
             ' on s'assure que l'on sait mettre les factures � rallonge
             Dim hRequise As Single = CalculateNbLignesForCotisation(fact) * _HLigne
-            If hRequise <= hRestantePaysage Then
+            If hRequise <= hRestantePaysage OrElse hRestantePaysage = hPossiblePerPaysage Then
                hRestantePaysage -= hRequise
             Else
                ' An invoice that does not fit opens a new page, and its own height is taken off
@@ -231,7 +232,7 @@ Namespace Editions.Etats
          Next
          ' ajoute les pages du d�tail (page avec la facture + toutes lignes articles)
 
-         Return nbPages + nbPagesDetails
+         Return If(_OnlyPageDeGarde, nbPagesDetails, nbPages + nbPagesDetails)
       End Function
 
       ''' <summary>
@@ -506,8 +507,9 @@ Namespace Editions.Etats
             Dim fact As Facture = _Factures(i)
 
             nbLignesFacture = CalculateNbLignesForCotisation(fact)
-            ' Invoices are never split. One that would pass the cap waits whole for the next page.
-            If nbLignesCourantes + nbLignesFacture > _MaxLigneParPagePaysage Then
+            ' Invoices are never split. One that would pass the cap waits whole for the next page,
+            ' unless no invoice has been printed on this page yet.
+            If nbLignesCourantes > 1 AndAlso nbLignesCourantes + nbLignesFacture > _MaxLigneParPagePaysage Then
                Exit Do
             End If
 
