@@ -130,13 +130,13 @@ Namespace Editions.Etats
             Dim nbPagesDetail As Integer = 1
 
             ' Fixed heights on the first cover page: header plus one row, the page header, the
-            ' general block, the allocation table, a 10 spacing, the Muse settings row and the
+            ' general block, the allocation table, a 20 spacing, the Muse settings row and the
             ' footer. What remains is shared by the tariff rows.
             Dim hauteurTarifPageGarde As Single = HauteurEntetePageGarde + _HLigne ' Entete
             hauteurTarifPageGarde += _HEntetePage ' Entete du bordereau
             hauteurTarifPageGarde += _HCaractGeneralSansTableau ' Caractéristiques générales
             hauteurTarifPageGarde += GetHauteurTableauImputationComptables(_Imputations)
-            hauteurTarifPageGarde += 10 ' Petit espace
+            hauteurTarifPageGarde += 20 ' Petit espace
             hauteurTarifPageGarde += _HLigne ' Espace réglage Muse
             hauteurTarifPageGarde += HauteurPiedPage
 
@@ -144,9 +144,9 @@ Namespace Editions.Etats
             ' row height of 40 gives 7.
             Dim nbTarifsPremierePage As Integer = CInt(Math.Floor((e.MarginBounds.Height - hauteurTarifPageGarde) /
                                                        GetHauteurTarification(TarificationPrintMode.Facturation)))
-            ' Following cover pages skip the general block, so only the cover header, one row and
-            ' the footer are reserved.
-            Dim nbTarifsPageSuivante As Integer = CInt(Math.Floor((e.MarginBounds.Height - HauteurEntetePageGarde - _HLigne - HauteurPiedPage) /
+            ' Following cover pages skip the general block, so only the cover header, one row, the
+            ' footer and the 20 the tariff table's title and frame add to its rows are reserved.
+            Dim nbTarifsPageSuivante As Integer = CInt(Math.Floor((e.MarginBounds.Height - HauteurEntetePageGarde - _HLigne - HauteurPiedPage - 20) /
                                                        GetHauteurTarification(TarificationPrintMode.Facturation)))
 
 
@@ -161,7 +161,7 @@ Namespace Editions.Etats
                 If resteTarifAFairePassee Mod nbTarifsPageSuivante = 0 Then
                     nbPagesPageGarde = 1 + CInt(resteTarifAFairePassee / nbTarifsPageSuivante)
                 Else
-                    nbPagesPageGarde = 1 + CInt(resteTarifAFairePassee / nbTarifsPageSuivante) + 1
+                    nbPagesPageGarde = 1 + (resteTarifAFairePassee \ nbTarifsPageSuivante) + 1
                 End If
 
             End If
@@ -179,10 +179,10 @@ Namespace Editions.Etats
                 Dim hauteurFact As Single = CalculateNbLignesForFacture(fact) * _HLigne
 
                 ' Invoices are never split across pages: one that does not fit starts a new page,
-                ' and its height is taken from the fresh page. For example, with 900 available and
+                ' unless it is the first on its page, and its height is taken from the fresh page. For example, with 900 available and
                 ' invoices of 300, 300 and 400, the third finds only 300 left. It opens a second
                 ' detail page, leaving 500 there.
-                If hauteurFact <= yAvailable Then
+                If hauteurFact <= yAvailable OrElse yAvailable = yAvailableOriginal Then
                     yAvailable -= hauteurFact
                 Else
                     yAvailable = yAvailableOriginal - hauteurFact
@@ -190,7 +190,7 @@ Namespace Editions.Etats
                 End If
             Next
 
-            Return nbPagesPageGarde + nbPagesDetail
+            Return If(_OnlyPageDeGarde, 1, nbPagesPageGarde + nbPagesDetail)
         End Function
 
         Protected Overrides Sub OnDocumentBeginPrint(e As PrintEventArgs)
@@ -551,11 +551,11 @@ Namespace Editions.Etats
                 Dim hauteurFact As Single = CalculateNbLignesForFacture(fact) * _HLigne
 
                 ' The height is subtracted before the check. An invoice that does not fit is
-                ' therefore left unprinted, and _FactureOffset still points at it for the next
-                ' page.
+                ' therefore left unprinted, unless it is the first on the page, and _FactureOffset
+                ' still points at it for the next page.
                 yAvailable -= hauteurFact
 
-                If yAvailable < 0 Then Exit For
+                If yAvailable < 0 AndAlso yPos > _HEntetePage Then Exit For
 
                 ' The address is loaded for each printed invoice from its OCTAGRI code. A Nothing
                 ' result prints an error text in the address area instead.
