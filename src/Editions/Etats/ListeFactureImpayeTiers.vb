@@ -266,12 +266,15 @@ Namespace Editions.Etats
 				Dim lFacture As Single
 				For i As Integer = Me._OrganismeFactures.Count To 1 Step -1
 					If (lignePage = 0) Then
-						' Every page reserves three rows and the footer. The reply slip is
-						' reserved on every page when requested, and the address header on the
-						' first page only.
+						' Every page reserves three rows and the footer. The reply slip and the
+						' passport notice are reserved on every page when requested, and the
+						' address header on the first page only.
 						lFacture = hPageDispo - _HLigne - _HLigne - _HLigne - Me.HauteurPiedPage
 						If (Me._AvecBlocReponse) Then
 							lFacture -= _LColLibelle
+						End If
+						If (Me._Mode = ModeleListeFactureImpaye.BloquePasseportIpg) Then
+							lFacture -= _HLigne * 3.0F
 						End If
 						If (nbPages = 1) Then
 							lFacture -= _HEntetePage1
@@ -343,11 +346,11 @@ Namespace Editions.Etats
 
 				'Bas de page final
 
+				Me.PrintBasDePage(e, Me._CurrentOrganisme.LibelleLong, Me._OrganismeCurrentPage)
+
 				Me._OrganismeOffset += 1
 				Me._OrganismeCurrentPage = 1
 				Me._OrganismeTotalAPayer = 0
-
-				Me.PrintBasDePage(e, Me._CurrentOrganisme.LibelleLong, Me._OrganismeCurrentPage)
 
 			Else
 
@@ -475,12 +478,14 @@ Namespace Editions.Etats
 								Me.DrawString("Date dernière relance" & Environment.NewLine & "Type relance", fTitre, Brushes.Black, New RectangleF(_XColRelance, top, _LColRelance, _HLigne), Me.TxtAlignMiddleCenter)
 								Me.DrawString("Reste à payer", fTitre, Brushes.Black, New RectangleF(_XColResteAPayer, top, 80.0F, _HLigne), Me.TxtAlignMiddleCenter)
 
+								Dim hBlocs As Single = If(Me._AvecBlocReponse, _LColLibelle, 0.0F) + If(Me._Mode = ModeleListeFactureImpaye.BloquePasseportIpg, _HLigne * 3.0F, 0.0F)
 								While (Me._OrganismeFactures.Count > 0)
 
-									' A row is drawn only if it, the continuation line and one
-									' more row still fit above the footer. Rows not drawn stay
-									' queued for the next page.
-									If (top + _HLigne + _HLigne + _HLigne + Me.HauteurPiedPage) > hPageDispo Then
+									' A row is drawn only if it, the continuation line, one
+									' more row and the space kept for the reply slip and the
+									' passport notice still fit above the footer. Rows not drawn
+									' stay queued for the next page.
+									If (top + _HLigne + _HLigne + _HLigne + Me.HauteurPiedPage + hBlocs) > hPageDispo Then
 										Exit While
 									End If
 
