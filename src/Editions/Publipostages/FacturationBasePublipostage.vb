@@ -125,7 +125,7 @@ Public MustInherit Class FacturationBasePublipostage(Of TEntity As DataEntity)
 	''' <summary>
 	''' Renvoie de l'identifiant du publipostage.
 	''' </summary>
-	Public ReadOnly Property EdeEditionId As IdPublipostage
+	Public ReadOnly Property EdeEditionId As IdPublipostage Implements IFacturationCapaciteEdition.FacturationEditionId
 		Get
 			' The template code inherited from the base is read as the mailing identifier.
 			Return CType(MyBase.CodeModele, IdPublipostage)
