@@ -455,7 +455,7 @@ Namespace Objets
 
         ''' <summary>
         ''' Setting the code loads the statement from the database and sets Organisme from it. The
-        ''' code itself is stored only when a statement is found.
+        ''' code itself is stored only when a statement is found, and is reset to 0 otherwise.
         ''' </summary>
         Public Property CodeBordereauAtm() As Integer
             Get
@@ -468,6 +468,8 @@ Namespace Objets
                     MyBase.Organisme = If(Me._BordereauATM Is Nothing, Nothing, Me.BordereauAtm.Organisme)
                     If (Me._BordereauATM IsNot Nothing) Then
                         Me._CdBordereauATM = value
+                    Else
+                        Me._CdBordereauATM = 0
                     End If
                     MyBase.OnPropertyChanged("BordereauAtm", "CodeBordereauAtm")
                 End If
