@@ -257,9 +257,7 @@ Namespace Objets
           ' Setting the code loads the matching statement and takes its Organisme.
           _BordereauTransDetteATM = BordereauTransDetteAtm.Load(value)
           Organisme = If(_BordereauTransDetteATM Is Nothing, Nothing, BordereauTransDetteAtm.Organisme)
-          If _BordereauTransDetteATM IsNot Nothing Then
-            _CdBordereauTransDetteATM = value
-          End If
+          _CdBordereauTransDetteATM = If(_BordereauTransDetteATM Is Nothing, 0, value)
           OnPropertyChanged("BordereauTransDetteAtm", "CodeBordereauTransDetteAtm")
         End If
       End Set
