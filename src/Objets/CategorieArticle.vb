@@ -229,9 +229,9 @@ Public NotInheritable Class CategorieArticle
             Exit Sub
         End If
 
-        ' This tests the untrimmed field, so a code made only of spaces passes here even though
+        ' This tests the trimmed code, so a code made only of spaces is refused here since
         ' IdCategorie reads it as empty.
-        If String.IsNullOrEmpty(_IDCategorie) Then
+        If String.IsNullOrEmpty(IdCategorie) Then
             UserMessage.MessageWarning(WarnTitleSaisieIncomplete, "Le code de cette catégorie est obligatoire !")
             e.Validated = False
             Exit Sub
