@@ -301,8 +301,9 @@ Namespace Objets
 
         Public ReadOnly Property IdentifiantTiers As String Implements ITiersInformation.IdentifiantTiers
             Get
-                ' This requires NumeroTiers to be set. Loading the customer can reset it to
-                ' Nothing.
+                ' Loading the customer can reset NumeroTiers to Nothing, which gives an empty
+                ' string.
+                If _NumeroTiers Is Nothing Then Return String.Empty
                 Return _NumeroTiers.Numero
             End Get
         End Property
@@ -678,8 +679,8 @@ Namespace Objets
         ''' </summary>
         Public Property CodeAnnee As String
             Get
-                ' This requires Annee to be set. The setter compares a Nothing year as an empty
-                ' string.
+                ' A Nothing year reads as an empty string, as the setter compares it.
+                If _Annee Is Nothing Then Return String.Empty
                 Return _Annee.Notation2Chiffres
             End Get
             Set(value As String)
@@ -1654,6 +1655,10 @@ Namespace Objets
                     _Tiers = Nothing
                 ElseIf Not _NumeroTiers.IsValid Then
                     _Tiers = Nothing
+                    _Loaded_Tiers = True
+                    OnPropertyChangedWithKeepDatastate("Tiers", "AdresseCourrierFormatted", "AdresseFacturationFormatted",
+                                                       "CiviliteTiers", "NomTiers", "NomCompletTiers", "CommuneTiers", "IdentifiantTiers",
+                                                       "Departement")
                     Exit Sub
                 Else
                     'Toute la complexité provient du fait qu'une commande peut etre associée à une identifiant de cheptel
