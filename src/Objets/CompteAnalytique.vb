@@ -215,7 +215,7 @@ Namespace Objets
             ArgumentNullException.ThrowIfNull(e, NameOf(e))
             MyBase.OnValidating(e)
 
-            If Me.CodeComptabilite Is Nothing Then
+            If String.IsNullOrEmpty(Me.CodeComptabilite) Then
                 UserMessage.MessageWarning(WarnTitleSaisieIncomplete, "Le code comptabilite de ce compte est obligatoire !")
                 e.Validated = False
             ElseIf String.IsNullOrEmpty(_NumCompte) Then
