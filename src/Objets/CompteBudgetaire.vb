@@ -165,7 +165,7 @@ Namespace Objets
             ArgumentNullException.ThrowIfNull(e, "e")
             MyBase.OnValidating(e)
 
-            If Me.CodeComptabilite Is Nothing Then
+            If String.IsNullOrEmpty(Me.CodeComptabilite) Then
                 GallaTor.UI.Core.UserMessage.MessageWarning(WarnTitleSaisieIncomplete, "Le code comptabilite de ce compte est obligatoire !")
                 e.Validated = False
                 Exit Sub
