@@ -281,6 +281,7 @@ Partial Public Class Cotisation
         If (Not worker.ExecuteNonQuery(CommandType.Text, "UPDATE dbo.FAC_FACTURE SET Observations=@Observations WHERE IdFacture=@IdFacture;",
                                        New SqlParameter("@Observations", If(typeCotisationOctagriCleRdoFirstArticle, String.Empty)),
                                        New SqlParameter("@IdFacture", Me.Facture.IdFacture)).Success) Then
+            worker.RollbackTransaction(transId)
             Return False
         End If
 
@@ -565,7 +566,7 @@ Partial Public Class Cotisation
         If (Not Me.RegenererFacture) Then Return False
 
         If (Me.Facture Is Nothing) Then Return False
-        Me.Facture.SaveToDatabase()
+        If (Not Me.Facture.SaveToDatabase()) Then Return False
 
         ' The C.V.O summary is rebuilt after the invoice is saved. It is written only when there
         ' is C.V.O, so a subscription without levy gets no summary row.
