@@ -942,8 +942,8 @@ Namespace Objets
         ''' </returns>
         Public Property CodeAnnee() As String
             Get
-                ' Requires a year to be set; unlike LibelleAnnee, there is no Nothing check here.
-                Return _Annee.Notation2Chiffres
+                ' Like LibelleAnnee, returns an empty string when no year is set.
+                Return If(_Annee Is Nothing, String.Empty, _Annee.Notation2Chiffres)
             End Get
             Set(value As String)
                 ' With no year, the current code counts as an empty string, so assigning an empty
