@@ -112,9 +112,9 @@ Namespace Objets
             End Get
             Set(ByVal value As Integer)
                 If Not Object.Equals(_NbMvtElectronique, value) Then
-                    OnPropertyChanging("NombreMouvementPapier", "NombreTotalMouvement", "TauxMouvementPapier", "TauxMouvementElectronique", "LibelleTauxMouvementPapier", "LibelleTauxMouvementElectronique", "LibelleTauxMouvementTotal")
+                    OnPropertyChanging("NombreMouvementElectronique", "NombreTotalMouvement", "TauxMouvementPapier", "TauxMouvementElectronique", "LibelleTauxMouvementPapier", "LibelleTauxMouvementElectronique", "LibelleTauxMouvementTotal")
                     _NbMvtElectronique = value
-                    OnPropertyChanged("NombreMouvementPapier", "NombreTotalMouvement", "TauxMouvementPapier", "TauxMouvementElectronique", "LibelleTauxMouvementPapier", "LibelleTauxMouvementElectronique", "LibelleTauxMouvementTotal")
+                    OnPropertyChanged("NombreMouvementElectronique", "NombreTotalMouvement", "TauxMouvementPapier", "TauxMouvementElectronique", "LibelleTauxMouvementPapier", "LibelleTauxMouvementElectronique", "LibelleTauxMouvementTotal")
                 End If
             End Set
         End Property
@@ -352,9 +352,9 @@ Namespace Objets
                 ' True cannot be stored there.
                 If Not Me.TypeCotisation.AvecRemboursementN98 Then value = False
                 If Not Object.Equals(_AvecRemboursementN98, value) Then
-                    OnPropertyChanging("AvecRemiseN98")
+                    OnPropertyChanging("AvecRemboursementN98")
                     _AvecRemboursementN98 = value
-                    OnPropertyChanged("AvecRemiseN98")
+                    OnPropertyChanged("AvecRemboursementN98")
                     ' The refund flag and the refundable count both feed the REBO line.
                     MajArticleFromCotisation("REBO")
                 End If
