@@ -32,7 +32,7 @@ Namespace Objets
             Set(ByVal value As Decimal)
                 ' A pre-2009 cotisation or one whose species code is not "OC" always stores zero
                 ' here, whatever value is assigned.
-                If _Annee < 2009 Or Me.TypeCotisation.CodeEspece <> "OC" Then value = 0D
+                If _Annee < 2009 OrElse Me.CodeEspece <> "OC" Then value = 0D
                 ' The no-change test runs after the value is forced to zero. Assigning any count
                 ' to a cotisation outside the rule therefore raises no events and refreshes no
                 ' lines once the field is already zero.
@@ -68,7 +68,7 @@ Namespace Objets
             Set(ByVal value As Decimal)
                 ' This setter follows the same rule as CaprinsViandeNesAnneePassee: zero before
                 ' 2009 or when the species code is not "OC".
-                If _Annee < 2009 Or Me.TypeCotisation.CodeEspece <> "OC" Then value = 0D
+                If _Annee < 2009 OrElse Me.CodeEspece <> "OC" Then value = 0D
                 If _CaprinsEngraissesAnneePassee = value Then Exit Property
                 ' Every UBE and fattening total built on this count is announced, so bound totals
                 ' do not show stale values.
