@@ -1018,10 +1018,19 @@ Partial Public Class Cotisation
             If _NumeroTiers Is Nothing Then
                 _Tiers = Nothing
             Else
-                ' An invalid number leaves the loaded flag unset, so every later read of Tiers
-                ' repeats this lookup.
+                ' An invalid number gives no holder. The number is kept as it is, and the flag is
+                ' set before the change events fire, as on the normal path.
                 If _NumeroTiers.IsValid = False Then
                     _Tiers = Nothing
+                    _Loaded_Tiers = True
+                    OnPropertyChangedWithKeepDatastate("Tiers",
+                             "AdresseCourrierFormatted",
+                             "AdresseFacturationFormatted",
+                  "CiviliteTiers",
+                  "NomTiers",
+                  "NomCompletTiers",
+                  "CommuneTiers",
+                  "IdentifiantTiers")
                     Exit Sub
                 ElseIf _NumeroTiers.TypeTiers = TypeTiersEnum.Cheptel Then
 
