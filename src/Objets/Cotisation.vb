@@ -735,13 +735,14 @@ Namespace Objets
 
                 _DicArticlesTous = .ReadObject
                 ' The handlers attached to the article dictionary are not carried by the stream,
-                ' so they are reconnected right after reading. This needs a non-null dictionary in
-                ' the stream: a Nothing value here would fail on this call.
-                _DicArticlesTous.ReconnectEvents()
-                ' Reattaches this instance to article updates so that a restored Cotisation reacts
-                ' to article changes the way the live one did. Only the full dictionary is wired
-                ' here. The optional-articles dictionary read next gets no handler.
-                AddHandler _DicArticlesTous.CotisationArticleUpdated, AddressOf HandleCotisationArticleUpdated
+                ' so they are reconnected right after reading, when the stream holds a dictionary.
+                If Not _DicArticlesTous Is Nothing Then
+                    _DicArticlesTous.ReconnectEvents()
+                    ' Reattaches this instance to article updates so that a restored Cotisation reacts
+                    ' to article changes the way the live one did. Only the full dictionary is wired
+                    ' here. The optional-articles dictionary read next gets no handler.
+                    AddHandler _DicArticlesTous.CotisationArticleUpdated, AddressOf HandleCotisationArticleUpdated
+                End If
                 _DicArticlesFacultatifs = .ReadObject
                 ' The lock and in-progress flags come back in the same order they were written.
                 _LockRegenererFacture = .ReadBoolean
