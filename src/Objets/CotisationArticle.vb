@@ -432,9 +432,9 @@ Namespace Objets
                 If Not Me.TarifArticle Is Nothing Then
                     If Me.TauxRemise <> 0 Then
                         ' ReelNombreElement is used, so an unselected line shows a quantity of 0.
-                        Return "{0}  {1:N2}  x  {2:C2} (Remise {3:P2})".ToFormat(Me.ReelNombreElement, Me.TarifArticle.Libelle, Me.MontantUnitTotalHT, Me.TauxRemise)
+                        Return "{0:N2}  {1}  x  {2:C2} (Remise {3:P2})".ToFormat(Me.ReelNombreElement, Me.TarifArticle.Libelle, Me.MontantUnitTotalHT, Me.TauxRemise)
                     Else
-                        Return "{0}  {1:N2}  x  {2:C2}".ToFormat(Me.ReelNombreElement, Me.TarifArticle.Libelle, Me.MontantUnitTotalHT)
+                        Return "{0:N2}  {1}  x  {2:C2}".ToFormat(Me.ReelNombreElement, Me.TarifArticle.Libelle, Me.MontantUnitTotalHT)
                     End If
                 Else
                     Return "! ERROR !"
@@ -448,7 +448,7 @@ Namespace Objets
         Public ReadOnly Property LibelleNombreElementPrix As String
             Get
                 If Not Me.TarifArticle Is Nothing Then
-                    Return "{0}  {1:N2}  x  {2:C2}".ToFormat(Me.ReelNombreElement, Me.TarifArticle.Libelle, Me.MontantUnitTotalHT)
+                    Return "{0:N2}  {1}  x  {2:C2}".ToFormat(Me.ReelNombreElement, Me.TarifArticle.Libelle, Me.MontantUnitTotalHT)
                 Else
                     Return "! ERROR !"
                 End If
