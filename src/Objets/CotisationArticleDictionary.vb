@@ -56,15 +56,18 @@ Namespace Objets
         ''' </summary>
         Public Overloads Sub Add(ByVal codeModeDecompte As String, ByVal cotisArticle As CotisationArticle)
             ArgumentNullException.ThrowIfNull(cotisArticle)
-            ' On s'abonne à l'event pour lever son dictionnaire lorsque un article notifie un changement dans sa sélection :
-            AddHandler cotisArticle.Changed, AddressOf HandleOnChanged
             ' A Nothing or duplicate key makes the base Add throw.
             MyBase.Add((codeModeDecompte), cotisArticle)
+            ' On s'abonne à l'event pour lever son dictionnaire lorsque un article notifie un changement dans sa sélection :
+            AddHandler cotisArticle.Changed, AddressOf HandleOnChanged
         End Sub
 
         Public Overloads Sub Remove(ByVal key As String)
             ' On se désabonne à l'event pour alléger la mémoire :
-            RemoveHandler MyBase.Item(key).Changed, AddressOf HandleOnChanged
+            Dim article As CotisationArticle = Nothing
+            If MyBase.TryGetValue(key, article) Then
+                RemoveHandler article.Changed, AddressOf HandleOnChanged
+            End If
             MyBase.Remove(key)
         End Sub
 
