@@ -377,7 +377,7 @@ Public NotInheritable Class DemandeFacturation
         End If
         '
         Dim objDict As New Dictionary(Of String, FactureCollection)
-        For Each f As Facture In _Factures
+        For Each f As Facture In Factures
             Dim strKey As String
             '
             Select Case (_ModeRegroupementFactures)
@@ -663,7 +663,7 @@ Public NotInheritable Class DemandeFacturation
                     e.Validated = False
                     Return
                 End If
-                If (_DtEcheance >= _DtReglement) Then
+                If (_DtEcheance <> Nothing And _DtReglement <> Nothing And _DtEcheance >= _DtReglement) Then
                     GallaTor.UI.Core.UserMessage.MessageWarning(Me.WarnTitleSaisieNonValide, "Une date d'échange pour une demande de facturation de type 'Prél. auto.' ne peut être supérieure ou égale à la date de réglement !")
                     e.Validated = False
                     Return
@@ -941,7 +941,7 @@ Public NotInheritable Class DemandeFacturation
     Public ReadOnly Property LibelleModeRegroupementFactures() As String
         Get
             Dim DictModeRegroup As DictionarySpecialized.ModeRegroupementFacturesDictionary = DictionarySpecialized.ModeRegroupementFacturesDictionary.NewInstance
-            If (DictModeRegroup.ContainsKey(_ModeRegroupementFactures) = False) Then
+            If (_ModeRegroupementFactures Is Nothing OrElse DictModeRegroup.ContainsKey(_ModeRegroupementFactures) = False) Then
                 Return String.Empty
             Else
                 Return DictModeRegroup(_ModeRegroupementFactures).LibRef
@@ -1317,7 +1317,7 @@ Public NotInheritable Class DemandeFacturation
                 )
                 _HasSameRemise = Not colFactureRemiseVariable.Any
             End If
-            _TauxRemiseMax = _Factures.Max(Function(f As Facture) f.TauxRemiseFacture)
+            _TauxRemiseMax = If(_Factures.Count = 0, 0D, _Factures.Max(Function(f As Facture) f.TauxRemiseFacture))
             '
             'Dénombrement des Tiers
             Dim colNbTiers = ( _

@@ -115,8 +115,8 @@ Namespace Factures
             ' Type P: due two months later.
             Assert.Equal(DateOnly.FromDateTime(Date.Now.AddMonths(2)), f.DateLimitePaiement)
             dem.Factures.Add(f)
-            ' A direct-debit request needs its due date before its settlement date, even before validation.
-            Assert.False(dem.SaveToDatabase())
+            ' Before validation, a direct-debit request may have neither its due date nor its settlement date.
+            Assert.True(dem.SaveToDatabase())
             dem.DateEcheance = GallaTor.TimeDateHelpers.DateOnlyHelper.Now
             dem.DateReglement = GallaTor.TimeDateHelpers.DateOnlyHelper.Now.AddDays(20)
             Assert.True(dem.SaveToDatabase())
