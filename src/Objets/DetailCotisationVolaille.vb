@@ -152,9 +152,19 @@ Namespace Objets
                 Return False
             End If
 
-            ' Equality is decided by hash codes alone, so two instances are equal whenever the XOR
-            ' of their fields matches.
-            Return (Me.GetHashCode() = obj.GetHashCode())
+            Dim other As DetailCotisationVolaille = TryCast(obj, DetailCotisationVolaille)
+            If (other Is Nothing) Then
+                Return False
+            End If
+
+            ' Equality compares every field that takes part in the hash code.
+            Return (Me.IdDetailCotisationVolaille = other.IdDetailCotisationVolaille) AndAlso _
+                   (_CdCotisation = other._CdCotisation) AndAlso _
+                   System.String.Equals(_CdTypeVolaille, other._CdTypeVolaille) AndAlso _
+                   (_DtDebPeriode = other._DtDebPeriode) AndAlso _
+                   (_DtFinPeriode = other._DtFinPeriode) AndAlso _
+                   (_Quantite = other._Quantite) AndAlso _
+                   (_CdCategorieAtmVolaille = other._CdCategorieAtmVolaille)
         End Function
 
         ''' <see cref="DataEntity.GetHashCode"/>
@@ -472,9 +482,12 @@ Namespace Objets
 
         Public Function GetTarif(ByVal dtRech As DateOnly) As TarifArticle
             ' CategorieAtmVolaille is Nothing when no category is set or the category does not
-            ' exist, and then this line throws NullReferenceException. Only a missing article
-            ' reference returns Nothing.
-            Dim refArt As ReferenceArticle = Me.CategorieAtmVolaille.ReferenceArticle
+            ' exist, and then no tariff is returned, as for a missing article reference.
+            Dim cat As CategorieAtmVolaille = Me.CategorieAtmVolaille
+            If (cat Is Nothing) Then
+                Return Nothing
+            End If
+            Dim refArt As ReferenceArticle = cat.ReferenceArticle
             If (refArt Is Nothing) Then
                 Return Nothing
             End If
@@ -535,7 +548,7 @@ Namespace Objets
         ''' </summary>
         Public Shared Operator =(ByVal det1 As DetailCotisationVolaille, ByVal det2 As DetailCotisationVolaille) As Boolean
             ' Object.Equals returns True for the same reference and False when only one side is
-            ' Nothing. Otherwise it calls the hash-based Equals override.
+            ' Nothing. Otherwise it calls the field-by-field Equals override.
             Return Object.Equals(det1, det2)
         End Operator
 
