@@ -298,10 +298,19 @@ Public NotInheritable Class EtatCompteEleveur : Inherits GallaTor.Objets.Core.Se
     End Operator
 
     Public Overrides Function Equals(obj As Object) As Boolean
-        If obj Is Nothing Then
+        Dim autre = TryCast(obj, EtatCompteEleveur)
+        If autre Is Nothing Then
             Return False
         Else
-            Return Me.GetHashCode() = obj.GetHashCode
+            Return String.Equals(Me._CdOrganisme, autre._CdOrganisme) _
+                AndAlso Me.NombreFactureAttente = autre.NombreFactureAttente _
+                AndAlso Me.NombreFacturePaye = autre.NombreFacturePaye _
+                AndAlso Me.NombreFactureImpaye = autre.NombreFactureImpaye _
+                AndAlso Me.NombreFactureAnnule = autre.NombreFactureAnnule _
+                AndAlso Me.SommeAttente = autre.SommeAttente _
+                AndAlso Me.SommePaye = autre.SommePaye _
+                AndAlso Me.SommeImpaye = autre.SommeImpaye _
+                AndAlso Me.SommeAnnule = autre.SommeAnnule
         End If
     End Function
 
