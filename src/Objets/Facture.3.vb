@@ -110,10 +110,10 @@ Partial Public Class Facture
     ''' <remarks>Cette propriete est utilise pour la creation d'un "poste"</remarks>
     Public Property CodeAnnee() As String
         Get
-            Return Me._Annee.Notation2Chiffres
+            Return Me._Annee?.Notation2Chiffres
         End Get
         Set(ByVal Value As String)
-            If Equals(Me._Annee.Notation2Chiffres, Value) Then Exit Property
+            If Equals(Me._Annee?.Notation2Chiffres, Value) Then Exit Property
             Me.OnPropertyChanging(NameOf(Annee), NameOf(CodeAnnee), NameOf(LibelleAnnee))
             ' Setting the two-digit code replaces the whole Annee object, so Annee and
             ' LibelleAnnee change with it.
@@ -136,8 +136,7 @@ Partial Public Class Facture
 
     Public ReadOnly Property LibelleAnnee() As String
         Get
-            ' An unset year gives an empty label here, whereas CodeAnnee reads the year without
-            ' this check.
+            ' An unset year gives an empty label here, whereas CodeAnnee gives Nothing.
             If Me._Annee Is Nothing = True Then Return String.Empty
             Return Me._Annee.Notation4Chiffres
         End Get
