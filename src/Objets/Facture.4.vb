@@ -707,7 +707,7 @@ Partial Public Class Facture
     Public ReadOnly Property DemandeFacturationEstTitres As Boolean
         Get
             LoadRelatedDemandeFacturation()
-            Return _DemandeFacturation IsNot Nothing AndAlso _DemandeFacturation.EstDemandePrelevement
+            Return _DemandeFacturation IsNot Nothing AndAlso _DemandeFacturation.EstDemandeTitres
         End Get
     End Property
 
