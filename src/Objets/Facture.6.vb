@@ -511,101 +511,104 @@ Namespace Objets
 
             ' List change events and stats saving stay locked while lines and payments are
             ' rebuilt, and are unlocked before the final totals. An exception thrown in between
-            ' leaves them locked.
+            ' still unlocks them.
             Dim varLockArticles As Guid = Articles.LockListChangedEvent
             Dim varLockPaiement As Guid = Paiements.LockListChangedEvent
             Dim varLockStatsSaving As Guid = _stats.LockStatsSaving
+            Try
 
-            Me.NumeroTiers = cde.NumeroTiers
-            Me.Prestation = cde.Prestation
-            Me.Annee = cde.Annee
-            With cde.Tiers
-                Me.Destinataire1 = .Destinataire1
-                Me.Destinataire2 = .Destinataire2
-                Me.ComplementAdresse = .ComplementAdresse
-                Me.AdresseVoie = .AdresseVoie
-                Me.DistributionSpeciale = .DistributionSpeciale
-                Me.CodePostal = .CodePostal
-                Me.Commune = .Commune
-                Me.Pays = .Pays
-            End With
-            Me.Annule = cde.FactureAnnule
-            Me.DateAnnulation = cde.FactureDateAnnulation
-            Me.UserAnnulation = cde.FactureUserAnnulation
-            Me.MotifAnnulation = cde.FactureMotifAnnulation
-            Me.Organisme = cde.Organisme
-            Me.OrigineCreation = "C"
-            ' The value date is set before MettreFacturation further down, which uses the same
-            ' date as billing date and so passes the rule that billing may not precede the value
-            ' date.
-            Me.SetDateValeur(cde.DateValeur)
-            Me.TypeFacture = cde.TypeFacture
-            Me.AnneeMoisCL = cde.AnneeMoisCL
-            Me.SecteurCL = cde.SecteurCL
-            Me.Observations = cde.Commentaire
-            Me.DateRealisationPrestation = cde.DateRealisationPrestation
-            Me.TauxRemise = cde.TauxRemise
+                Me.NumeroTiers = cde.NumeroTiers
+                Me.Prestation = cde.Prestation
+                Me.Annee = cde.Annee
+                With cde.Tiers
+                    Me.Destinataire1 = .Destinataire1
+                    Me.Destinataire2 = .Destinataire2
+                    Me.ComplementAdresse = .ComplementAdresse
+                    Me.AdresseVoie = .AdresseVoie
+                    Me.DistributionSpeciale = .DistributionSpeciale
+                    Me.CodePostal = .CodePostal
+                    Me.Commune = .Commune
+                    Me.Pays = .Pays
+                End With
+                Me.Annule = cde.FactureAnnule
+                Me.DateAnnulation = cde.FactureDateAnnulation
+                Me.UserAnnulation = cde.FactureUserAnnulation
+                Me.MotifAnnulation = cde.FactureMotifAnnulation
+                Me.Organisme = cde.Organisme
+                Me.OrigineCreation = "C"
+                ' The value date is set before MettreFacturation further down, which uses the same
+                ' date as billing date and so passes the rule that billing may not precede the value
+                ' date.
+                Me.SetDateValeur(cde.DateValeur)
+                Me.TypeFacture = cde.TypeFacture
+                Me.AnneeMoisCL = cde.AnneeMoisCL
+                Me.SecteurCL = cde.SecteurCL
+                Me.Observations = cde.Commentaire
+                Me.DateRealisationPrestation = cde.DateRealisationPrestation
+                Me.TauxRemise = cde.TauxRemise
 
-            ' Only the order code is kept, and the flag is cleared so the order is read again on
-            ' demand instead of holding cde.
-            _CdCommande = cde.IdCommande
-            _Loaded_Commande = False
+                ' Only the order code is kept, and the flag is cleared so the order is read again on
+                ' demand instead of holding cde.
+                _CdCommande = cde.IdCommande
+                _Loaded_Commande = False
 
-            Articles.DeleteOnListRemove() = True
-            Articles.Clear()
-            Paiements.DeleteOnListRemove() = True
-            Paiements.Clear()
-            ' IdFacture is 0 for an invoice not yet stored, in which case new lines and the
-            ' payment get -1 as their invoice code.
-            Dim idFactureUpdated As Integer = -1
-            If Me.IdFacture <> Nothing Then
-                idFactureUpdated = Me.IdFacture
-            End If
-            For Each art In cde.Articles
-                ' Order lines with a quantity of zero are not copied.
-                If art.NombreElement <> 0 Then
-                    Dim facArt As Article
-                    facArt = New Article()
-                    facArt.CodeFacture = idFactureUpdated
-                    facArt.NombreElement = art.NombreElement
-                    facArt.TarifArticle = art.TarifArticle
-                    facArt.Observations = art.Observations
-                    facArt.TauxRemise = art.TauxRemise
-                    Articles.Add(facArt)
+                Articles.DeleteOnListRemove() = True
+                Articles.Clear()
+                Paiements.DeleteOnListRemove() = True
+                Paiements.Clear()
+                ' IdFacture is 0 for an invoice not yet stored, in which case new lines and the
+                ' payment get -1 as their invoice code.
+                Dim idFactureUpdated As Integer = -1
+                If Me.IdFacture <> Nothing Then
+                    idFactureUpdated = Me.IdFacture
                 End If
-            Next
+                For Each art In cde.Articles
+                    ' Order lines with a quantity of zero are not copied.
+                    If art.NombreElement <> 0 Then
+                        Dim facArt As Article
+                        facArt = New Article()
+                        facArt.CodeFacture = idFactureUpdated
+                        facArt.NombreElement = art.NombreElement
+                        facArt.TarifArticle = art.TarifArticle
+                        facArt.Observations = art.Observations
+                        facArt.TauxRemise = art.TauxRemise
+                        Articles.Add(facArt)
+                    End If
+                Next
 
-            ' Totals are recomputed first because the direct payment amount is taken from
-            ' MontantTotal, not from any amount entered on the order.
-            If cde.TypeFacture = "R" Or cde.TypeFacture = "G" Then
-                ' R�cup�re les articles de la commande et cr�e le paiement correspondant au r�glement direct
-                Me.RecalculTotaux()
-                ' les montants saisis sur la commande n'ont pas vocation � alimenter le montant du paiement
-                Me.MettreFacturation(cde.DateValeur, Nothing, Nothing)
-                Dim paie As Paiement
-                paie = New Paiement()
-                paie.CodeFacture = idFactureUpdated
-                paie.DatePaiement = cde.DateValeur
-                paie.MontantPaye = Me.MontantTotal
-                ' Type "R" keeps the payment type chosen on the order, while type "G" always uses
-                ' "X".
-                paie.CodeTypePaiement = If(cde.TypeFacture = "R", cde.TypePaiement, "X")
-                paie.Detail = cde.DetailPaiement
-                paie.EstAutomatique = True
-                paie.Origine = "SERV"
-                Paiements.Add(paie)
-            Else
-                ' si facture personnalis�e -> Pas de r�glement direct
-                If Not Me.HasDemandeFacturation Then
-                    ' Without a direct payment, billing is cleared unless the invoice is already
-                    ' attached to a billing request.
-                    Me.OterMiseFacturation()
+                ' Totals are recomputed first because the direct payment amount is taken from
+                ' MontantTotal, not from any amount entered on the order.
+                If cde.TypeFacture = "R" Or cde.TypeFacture = "G" Then
+                    ' R�cup�re les articles de la commande et cr�e le paiement correspondant au r�glement direct
+                    Me.RecalculTotaux()
+                    ' les montants saisis sur la commande n'ont pas vocation � alimenter le montant du paiement
+                    Me.MettreFacturation(cde.DateValeur, Nothing, Nothing)
+                    Dim paie As Paiement
+                    paie = New Paiement()
+                    paie.CodeFacture = idFactureUpdated
+                    paie.DatePaiement = cde.DateValeur
+                    paie.MontantPaye = Me.MontantTotal
+                    ' Type "R" keeps the payment type chosen on the order, while type "G" always uses
+                    ' "X".
+                    paie.CodeTypePaiement = If(cde.TypeFacture = "R", cde.TypePaiement, "X")
+                    paie.Detail = cde.DetailPaiement
+                    paie.EstAutomatique = True
+                    paie.Origine = "SERV"
+                    Paiements.Add(paie)
+                Else
+                    ' si facture personnalis�e -> Pas de r�glement direct
+                    If Not Me.HasDemandeFacturation Then
+                        ' Without a direct payment, billing is cleared unless the invoice is already
+                        ' attached to a billing request.
+                        Me.OterMiseFacturation()
+                    End If
                 End If
-            End If
 
-            Articles.UnlockListChangedEvent(varLockArticles)
-            Paiements.UnlockListChangedEvent(varLockPaiement)
-            _stats.UnlockStatsSaving(varLockStatsSaving)
+            Finally
+                Articles.UnlockListChangedEvent(varLockArticles)
+                Paiements.UnlockListChangedEvent(varLockPaiement)
+                _stats.UnlockStatsSaving(varLockStatsSaving)
+            End Try
 
             ' Totals are recomputed again after unlocking, so they cover the rebuilt lines and
             ' payment in every branch.
