@@ -26,8 +26,8 @@ Namespace Objets
 
         ''' <summary>
         ''' Gathers the diminutions that count for the period dtDebut..dtFin (bounds included).
-        ''' Cancelled and settled diminutions are left out, and so are those already tied to a
-        ''' rappel. A consolidated invoice reads its diminutions and payments through its Cotes, not
+        ''' Cancelled and settled diminutions are left out, and so are those tied to a rappel other
+        ''' than rappelCoti. A consolidated invoice reads its diminutions and payments through its Cotes, not
         ''' its own lists.
         ''' </summary>
         Public Function GetPaiementDiminutionPeriode(ByVal dtDebut As Date, ByVal dtFin As Date, ByVal rappelCoti As BilanCvoCotisation) As IEnumerable(Of Diminution)
@@ -39,10 +39,10 @@ Namespace Objets
             Dim getDims As IEnumerable(Of Diminution)
             Dim getPaiements As IEnumerable(Of Paiement)
             If Me.IsConsolidee Then
-                getDims = From Cote In Me.Cotes From Diminution In Cote.Diminutions Where Diminution.DateValeur.IsBetweenIncluded(dtDebut, dtFin) Where Diminution.Statut <> Enums.EtatPaiementDimFact.Annule Where Diminution.Statut <> Enums.EtatPaiementDimFact.Solde Where Diminution.RappelCoti Is Nothing Select Diminution
+                getDims = From Cote In Me.Cotes From Diminution In Cote.Diminutions Where Diminution.DateValeur.IsBetweenIncluded(dtDebut, dtFin) Where Diminution.Statut <> Enums.EtatPaiementDimFact.Annule Where Diminution.Statut <> Enums.EtatPaiementDimFact.Solde Where Diminution.RappelCoti Is Nothing OrElse Diminution.RappelCoti Is rappelCoti Select Diminution
                 getPaiements = From Cote In Me.Cotes From Paiement In Cote.Paiements Where Paiement.DateValeurBancaire.IsBetweenIncluded(dtDebut, dtFin) Select Paiement
             Else
-                getDims = From Diminution In Me.Diminutions Where Diminution.DateValeur.IsBetweenIncluded(dtDebut, dtFin) Where Diminution.Statut <> Enums.EtatPaiementDimFact.Annule Where Diminution.Statut <> Enums.EtatPaiementDimFact.Solde Where Diminution.RappelCoti Is Nothing
+                getDims = From Diminution In Me.Diminutions Where Diminution.DateValeur.IsBetweenIncluded(dtDebut, dtFin) Where Diminution.Statut <> Enums.EtatPaiementDimFact.Annule Where Diminution.Statut <> Enums.EtatPaiementDimFact.Solde Where Diminution.RappelCoti Is Nothing OrElse Diminution.RappelCoti Is rappelCoti
                 getPaiements = From Paiement In Me.Paiements Where Paiement.DateValeurBancaire.IsBetweenIncluded(dtDebut, dtFin)
             End If
             dims.AddRange(getDims)
@@ -56,7 +56,7 @@ Namespace Objets
                         ' recovering invoice dated before dtDebut is still taken when its payment
                         ' falls inside the period. PaiementToSolde is matched by reference, not by
                         ' value.
-                        Dim [dim] = From Diminution In factureRecuperatrice.Diminutions Where Diminution.DateValeur <= dtFin Where Diminution.Statut <> Enums.EtatPaiementDimFact.Annule Where Diminution.Statut <> Enums.EtatPaiementDimFact.Solde Where Diminution.RappelCoti Is Nothing Where Diminution.PaiementToSolde Is paiement
+                        Dim [dim] = From Diminution In factureRecuperatrice.Diminutions Where Diminution.DateValeur <= dtFin Where Diminution.Statut <> Enums.EtatPaiementDimFact.Annule Where Diminution.Statut <> Enums.EtatPaiementDimFact.Solde Where Diminution.RappelCoti Is Nothing OrElse Diminution.RappelCoti Is rappelCoti Where Diminution.PaiementToSolde Is paiement
                         dims.AddRange([dim])
                     End If
                 Next
