@@ -29,150 +29,155 @@ Namespace Objets
                 ' to this method.
                 If Not Me._Evaluate_EnCours Then
                     Me._Evaluate_EnCours = True
+                    Try
 
-                    If Not fact.IsDataSaving Then
-                        Dim myLock As Guid
+                        If Not fact.IsDataSaving Then
+                            Dim myLock As Guid
 
-                        ArgumentNullException.ThrowIfNull(fact)
+                            ArgumentNullException.ThrowIfNull(fact)
 
-                        Me.OnPropertyChanging("GroupesTva",
-                                              "Brut",
-                                              "Remise",
-                                              "Net",
-                                              "MontantTotal",
-                                              "AjustementSuiteTitre",
-                                              "TotalPaye",
-                                              "RestePayer",
-                                              "NombreArticles",
-                                              "NombrePaiements",
-                                              "DerniereDatePaiement",
-                                              "Diminution",
-                                              "Total")
-                        'Brut, Remise, Net
-                        Me._Brut = New Montant       'ça arrive que _Brut soit à nothing (protection)
-                        Me._Remise = New Montant
-                        Me._Net = New Montant
-                        'MontantTotal
-                        Me._MontantTotal = 0
-                        'Total payé
-                        Me._TotalPaye = 0
-                        'Reste à payer
-                        Me._ResteAPayer = 0
-                        'NombreArticles
-                        Me._NbArticles = 0
-                        'NombrePaiements
-                        Me._NbPaiements = 0
-                        'DerniereDatePaiement
-                        Me._DerniereDatePaiement = Nothing
-                        'Diminution
-                        Me._Diminution = New Montant
-                        'Total
-                        Me._Total = New Montant
+                            Me.OnPropertyChanging("GroupesTva",
+                                                  "Brut",
+                                                  "Remise",
+                                                  "Net",
+                                                  "MontantTotal",
+                                                  "AjustementSuiteTitre",
+                                                  "TotalPaye",
+                                                  "RestePayer",
+                                                  "NombreArticles",
+                                                  "NombrePaiements",
+                                                  "DerniereDatePaiement",
+                                                  "Diminution",
+                                                  "Total")
+                            'Brut, Remise, Net
+                            Me._Brut = New Montant       'ça arrive que _Brut soit à nothing (protection)
+                            Me._Remise = New Montant
+                            Me._Net = New Montant
+                            'MontantTotal
+                            Me._MontantTotal = 0
+                            'Total payé
+                            Me._TotalPaye = 0
+                            'Reste à payer
+                            Me._ResteAPayer = 0
+                            'NombreArticles
+                            Me._NbArticles = 0
+                            'NombrePaiements
+                            Me._NbPaiements = 0
+                            'DerniereDatePaiement
+                            Me._DerniereDatePaiement = Nothing
+                            'Diminution
+                            Me._Diminution = New Montant
+                            'Total
+                            Me._Total = New Montant
 
-                        If fact.Articles IsNot Nothing Then
-                            ' The token returned by the lock is handed back to unlock the same
-                            ' list once the loop is done.
-                            myLock = fact.Articles.LockListChangedEvent()
-                            For Each art As Article In fact.Articles.ActiveItems
-                                art.SetParentElements(fact.DateCreation, fact.TypeFacture)
+                            If fact.Articles IsNot Nothing Then
+                                ' The token returned by the lock is handed back to unlock the same
+                                ' list once the loop is done.
+                                myLock = fact.Articles.LockListChangedEvent()
+                                For Each art As Article In fact.Articles.ActiveItems
+                                    art.SetParentElements(fact.DateCreation, fact.TypeFacture)
 
-                                'Brut, Remise, Net
-                                Me._Brut += art.Brut
-                                Me._Remise += art.Remise
-                                Me._Net += art.Net
+                                    'Brut, Remise, Net
+                                    Me._Brut += art.Brut
+                                    Me._Remise += art.Remise
+                                    Me._Net += art.Net
 
-                                'NombreArticles
-                                Me._NbArticles += 1
-                            Next
-                            fact.Articles.UnlockListChangedEvent(myLock)
-                        End If
+                                    'NombreArticles
+                                    Me._NbArticles += 1
+                                Next
+                                fact.Articles.UnlockListChangedEvent(myLock)
+                            End If
 
 
-                        If fact.Diminutions IsNot Nothing Then
-                            myLock = fact.Diminutions.LockListChangedEvent()
-                            For Each dim1 As Diminution In fact.Diminutions.ActiveItems
-                                'Diminution
-                                Me._Diminution += dim1.Total
-                            Next
-                            fact.Diminutions.UnlockListChangedEvent(myLock)
-                        End If
+                            If fact.Diminutions IsNot Nothing Then
+                                myLock = fact.Diminutions.LockListChangedEvent()
+                                For Each dim1 As Diminution In fact.Diminutions.ActiveItems
+                                    'Diminution
+                                    Me._Diminution += dim1.Total
+                                Next
+                                fact.Diminutions.UnlockListChangedEvent(myLock)
+                            End If
 
-                        'Total
-                        Me._Total = Me._Net - Me._Diminution
+                            'Total
+                            Me._Total = Me._Net - Me._Diminution
 
-                        'MontantTotal
-                        Me._MontantTotal = Me._Total.Ttc + Me._DbAjustementSuiteTitre
+                            'MontantTotal
+                            Me._MontantTotal = Me._Total.Ttc + Me._DbAjustementSuiteTitre
 
-                        'Total payé
-                        'NombrePaiements
-                        'DerniereDatePaiement
-                        '06/09/2021 => On oublie totalement les report d'avoir
-                        If fact.Paiements IsNot Nothing Then
-                            myLock = fact.Paiements.LockListChangedEvent()
-                            For Each pai As Paiement In fact.Paiements.ActiveItems
-                                ' Payments with an incident, and payments that stand for a
-                                ' reduction, count toward neither the total paid, the number of
-                                ' payments nor the last payment date.
-                                If Not pai.HasIncidentPaiement AndAlso Not pai.IsPaiementDiminution Then
-                                    'Total payé
-                                    Me._TotalPaye += pai.MontantPaye
+                            'Total payé
+                            'NombrePaiements
+                            'DerniereDatePaiement
+                            '06/09/2021 => On oublie totalement les report d'avoir
+                            If fact.Paiements IsNot Nothing Then
+                                myLock = fact.Paiements.LockListChangedEvent()
+                                For Each pai As Paiement In fact.Paiements.ActiveItems
+                                    ' Payments with an incident, and payments that stand for a
+                                    ' reduction, count toward neither the total paid, the number of
+                                    ' payments nor the last payment date.
+                                    If Not pai.HasIncidentPaiement AndAlso Not pai.IsPaiementDiminution Then
+                                        'Total payé
+                                        Me._TotalPaye += pai.MontantPaye
 
-                                    'NombrePaiements
-                                    Me._NbPaiements += 1
+                                        'NombrePaiements
+                                        Me._NbPaiements += 1
 
-                                    'DateDernierePaiement
-                                    If Me._DerniereDatePaiement = Nothing Then
-                                        Me._DerniereDatePaiement = pai.DatePaiement
-                                    ElseIf Me._DerniereDatePaiement < pai.DatePaiement Then
-                                        Me._DerniereDatePaiement = pai.DatePaiement
+                                        'DateDernierePaiement
+                                        If Me._DerniereDatePaiement = Nothing Then
+                                            Me._DerniereDatePaiement = pai.DatePaiement
+                                        ElseIf Me._DerniereDatePaiement < pai.DatePaiement Then
+                                            Me._DerniereDatePaiement = pai.DatePaiement
+                                        End If
+
                                     End If
+                                Next
+                                fact.Paiements.UnlockListChangedEvent(myLock)
+                            End If
 
-                                End If
-                            Next
-                            fact.Paiements.UnlockListChangedEvent(myLock)
-                        End If
+                            'Reste à payer
+                            If fact.ModeArrondiArticle = Objets.ModeArrondiArticle.Arrondi Then
+                                ' In this mode each side is rounded to two decimals before
+                                ' subtracting, so a total of 100.004 against 100.00 paid leaves 0
+                                ' rather than 0.004. The status test for a nil balance is an exact
+                                ' comparison, so this decides between paid and unpaid. Math.Round
+                                ' rounds midpoints to even by default.
+                                Me._ResteAPayer = Math.Round(Me._MontantTotal, 2) - Math.Round(Me._TotalPaye, 2)
+                            Else
+                                Me._ResteAPayer = Me._MontantTotal - Me._TotalPaye
+                            End If
 
-                        'Reste à payer
-                        If fact.ModeArrondiArticle = Objets.ModeArrondiArticle.Arrondi Then
-                            ' In this mode each side is rounded to two decimals before
-                            ' subtracting, so a total of 100.004 against 100.00 paid leaves 0
-                            ' rather than 0.004. The status test for a nil balance is an exact
-                            ' comparison, so this decides between paid and unpaid. Math.Round
-                            ' rounds midpoints to even by default.
-                            Me._ResteAPayer = Math.Round(Me._MontantTotal, 2) - Math.Round(Me._TotalPaye, 2)
+
+                            'Statut
+                            Me.DetermineStatut(fact)
+
+                            ' DetermineStatut skips these two calls while an evaluation is running, so
+                            ' dirty checking and saving happen once here, after every figure is set.
+                            Me.CheckIfDirty()
+                            Me.CheckSave(fact)
+
+                            ' The flag is cleared before the change notification, so a listener that
+                            ' reacts to it can start a fresh evaluation.
+                            Me._Evaluate_EnCours = False
+                            Me.OnPropertyChanged("GroupesTva",
+                                                 "Brut",
+                                                 "Remise",
+                                                 "Net",
+                                                 "MontantTotal",
+                                                 "AjustementSuiteTitre",
+                                                 "TotalPaye",
+                                                 "RestePayer",
+                                                 "NombreArticles",
+                                                 "NombrePaiements",
+                                                 "DerniereDatePaiement",
+                                                 "Diminution",
+                                                 "Total")
                         Else
-                            Me._ResteAPayer = Me._MontantTotal - Me._TotalPaye
+                            ' While the invoice is saving, the figures are left as they are.
+                            Me._Evaluate_EnCours = False
                         End If
-
-
-                        'Statut
-                        Me.DetermineStatut(fact)
-
-                        ' DetermineStatut skips these two calls while an evaluation is running, so
-                        ' dirty checking and saving happen once here, after every figure is set.
-                        Me.CheckIfDirty()
-                        Me.CheckSave(fact)
-
-                        ' The flag is cleared before the change notification, so a listener that
-                        ' reacts to it can start a fresh evaluation.
+                    Catch
                         Me._Evaluate_EnCours = False
-                        Me.OnPropertyChanged("GroupesTva",
-                                             "Brut",
-                                             "Remise",
-                                             "Net",
-                                             "MontantTotal",
-                                             "AjustementSuiteTitre",
-                                             "TotalPaye",
-                                             "RestePayer",
-                                             "NombreArticles",
-                                             "NombrePaiements",
-                                             "DerniereDatePaiement",
-                                             "Diminution",
-                                             "Total")
-                    Else
-                        ' While the invoice is saving, the figures are left as they are.
-                        Me._Evaluate_EnCours = False
-                    End If
+                        Throw
+                    End Try
                 End If
             End Sub
 
