@@ -226,9 +226,9 @@ Public Class FacturePaiementOctagri
 
             colPaiements.DeleteOnListRemove = _SupprOnListRemove
 
-        End Try
+            colPaiements.UnlockListChangedEvent(lockedDKey)
 
-        colPaiements.UnlockListChangedEvent(lockedDKey)
+        End Try
 
         ' Mise � jour des dates de paiement
         RecalculTotaux()
