@@ -247,8 +247,11 @@ Public Class BonCommande
     Public Sub MajArticleSpecifique(ByVal cde As Commande)
         If Not _MajArticleSpecifiqueRunning Then
             _MajArticleSpecifiqueRunning = True
-            InternalMajArticleSpecifique(cde)
-            _MajArticleSpecifiqueRunning = False
+            Try
+                InternalMajArticleSpecifique(cde)
+            Finally
+                _MajArticleSpecifiqueRunning = False
+            End Try
         End If
     End Sub
 #End Region
