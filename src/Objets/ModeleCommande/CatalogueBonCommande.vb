@@ -45,17 +45,18 @@ Public NotInheritable Class CatalogueBonCommande
     ''' them have been loaded.
     ''' </summary>
     Public Sub ReloadAllBons()
-        _DicAllBons = Nothing
-        _LoadedGroupBons = False
-        LoadAllBons()
+        SyncLock _Mylock
+            _LoadedGroupBons = False
+            LoadAllBons()
+        End SyncLock
     End Sub
 
     Private Sub LoadAllBons()
         If _LoadedGroupBons Then Return
 
-        ' Assigned before the Try, so lookups after a caught failure see an empty catalogue rather
-        ' than Nothing.
-        _DicAllBons = New BonCommandeDictionary
+        ' Built in a local and published in Finally, so lookups never see a half-filled catalogue;
+        ' after a caught failure they see an empty catalogue rather than Nothing.
+        Dim dicBons As New BonCommandeDictionary
         Try
             Dim dicAssemblies As New Dictionary(Of String, Reflection.Assembly)
             For Each asm As Reflection.Assembly In AppDomain.CurrentDomain.GetAssemblies()
@@ -102,8 +103,8 @@ Public NotInheritable Class CatalogueBonCommande
                                 ' On a duplicate OrganismeUniqueId the first form found wins.
                                 ' Which one is first depends on assembly and type enumeration
                                 ' order.
-                                If Not _DicAllBons.ContainsKey(bon.OrganismeUniqueId) Then
-                                    _DicAllBons.Add(bon.OrganismeUniqueId, bon)
+                                If Not dicBons.ContainsKey(bon.OrganismeUniqueId) Then
+                                    dicBons.Add(bon.OrganismeUniqueId, bon)
                                 End If
                             Next
                         End If
@@ -111,17 +112,18 @@ Public NotInheritable Class CatalogueBonCommande
                 Next
             Next
         Catch ex As ArgumentException
-            _DicAllBons = New BonCommandeDictionary
+            dicBons = New BonCommandeDictionary
             UserMessage.MessageException(ex)
         Catch ex As NotSupportedException
-            _DicAllBons = New BonCommandeDictionary
+            dicBons = New BonCommandeDictionary
             UserMessage.MessageException(ex)
         Catch ex As Reflection.AmbiguousMatchException
-            _DicAllBons = New BonCommandeDictionary
+            dicBons = New BonCommandeDictionary
             UserMessage.MessageException(ex)
         Finally
             ' Also runs when an uncaught exception escapes, so later lookups use whatever was
             ' loaded and do not retry.
+            _DicAllBons = dicBons
             _LoadedGroupBons = True
         End Try
     End Sub
