@@ -52,8 +52,13 @@ Namespace Objets
 #Region "Méthodes"
 
         Public Overrides Function Equals(ByVal obj As Object) As Boolean
-            If obj Is Nothing Then Return False
-            Return (Me.GetHashCode = obj.GetHashCode)
+            Dim other As MontantCvo = TryCast(obj, MontantCvo)
+            If other Is Nothing Then Return False
+            Return Me.HT = other.HT AndAlso
+                    Me.Tva = other.Tva AndAlso
+                    Me.Ttc = other.Ttc AndAlso
+                    _TotalUbe = other._TotalUbe AndAlso
+                    _NbPieces = other._NbPieces
         End Function
 
         Public Overrides Function GetHashCode() As Integer
