@@ -127,7 +127,9 @@ Public NotInheritable Class RefFacturationDiversCollection
 
 		Public Shared Function Load(codeRef As String, handler As EventHandler(Of DataProcessingEventArgs)) As RefFacturationDiversDictionary
 			' Loads the whole code through the unfiltered collection load, then indexes it.
-			Return New RefFacturationDiversDictionary(RefFacturationDiversCollection.Load(codeRef, handler))
+			Dim col = RefFacturationDiversCollection.Load(codeRef, handler)
+			If (col Is Nothing) Then Return Nothing
+			Return New RefFacturationDiversDictionary(col)
 		End Function
 
 	End Class
