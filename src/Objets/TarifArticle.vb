@@ -396,10 +396,10 @@ Namespace Objets
       End Get
       Set(value As String)
         If Not Object.Equals(Me._Libelle, value) Then
-          ' LibellePrixHT is derived from the label, so it is notified with it.
-          Me.OnPropertyChanging("Libelle", "LibellePrixHT")
+          ' LibellePrixHT and LibelleReferencePrixHT are derived from the label, so they are notified with it.
+          Me.OnPropertyChanging("Libelle", "LibellePrixHT", "LibelleReferencePrixHT")
           Me._Libelle = value
-          Me.OnPropertyChanged("Libelle", "LibellePrixHT")
+          Me.OnPropertyChanged("Libelle", "LibellePrixHT", "LibelleReferencePrixHT")
         End If
       End Set
     End Property
