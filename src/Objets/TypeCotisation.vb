@@ -691,11 +691,13 @@ Public NotInheritable Class TypeCotisation
             Return False
         Else
 
-            ' With DeleteOnListRemove set, Clear marks every article for deletion instead of only
-            ' detaching it. DependanceUpdateBeforeDeleting then saves those deletions before
-            ' MyBase.Delete removes the parent.
+            ' With DeleteOnListRemove set, Clear marks every article and poultry detail for deletion
+            ' instead of only detaching it. DependanceUpdateBeforeDeleting then saves those
+            ' deletions before MyBase.Delete removes the parent.
             Me.Articles.DeleteOnListRemove = True
             Me.Articles.Clear()
+            Me.DetailsCoupDurVolaille.DeleteOnListRemove = True
+            Me.DetailsCoupDurVolaille.Clear()
             Return MyBase.Delete()
 
         End If
@@ -738,9 +740,10 @@ Public NotInheritable Class TypeCotisation
         End Get
         Set(value As String)
             ' Setting the same two-digit code again does nothing. Otherwise a new Annee is built
-            ' from the value and set through Campagne, so its notifications are raised.
+            ' from the value prefixed with "20", as in Load, and set through Campagne, so its
+            ' notifications are raised.
             If Not Me.CodeCampagne.Equals(value) Then
-                Me.Campagne = New Annee(value)
+                Me.Campagne = New Annee("20" & value)
             End If
         End Set
     End Property
@@ -839,7 +842,9 @@ Public NotInheritable Class TypeCotisation
             ' Only ids that resolve to an existing Prestation are accepted. Any other value,
             ' including 0, leaves the current id unchanged.
             If Not Object.Equals(_CdPrestation, value) AndAlso (Prestation.GetPrestation(value) IsNot Nothing) Then
+                Me.OnPropertyChanging("Prestation", "CodePrestation")
                 _CdPrestation = value
+                Me.OnPropertyChanged("Prestation", "CodePrestation")
             End If
         End Set
     End Property
