@@ -79,6 +79,7 @@ Namespace Objets
       ' A plain fill never forces statistics; they are computed on first access to EtatCompte.
       _ForceLoadStatistiques = False
       MyBase.Fill(bClearCollectionBefore, dTable)
+      _Loaded_Statistiques = False
     End Sub
     'End Fill
 
