@@ -147,14 +147,17 @@ Namespace Objets
 #End Region
 
     ''' <summary>
-    ''' Equality compares only the combined hash of GroupingUid, Nombre and Total.
+    ''' Equality compares GroupingUid, Nombre and Total.
     ''' </summary>
     Public Overrides Function Equals(obj As Object) As Boolean
-      If obj Is Nothing Then
+      Dim other = TryCast(obj, TarifArticleForStats)
+      If other Is Nothing Then
         Return False
       End If
 
-      Return GetHashCode().Equals(obj.GetHashCode())
+      Return GroupingUid = other.GroupingUid AndAlso
+             Nombre = other.Nombre AndAlso
+             Object.Equals(Total, other.Total)
     End Function
 
     ''' <summary>
