@@ -15,7 +15,7 @@ Public MustInherit Class BaseExportFacture
                 If Not String.IsNullOrEmpty(part) Then
                     part = part.Trim
                     If part.Length > 0 Then
-                        If s.Length + 1 + part.Length > maxLength Then
+                        If s.Length > 0 AndAlso s.Length + 1 + part.Length > maxLength Then
                             result.Enqueue(s)
                             s = String.Empty
                             ' Stops once maxSplit lines are full, and the remaining pieces are
@@ -24,6 +24,13 @@ Public MustInherit Class BaseExportFacture
                                 Exit For
                             End If
                         End If
+                        Do While maxLength > 0 AndAlso part.Length > maxLength
+                            result.Enqueue(part.Substring(0, maxLength))
+                            part = part.Substring(maxLength)
+                            If result.Count = maxSplit Then
+                                Exit For
+                            End If
+                        Loop
                         s = If(s.Length = 0, part, s & splitChar & part)
                     End If
                 End If
