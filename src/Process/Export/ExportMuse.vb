@@ -344,6 +344,10 @@ Namespace Process.Export
             If col.Count = 0 Then Return True
 
             For Each art As TarifArticle In col.Values
+                If art Is Nothing Then
+                    UserMessage.MessageWarning("Incohérence dans un tarif !", "Un article ne possède aucun tarif rattaché.")
+                    Continue For
+                End If
                 Dim tarifMessage As String
                 Select Case CType(art.Tag, TarifError)
                     Case TarifError.OctagriNotFound : tarifMessage = "Pas de correspondance dans la base Octagri."
