@@ -97,7 +97,15 @@ Namespace Process.Export
             If dicArticlesAValider.Count = 0 Then Return True
 
             ' gestion du message utilisateur pour chaque tarif en erreur
-            For Each article In dicArticlesAValider.Values
+            For Each entree In dicArticlesAValider
+                Dim article = entree.Value
+                If article Is Nothing Then
+                    UserMessage.MessageWarning(
+                        "Incohérence dans un tarif !",
+                        "Aucun tarif n'est rattaché à l'article (code tarif '{0}').",
+                        entree.Key)
+                    Continue For
+                End If
                 ' Tag holds the TarifError value set during the loop above, stored as an object.
                 Dim typeErreur As TarifError = CType(article.Tag, TarifError)  ' casting à partir de la valeur enum numérique
                 Dim libelleErreur As String
@@ -321,16 +329,20 @@ Namespace Process.Export
 
                         Dim idFact As Integer = 0
                         Dim currentFacture As Facture = Nothing
+                        Dim facturesChargees As New Dictionary(Of Integer, Facture)
 
                         Dim currentValue As String
-                        ' Lines are sorted by RDO key, then by article id. The invoice is reloaded
+                        ' Lines are sorted by RDO key, then by article id. The invoice is looked up
                         ' only when an article's invoice code differs from the previous article's,
-                        ' so articles from different invoices that alternate in this order cause
-                        ' repeated loads.
+                        ' and each invoice is loaded once, so its Tag is kept when articles from
+                        ' different invoices alternate in this order.
                         For Each art In articles.OrderBy(Function(a1) a1.OctagriCleRdo).ThenBy(Function(a2) a2.IdArticle)
 
                             If Not art.CodeFacture.Equals(idFact) Then
-                                currentFacture = Facture.Load(art.CodeFacture)
+                                If Not facturesChargees.TryGetValue(art.CodeFacture, currentFacture) Then
+                                    currentFacture = Facture.Load(art.CodeFacture)
+                                    facturesChargees.Add(art.CodeFacture, currentFacture)
+                                End If
                                 idFact = art.CodeFacture
                             End If
 
