@@ -350,7 +350,7 @@ Namespace Objets
             Set(ByVal value As Boolean)
                 ' A type without N98 refunds forces the flag to False before the comparison, so
                 ' True cannot be stored there.
-                If Not Me.TypeCotisation.AvecRemboursementN98 Then value = False
+                If Me.TypeCotisation Is Nothing OrElse Not Me.TypeCotisation.AvecRemboursementN98 Then value = False
                 If Not Object.Equals(_AvecRemboursementN98, value) Then
                     OnPropertyChanging("AvecRemboursementN98")
                     _AvecRemboursementN98 = value
@@ -369,7 +369,7 @@ Namespace Objets
                 ' When the contribution type allows no N98 refund, any total is forced to zero.
                 ' The refundable count then also comes out zero, because the allowance is zero
                 ' too.
-                If Not Me.TypeCotisation.AvecRemboursementN98 Then value = 0
+                If Me.TypeCotisation Is Nothing OrElse Not Me.TypeCotisation.AvecRemboursementN98 Then value = 0
                 If Not Object.Equals(_NbTotalN98, value) Then
                     ' The allowance and the refundable count are announced with the total because
                     ' both can change with it, even though only the total is assigned directly.
@@ -408,10 +408,9 @@ Namespace Objets
                 Return _AvecCvoBovins
             End Get
             Set(ByVal value As Boolean)
-                ' Or evaluates both sides, so TypeCotisation is read whatever the year. Before
-                ' 2009, or for any species other than BO, the flag is forced to False, so setting
-                ' True there is silently ignored.
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "BO" Then value = False
+                ' Before 2009, or for any species other than BO, the flag is forced to False, so
+                ' setting True there is silently ignored.
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "BO" Then value = False
                 If Not Object.Equals(_AvecCvoBovins, value) Then
                     OnPropertyChanging("AvecCvoBovins")
                     _AvecCvoBovins = value
@@ -428,7 +427,7 @@ Namespace Objets
             Set(ByVal value As Boolean)
                 ' The flat rate has a later start than the bovine CVO itself. Before 2015, or
                 ' outside BO, it stays False.
-                If _Annee < 2015 Or Not Me.TypeCotisation.CodeEspece = "BO" Then value = False
+                If _Annee < 2015 OrElse Not Me.CodeEspece = "BO" Then value = False
                 If Not Object.Equals(_AvecForfaitCvoBovins, value) Then
                     ' SansForfaitCvoBovins is derived from this flag, so it is announced with it.
                     OnPropertyChanging("AvecForfaitCvoBovins", "SansForfaitCvoBovins")
@@ -451,7 +450,7 @@ Namespace Objets
             End Get
             Set(ByVal value As Decimal)
                 ' Outside BO or before 2009, UBE figures are reset to 0 rather than rejected.
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "BO" Then value = 0
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "BO" Then value = 0
                 If Not Object.Equals(_UbeVache, value) Then
                     ' UbeTotalBovins is the sum of both UBE fields, so it is announced with either
                     ' one.
@@ -469,7 +468,7 @@ Namespace Objets
                 Return _UbeAutreBovins
             End Get
             Set(ByVal value As Decimal)
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "BO" Then value = 0
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "BO" Then value = 0
                 If Not Object.Equals(_UbeAutreBovins, value) Then
                     OnPropertyChanging("UbeAutreBovins", "UbeTotalBovins")
                     _UbeAutreBovins = value
@@ -522,7 +521,7 @@ Namespace Objets
             Set(ByVal value As Boolean)
                 ' Ovine and caprine flat rates follow the same rule: only from 2009 and only for
                 ' OC.
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "OC" Then value = False
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "OC" Then value = False
                 If Not Object.Equals(_AvecForfaitOC, value) Then
                     OnPropertyChanging("AvecForfaitOC")
                     _AvecForfaitOC = value
@@ -537,7 +536,7 @@ Namespace Objets
                 Return _AvecForfaitCvoOC
             End Get
             Set(ByVal value As Boolean)
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "OC" Then value = False
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "OC" Then value = False
                 If Not Object.Equals(_AvecForfaitCvoOC, value) Then
                     ' AvecCvoOCNormale is the inverse of this flag within the allowed years, so it
                     ' is announced with it.
@@ -551,7 +550,7 @@ Namespace Objets
 
         Public ReadOnly Property AvecCvoOCNormale() As Boolean
             Get
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "OC" Then Return False
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "OC" Then Return False
                 ' This repeats the setters' year and species guard. Outside OC or before 2009 it
                 ' returns False even if the stored flat-rate flag is False.
                 Return Not _AvecForfaitCvoOC
@@ -565,7 +564,7 @@ Namespace Objets
             Set(ByVal value As Annee)
                 ' Outside the allowed year or species, the census year is cleared to Nothing
                 ' rather than kept.
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "OC" Then value = Nothing
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "OC" Then value = Nothing
                 If Not Object.Equals(_AnneeRecensementOC, value) Then
                     OnPropertyChanging("AnneeRecensementOC", "LibelleAnneeRecensementOC")
                     _AnneeRecensementOC = value
@@ -592,7 +591,7 @@ Namespace Objets
                 Return _AvecCvoOvinsCaprins
             End Get
             Set(ByVal value As Boolean)
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "OC" Then value = False
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "OC" Then value = False
                 If Not Object.Equals(_AvecCvoOvinsCaprins, value) Then
                     OnPropertyChanging("AvecCvoOvinsCaprins")
                     _AvecCvoOvinsCaprins = value
@@ -609,7 +608,7 @@ Namespace Objets
                 Return _AvecCvoOvins
             End Get
             Set(ByVal value As Boolean)
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "OC" Then value = False
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "OC" Then value = False
                 If Not Object.Equals(_AvecCvoOvins, value) Then
                     OnPropertyChanging("AvecCvoOvins")
                     _AvecCvoOvins = value
@@ -626,7 +625,7 @@ Namespace Objets
                 Return _OvinsLaitReproducteurs
             End Get
             Set(ByVal value As Decimal)
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "OC" Then value = 0
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "OC" Then value = 0
                 If Not Object.Equals(_OvinsLaitReproducteurs, value) Then
                     ' Changing breeders alters the ovine UBE and the herd-wide breeder totals, so
                     ' every dependent figure is announced.
@@ -645,7 +644,7 @@ Namespace Objets
                 Return _OvinsViandeReproducteurs
             End Get
             Set(ByVal value As Decimal)
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "OC" Then value = 0
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "OC" Then value = 0
                 If Not Object.Equals(_OvinsViandeReproducteurs, value) Then
                     OnPropertyChanging("OvinsViandeReproducteurs", "UbeOvinsReproducteurs", "UbeTotalOvins", "TotalOvinsReproducteurs", "TotalReproducteurs", "UbeTotalReproducteurs")
                     _OvinsViandeReproducteurs = value
@@ -675,7 +674,7 @@ Namespace Objets
                 Return _OvinsLaitNesAnneePassee
             End Get
             Set(ByVal value As Decimal)
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "OC" Then value = 0
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "OC" Then value = 0
                 If Not Object.Equals(_OvinsLaitNesAnneePassee, value) Then
                     ' Births from the previous year feed only OCFM and OCGD, not the CVO lines.
                     OnPropertyChanging("OvinsLaitNesAnneePassee", "TotalOvinsNesAnneePassee", "TotalNesAnneePassee")
@@ -691,7 +690,7 @@ Namespace Objets
                 Return _OvinsViandeNesAnneePassee
             End Get
             Set(ByVal value As Decimal)
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "OC" Then value = 0
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "OC" Then value = 0
                 If Not Object.Equals(_OvinsViandeNesAnneePassee, value) Then
                     OnPropertyChanging("OvinsViandeNesAnneePassee", "TotalOvinsNesAnneePassee", "TotalNesAnneePassee")
                     _OvinsViandeNesAnneePassee = value
@@ -712,7 +711,7 @@ Namespace Objets
                 Return _OvinsEngraissesAnneePassee
             End Get
             Set(ByVal value As Decimal)
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "OC" Then value = 0
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "OC" Then value = 0
                 If Not Object.Equals(_OvinsEngraissesAnneePassee, value) Then
                     ' Fattened animals change the ovine UBE and the fattening totals, but not the
                     ' breeder totals.
@@ -745,7 +744,7 @@ Namespace Objets
                 Return _AvecCvoCaprins
             End Get
             Set(ByVal value As Boolean)
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "OC" Then value = False
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "OC" Then value = False
                 If Not Object.Equals(_AvecCvoCaprins, value) Then
                     OnPropertyChanging("AvecCvoCaprins")
                     _AvecCvoCaprins = value
@@ -762,7 +761,7 @@ Namespace Objets
             Set(ByVal value As Decimal)
                 ' The same year and species guard as for ovines applies. The value becomes 0
                 ' outside OC or before 2009.
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "OC" Then value = 0
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "OC" Then value = 0
                 If Not Object.Equals(_CaprinsLaitReproducteurs, value) Then
                     OnPropertyChanging("CaprinsLaitReproducteurs", "UbeCaprinsReproducteurs", "UbeTotalCaprins", "TotalCaprinsReproducteurs", "TotalReproducteurs", "UbeTotalReproducteurs")
                     _CaprinsLaitReproducteurs = value
@@ -777,7 +776,7 @@ Namespace Objets
                 Return _CaprinsViandeReproducteurs
             End Get
             Set(ByVal value As Decimal)
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "OC" Then value = 0
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "OC" Then value = 0
                 If Not Object.Equals(_CaprinsViandeReproducteurs, value) Then
                     OnPropertyChanging("CaprinsViandeReproducteurs", "UbeCaprinsReproducteurs", "UbeTotalCaprins", "TotalCaprinsReproducteurs", "TotalReproducteurs", "UbeTotalReproducteurs")
                     _CaprinsViandeReproducteurs = value
@@ -806,7 +805,7 @@ Namespace Objets
                 Return _CaprinsLaitNesAnneePassee
             End Get
             Set(ByVal value As Decimal)
-                If _Annee < 2009 Or Not Me.TypeCotisation.CodeEspece = "OC" Then value = 0
+                If _Annee < 2009 OrElse Not Me.CodeEspece = "OC" Then value = 0
                 If Not Object.Equals(_CaprinsLaitNesAnneePassee, value) Then
                     OnPropertyChanging("CaprinsLaitNesAnneePassee", "TotalCaprinsNesAnneePassee", "TotalNesAnneePassee")
                     _CaprinsLaitNesAnneePassee = value
