@@ -291,8 +291,8 @@ Namespace Objets
 
         Public ReadOnly Property IdentifiantTiers As String Implements ITiersInformation.IdentifiantTiers
             Get
-                ' Unlike the three properties above, this reads the holder number field directly
-                ' and has no empty-string fallback.
+                ' No holder number gives an empty string, like the three properties above.
+                If _NumeroTiers Is Nothing Then Return String.Empty
                 Return _NumeroTiers.Numero
             End Get
         End Property

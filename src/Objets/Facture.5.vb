@@ -41,9 +41,13 @@ Partial Public Class Facture
          If _NumeroTiers Is Nothing Then
             _Tiers = Nothing
          ElseIf Not _NumeroTiers.IsValid Then
+            ' An invalid number gives no payer. The number is kept as it is, and the flag is set
+            ' before the change events fire, as on the normal path.
             _Tiers = Nothing
-            ' This returns before _Loaded_Tiers is set and before the changed notifications are
-            ' raised, so every later access runs this check again.
+            _Loaded_Tiers = True
+            OnPropertyChangedWithKeepDatastate(NameOf(Tiers), NameOf(AdresseCompleteFormatted), NameOf(DenominationTiers),
+                                               NameOf(DenominationCourteTiers), NameOf(CommuneTiers), NameOf(IdentifiantTiers),
+                                               NameOf(Departement))
             Return
          Else
             If _NumeroTiers.TypeTiers = TypeTiersEnum.Adherent Then

@@ -354,7 +354,8 @@ Namespace Objets
         ''' </summary>
         Public ReadOnly Property IdentifiantTiers As String Implements ITiersInformation.IdentifiantTiers
             Get
-                ' Throws NullReferenceException if _NumeroTiers is Nothing.
+                ' No payer number gives an empty string.
+                If _NumeroTiers Is Nothing Then Return String.Empty
                 Return _NumeroTiers.Numero
             End Get
         End Property
