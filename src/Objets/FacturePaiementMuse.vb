@@ -253,9 +253,9 @@ Public Class FacturePaiementMuse
 
             colPaiements.DeleteOnListRemove = _SupprOnListRemove
 
-        End Try
+            colPaiements.UnlockListChangedEvent(lockedDKey)
 
-        colPaiements.UnlockListChangedEvent(lockedDKey)
+        End Try
 
         ' Mise � jour des dates de paiement
         RecalculTotaux()
