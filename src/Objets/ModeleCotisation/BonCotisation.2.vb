@@ -108,10 +108,11 @@ Namespace Objets.ModeleCotisation
         Public Sub ReloadAllBons()
             ' Clearing the flag is what makes LoadAllBons rescan; while it stays True, LoadAllBons
             ' returns at once.
-            _DicAllBons = Nothing
-            _LoadedBons = False
+            SyncLock _Mylock
+                _LoadedBons = False
 
-            LoadAllBons()
+                LoadAllBons()
+            End SyncLock
         End Sub
 
         ''' <summary>
@@ -121,7 +122,9 @@ Namespace Objets.ModeleCotisation
         Private Sub LoadAllBons()
             ' The scan runs once. Later calls do nothing until ReloadAllBons.
             If Not _LoadedBons Then
-                _DicAllBons = New BonCotisationDictionary
+                ' Built in a local and published in Finally, so lookups never see a half-filled
+                ' catalogue.
+                Dim dicBons As New BonCotisationDictionary
                 Try
                     ' Keyed by full assembly name, so an assembly that is both loaded and
                     ' referenced is scanned only once.
@@ -170,8 +173,8 @@ Namespace Objets.ModeleCotisation
 
                                 ' When two types share a UniqueId, the first one scanned is kept
                                 ' and the others are ignored without notice.
-                                If bon IsNot Nothing AndAlso Not _DicAllBons.ContainsKey(bon.UniqueId) Then
-                                    _DicAllBons.Add(bon.UniqueId, bon)
+                                If bon IsNot Nothing AndAlso Not dicBons.ContainsKey(bon.UniqueId) Then
+                                    dicBons.Add(bon.UniqueId, bon)
                                 End If
                             End If
                         Next
@@ -181,16 +184,17 @@ Namespace Objets.ModeleCotisation
                     ' On these reflection errors the catalogue is left empty and the error is
                     ' shown to the user. Lookups then find nothing instead of throwing. Other
                     ' exception types propagate.
-                    _DicAllBons = New BonCotisationDictionary
+                    dicBons = New BonCotisationDictionary
                     GallaTor.UI.Core.UserMessage.MessageException(ex)
                 Catch ex As NotSupportedException
-                    _DicAllBons = New BonCotisationDictionary
+                    dicBons = New BonCotisationDictionary
                     GallaTor.UI.Core.UserMessage.MessageException(ex)
                 Catch ex As Reflection.AmbiguousMatchException
-                    _DicAllBons = New BonCotisationDictionary
+                    dicBons = New BonCotisationDictionary
                     GallaTor.UI.Core.UserMessage.MessageException(ex)
                 Finally
                     ' Set even after a failure, so the load is not retried until ReloadAllBons.
+                    _DicAllBons = dicBons
                     _LoadedBons = True
                 End Try
             End If
