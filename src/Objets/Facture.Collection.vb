@@ -112,12 +112,13 @@ Namespace Objets
 #Region "Chargement global"
 		''' <summary>
 		''' This override only clears _ForceLoadStatistiques, so a plain Fill never recalculates
-		''' per-invoice totals. The cached statistics and the loaded flag are left as they were.
+		''' per-invoice totals. The statistics are computed again on their next use.
 		''' </summary>
 		Public Overrides Sub Fill(bClearCollectionBefore As Boolean, bAutoValidateOnElementLoading As Boolean, dTable As DataTable)
 			' Tout recalculer à l'utilisation de !
 			_ForceLoadStatistiques = False
 			MyBase.Fill(bClearCollectionBefore, bAutoValidateOnElementLoading, dTable)
+			_Loaded_Statistiques = False
 		End Sub
 
 

@@ -89,6 +89,7 @@ Namespace Objets
       _ForceLoadStatistiques = bForceLoadTotaux
 
       MyBase.Fill(bClearCollectionBefore, dTable)
+      _Loaded_Statistiques = False
       If bForceLoadTotaux Then RefreshTotaux()
 
       _ForceLoadStatistiques = False
