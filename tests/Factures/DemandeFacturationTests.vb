@@ -28,6 +28,11 @@ Namespace Factures
 
         <Fact>
         Public Sub Request_AttachesItsInvoices_IsNumbered_AndLoadsBackWithItsCounters()
+            ' A new request, with no invoice and no grouping mode yet, shows zero totals and no grouping label.
+            Dim vide = NouvelleDemande("F")
+            Assert.Equal(0D, vide.TotalTtc)
+            Assert.Equal(String.Empty, New DemandeFacturation().LibelleModeRegroupementFactures)
+
             Dim f1 As Facture = Nothing, f2 As Facture = Nothing
             Dim dem = DemandeDeDeuxFactures(f1, f2)
             Assert.True(dem.IdDemandeFacturation > 0)
@@ -38,6 +43,7 @@ Namespace Factures
             Assert.Equal(dem.IdDemandeFacturation, relue.CodeDemandeFacturation)
             Assert.Equal(GallaTor.TimeDateHelpers.DateOnlyHelper.Now, relue.DateMiseFacturation)
             Assert.Equal(DateOnly.FromDateTime(Date.Now.AddMonths(1)), relue.DateLimitePaiement)
+            Assert.True(relue.DemandeFacturationEstTitres)
 
             Dim lue = DemandeFacturation.Load(dem.IdDemandeFacturation)
             Assert.Equal(2, lue.NombreFactures)
