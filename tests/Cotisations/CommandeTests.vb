@@ -119,6 +119,11 @@ Namespace Cotisations
         ''' </summary>
         <Fact>
         Public Sub Regles_Commande()
+            ' A new order, with no year nor tiers yet, reads both codes as empty.
+            Dim neuve As New Commande()
+            Assert.Equal(String.Empty, neuve.CodeAnnee)
+            Assert.Equal(String.Empty, neuve.IdentifiantTiers)
+
             Dim sansPrestation = NouvelleCommande()
             sansPrestation.Prestation = Nothing
             Assert.False(sansPrestation.SaveToDatabase())

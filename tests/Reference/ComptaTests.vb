@@ -70,6 +70,10 @@ Namespace Reference
                 .Comptabilite = ComptaCab, .NumeroCompte = "CONSEIL", .Libelle = "Bis", .DateDebutValidite = New DateOnly(2024, 1, 1)}
             Assert.False(doublon.SaveToDatabase())
             Assert.True(MessageShown("les autres périodes"))
+            ' An account needs its accounting.
+            Dim sansCompta As New CompteAnalytique With {
+                .Comptabilite = Nothing, .NumeroCompte = "SANS", .Libelle = "Sans", .DateDebutValidite = New DateOnly(2020, 1, 1)}
+            Assert.False(sansCompta.SaveToDatabase())
 
             ' The account 1 serves the tariffs from 2000: it cannot close in 2020 nor be deleted.
             Dim ident = CompteAnalytique.GetCompteAnalytique(1)
@@ -103,6 +107,9 @@ Namespace Reference
                 .Comptabilite = ComptaCab, .NumeroCompte = "706200", .Libelle = "Ventes", .DateDebutValidite = New DateOnly(2029, 6, 1)}
             Assert.False(suivant.SaveToDatabase())
             Assert.True(MessageShown("les autres périodes"))
+            Dim sansCompta As New CompteBudgetaire With {
+                .Comptabilite = Nothing, .NumeroCompte = "706300", .Libelle = "Sans", .DateDebutValidite = New DateOnly(2020, 1, 1)}
+            Assert.False(sansCompta.SaveToDatabase())
             suivant.DateDebutValidite = New DateOnly(2030, 1, 1)
             Assert.True(suivant.SaveToDatabase())
 
