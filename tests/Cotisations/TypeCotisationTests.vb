@@ -88,6 +88,7 @@ Namespace Cotisations
             Assert.True(lu.SaveToDatabase())
             Assert.Equal(0L, CLng(Sql("SELECT count(*) FROM dbo.fac_type_cotisation WHERE idtypecotisation = $1", id)))
             Assert.Equal(0L, CLng(Sql("SELECT count(*) FROM dbo.fac_type_cotisation_article WHERE cdtypecotisation = $1", id)))
+            Assert.Equal(0L, CLng(Sql("SELECT count(*) FROM dbo.fac_type_cotisation_detail_cdvol WHERE cdtypecotisation = $1", id)))
         End Sub
 
         ''' <summary>Job 3.3: the ATM transfer type copies only the CVO articles, and a type gets one transfer type at most.</summary>

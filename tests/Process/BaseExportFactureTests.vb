@@ -14,6 +14,8 @@ Namespace Process
             Assert.Equal({"aa bbb", "cccc dd"}, SplitComment("  aa bbb cccc dd ", 10, 5, " "c).ToArray())
             Assert.Equal({"aa bbb"}, SplitComment("aa bbb cccc dd", 10, 1, " "c).ToArray())
             Assert.Empty(SplitComment(Nothing, 10, 5, " "c))
+            ' A word longer than a line is cut to the line's length.
+            Assert.Equal({"abcdefghij", "kl mn"}, SplitComment("abcdefghijkl mn", 10, 3, " "c).ToArray())
         End Sub
 
     End Class
