@@ -83,6 +83,22 @@ Namespace Editions
                 Dim detail = String.Join(ChrW(12), TextePdf(ImprimerEtat(etat, dem.LibelleNumeroDemandeComplet)).Split(ChrW(12)).Skip(1))
                 Assert.Matches("(?s)GAEC du Tilleul.*Total TTC\s+36,66.*Earl des Vergers.*Total TTC\s+12,00", detail)
             End Using
+
+            ' An invoice taller than a detail page is printed whole on its own page, and the printing ends.
+            Dim longue = NouvelleFacture(TiersGaec, 1, 0)
+            For n = 1 To 29
+                longue.Articles.Add(New Article With {.CodeFacture = -1, .NombreElement = 1, .TarifArticle = TarifArticle.GetTarifArticle(1)})
+            Next
+            longue.RecalculTotaux()
+            Assert.True(longue.SaveToDatabase())
+            Dim dem2 As New DemandeFacturation With {.Organisme = Orga, .Annee = New Annee(2026), .TypeFacture = "F",
+                                                     .LibelleObjet = "Identification 2026", .ModeRegroupementFactures = "NORG"}
+            Assert.True(longue.DemanderFacturationCA67(dem2, Nothing))
+            dem2.Factures.Add(longue)
+            Assert.True(dem2.SaveToDatabase())
+            Using etat As New ListeDemandeFacturation(dem2, Imprimante, 1, False)
+                Assert.Equal(2, PagesPdf(ImprimerEtat(etat, dem2.LibelleNumeroDemandeComplet)))
+            End Using
         End Sub
 
         <Fact>
