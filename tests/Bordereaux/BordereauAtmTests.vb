@@ -4,7 +4,7 @@ Imports Xunit
 
 Namespace Bordereaux
 
-    ''' <summary>Jobs 8.1 to 8.4: ATM reversal bordereaux, their yearly lines and the invoices reversed into them.</summary>
+    ''' <summary>ATM reversal bordereaux, their yearly lines and the invoices reversed into them.</summary>
     Public Class BordereauAtmTests
         Inherits BordereauxTestBase
 

@@ -4,7 +4,7 @@ Imports Xunit
 
 Namespace Bordereaux
 
-    ''' <summary>Jobs 7.1 and 7.2: payment bordereaux, what they hold and their totals.</summary>
+    ''' <summary>Payment bordereaux, what they hold and their totals.</summary>
     Public Class BordereauTests
         Inherits BordereauxTestBase
 
@@ -52,7 +52,7 @@ Namespace Bordereaux
             Assert.Equal(4, col.NombreTotalPaiements)
             Assert.Equal(2, BordereauCollection.Load(False).Count)
 
-            ' Job 7.3: the bovine contribution invoices of 2026 paid through a bordereau in April.
+            ' The bovine contribution invoices of 2026 paid through a bordereau in April.
             Dim bovins = RefFacturationDiversCollection.Load("COTESP").First(Function(r) r.ValRef = "BO")
             Dim payees = FactureCollection.LoadCotisationsPayeBordereauPeriode(New Annee(2026), Orga, bovins, New Date(2026, 4, 1), New Date(2026, 4, 30))
             Assert.Equal(3, payees.Count)

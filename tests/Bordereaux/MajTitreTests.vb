@@ -4,7 +4,7 @@ Imports Xunit
 
 Namespace Bordereaux
 
-    ''' <summary>Job 13.6: the titles of a billing request's invoices entered in bulk (attach, replace, detach).</summary>
+    ''' <summary>The titles of a billing request's invoices entered in bulk (attach, replace, detach).</summary>
     Public Class MajTitreTests
         Inherits BordereauxTestBase
 

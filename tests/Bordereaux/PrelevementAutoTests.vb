@@ -4,7 +4,7 @@ Imports Xunit
 
 Namespace Bordereaux
 
-    ''' <summary>Jobs 11.1 to 11.4: direct-debit memberships, their Muse RIB line and the due-date calendar.</summary>
+    ''' <summary>Direct-debit memberships, their Muse RIB line and the due-date calendar.</summary>
     Public Class PrelevementAutoTests
         Inherits BordereauxTestBase
 

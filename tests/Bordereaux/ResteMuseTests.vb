@@ -5,7 +5,7 @@ Imports Xunit
 
 Namespace Bordereaux
 
-    ''' <summary>Jobs 13.5 and 13.4: a Muse balance file imported, its lines kept with their title, and the unpaid state applied.</summary>
+    ''' <summary>A Muse balance file imported, its lines kept with their title, and the unpaid state applied.</summary>
     Public Class ResteMuseTests
         Inherits BordereauxTestBase
 

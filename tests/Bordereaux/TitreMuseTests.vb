@@ -5,7 +5,7 @@ Imports Xunit
 
 Namespace Bordereaux
 
-    ''' <summary>Jobs 13.1 to 13.4 and 12.1: Muse titles, their refresh from Muse accounting, their SEPA record and the payment status.</summary>
+    ''' <summary>Muse titles, their refresh from Muse accounting, their SEPA record and the payment status.</summary>
     Public Class TitreMuseTests
         Inherits BordereauxTestBase
 

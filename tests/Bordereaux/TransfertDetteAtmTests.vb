@@ -4,7 +4,7 @@ Imports Xunit
 
 Namespace Bordereaux
 
-    ''' <summary>Jobs 9.1 to 9.6: CVO debt-transfer slips to the ATM, their contributions and sendings.</summary>
+    ''' <summary>CVO debt-transfer slips to the ATM, their contributions and sendings.</summary>
     Public Class TransfertDetteAtmTests
         Inherits BordereauxTestBase
 

@@ -21,7 +21,7 @@ Namespace Cotisations
             Return cde
         End Function
 
-        ''' <summary>Jobs 4.3 and 4.4: an order with two articles saved; its number is given and its invoice follows.</summary>
+        ''' <summary>An order with two articles saved; its number is given and its invoice follows.</summary>
         <Fact>
         Public Sub SaveToDatabase_NouvelleCommande_NumeroteEtFacture()
             Dim cde = NouvelleCommande()
@@ -50,7 +50,7 @@ Namespace Cotisations
             Assert.Equal(1, CInt(Sql("SELECT numcommande FROM dbo.fac_cde_commande WHERE idcommande = $1", id)))
         End Sub
 
-        ''' <summary>Jobs 4.1 and 4.2: a saved order found by its id, its number, and in the lists; its lines read back.</summary>
+        ''' <summary>A saved order found by its id, its number, and in the lists; its lines read back.</summary>
         <Fact>
         Public Sub Load_CommandeEnregistree_SeRetrouveParIdNumeroEtCollections()
             Dim cde = NouvelleCommande()
@@ -91,7 +91,7 @@ Namespace Cotisations
             Assert.Equal(5D, CdeArticle.Load(lignes(1).IdArticle).NombreElement)
         End Sub
 
-        ''' <summary>Job 4.5: a cancelled order's invoice is stamped with the current user; deleting the order deletes its invoice.</summary>
+        ''' <summary>A cancelled order's invoice is stamped with the current user; deleting the order deletes its invoice.</summary>
         <Fact>
         Public Sub AnnulerPuisSupprimer_Commande()
             Dim cde = NouvelleCommande()
@@ -113,7 +113,7 @@ Namespace Cotisations
         End Sub
 
         ''' <summary>
-        ''' Jobs 4.3 to 4.5, the rules: an order needs its prestation, a value date not after its entry date and a payment
+        ''' The rules: an order needs its prestation, a value date not after its entry date and a payment
         ''' type for a receipt; a direct debit without a membership is billed as an invoice; an order in a billing request is
         ''' validated and cannot be deleted; a receipt carries its payment.
         ''' </summary>
@@ -163,7 +163,7 @@ Namespace Cotisations
         End Sub
 
         ''' <summary>
-        ''' Job 4.4: a direct-debit order of a tiers with a membership stays a direct debit, and its discountable articles
+        ''' A direct-debit order of a tiers with a membership stays a direct debit, and its discountable articles
         ''' take the prestation's direct-debit discount, in the order and in its invoice.
         ''' </summary>
         <Fact>

@@ -8,7 +8,7 @@ Namespace Cotisations
         Inherits CotisationTestBase
 
         ''' <summary>
-        ''' Jobs 2.10 and 2.11: poultry details of a contribution saved, refused when their period overlaps another of the
+        ''' Poultry details of a contribution saved, refused when their period overlaps another of the
         ''' same poultry type, read back; a CVO poultry article builds one sub-article per detail at its category's tariff.
         ''' </summary>
         <Fact>
@@ -52,7 +52,7 @@ Namespace Cotisations
         End Sub
 
         ''' <summary>
-        ''' Job 2.10: the contribution's articles follow its figures; the dictionary relays an article's change of selection;
+        ''' The contribution's articles follow its figures; the dictionary relays an article's change of selection;
         ''' articles are never saved nor reloaded on their own.
         ''' </summary>
         <Fact>
@@ -76,7 +76,7 @@ Namespace Cotisations
             Assert.Throws(Of NotSupportedException)(Function() boucles.Reload())
         End Sub
 
-        ''' <summary>Jobs 2.8 and 2.9: the mass-edition search by billing mode and the check of bovine contributions.</summary>
+        ''' <summary>The mass-edition search by billing mode and the check of bovine contributions.</summary>
         <Fact>
         Public Sub LoadForEditionEtLoadForVerif()
             Dim cotis = NouvelleCotisation(TiersEarl)

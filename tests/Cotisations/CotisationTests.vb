@@ -7,7 +7,7 @@ Namespace Cotisations
     Public Class CotisationTests
         Inherits CotisationTestBase
 
-        ''' <summary>Jobs 2.3 and 2.4: a new contribution saved; its invoice is generated from its articles and saved with it.</summary>
+        ''' <summary>A new contribution saved; its invoice is generated from its articles and saved with it.</summary>
         <Fact>
         Public Sub SaveToDatabase_NouvelleCotisation_GenereSaFactureEtSonBilanCvo()
             Dim cotis = NouvelleCotisation(TiersEarl)
@@ -26,14 +26,14 @@ Namespace Cotisations
             ' The CVO summary of the contribution is stored beside it.
             Assert.Equal(35.1D, CDec(Sql("SELECT cvobovinht FROM dbo.fac_bilan_cvo WHERE typepiece = 6 AND codeexterne = $1", cotis.IdComplementCotisation)))
 
-            ' A change regenerates the invoice lines (job 2.4).
+            ' A change regenerates the invoice lines.
             cotis.NombreBovins = 20D
             Assert.True(cotis.SaveToDatabase())
             Assert.Equal(20D, CDec(Sql("SELECT a.nbelement FROM dbo.fac_article a JOIN dbo.fac_tarif_article t ON t.idtarifarticle = a.cdtarifarticle WHERE a.cdfacture = $1 AND t.cdreference = 'BOUCLE'", cotis.Facture.IdFacture)))
             Assert.Equal(1L, CLng(Sql("SELECT count(*) FROM dbo.fac_facture WHERE cdcomplcotisation = $1", cotis.IdComplementCotisation)))
         End Sub
 
-        ''' <summary>Jobs 2.1 and 2.2: a saved contribution found again by its id, by tiers and type, and in the lists.</summary>
+        ''' <summary>A saved contribution found again by its id, by tiers and type, and in the lists.</summary>
         <Fact>
         Public Sub Load_CotisationEnregistree_SeRetrouveParIdTiersEtCollections()
             Dim cotis = NouvelleCotisation(TiersEarl)
@@ -67,7 +67,7 @@ Namespace Cotisations
         End Sub
 
         ''' <summary>
-        ''' Jobs 2.2 and 2.5: the multi-criteria search filters on the state of the invoice and the department; a cancelled
+        ''' The multi-criteria search filters on the state of the invoice and the department; a cancelled
         ''' invoice is stamped with the current user and found among the cancelled ones.
         ''' </summary>
         <Fact>
@@ -96,7 +96,7 @@ Namespace Cotisations
             Assert.Empty(CotisationCollection.Load(an, TypeIpg, bas, faux, nd, nd, nd, True, True, True, True))
         End Sub
 
-        ''' <summary>Job 2.5: deleting a contribution deletes its invoice, its lines and its CVO summary.</summary>
+        ''' <summary>Deleting a contribution deletes its invoice, its lines and its CVO summary.</summary>
         <Fact>
         Public Sub Delete_Cotisation_SupprimeFactureEtBilanCvo()
             Dim cotis = NouvelleCotisation(TiersEarl)
@@ -114,7 +114,7 @@ Namespace Cotisations
         End Sub
 
         ''' <summary>
-        ''' Job 2.3, the rules: the tiers must exist, the value date may not follow the entry date, an exceptional
+        ''' The rules: the tiers must exist, the value date may not follow the entry date, an exceptional
         ''' discount needs its quantity; nothing is written when they fail.
         ''' </summary>
         <Fact>
@@ -134,7 +134,7 @@ Namespace Cotisations
             Assert.Equal(0L, CLng(Sql("SELECT count(*) FROM dbo.fac_facture")))
         End Sub
 
-        ''' <summary>Job 2.4, the rule: once a real payment is recorded the invoice is no longer regenerated.</summary>
+        ''' <summary>The rule: once a real payment is recorded the invoice is no longer regenerated.</summary>
         <Fact>
         Public Sub RegenererFacture_RefuseeApresUnPaiement()
             Dim cotis = NouvelleCotisation(TiersEarl)
@@ -152,7 +152,7 @@ Namespace Cotisations
             Assert.Equal(20D, CDec(Sql("SELECT a.nbelement FROM dbo.fac_article a JOIN dbo.fac_tarif_article t ON t.idtarifarticle = a.cdtarifarticle WHERE a.cdfacture = $1 AND t.cdreference = 'BOUCLE'", idFact)))
         End Sub
 
-        ''' <summary>Job 2.12: the payment delay after a reminder shortens with its rank; rank 0 is no reminder.</summary>
+        ''' <summary>The payment delay after a reminder shortens with its rank; rank 0 is no reminder.</summary>
         <Fact>
         Public Sub DonneDelaiPaiementRappel_SelonLeRang()
             Assert.Equal(30, Cotisation.DonneDelaiPaiementRappel(1))

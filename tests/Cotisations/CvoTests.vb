@@ -7,7 +7,7 @@ Namespace Cotisations
     Public Class CvoTests
         Inherits CotisationTestBase
 
-        ''' <summary>Job 10.1: the CVO summaries of a contribution and of its invoice, built from their lines, stored and read back.</summary>
+        ''' <summary>The CVO summaries of a contribution and of its invoice, built from their lines, stored and read back.</summary>
         <Fact>
         Public Sub BilanCvo_CotisationEtFacture()
             Dim cotis = NouvelleCotisation(TiersEarl)
@@ -34,7 +34,7 @@ Namespace Cotisations
         End Sub
 
         ''' <summary>
-        ''' Jobs 2.2 and 10.1: a contribution's CVO debt put on a transfer slip to the ATM; the slip's CVO summary adds up its
+        ''' A contribution's CVO debt put on a transfer slip to the ATM; the slip's CVO summary adds up its
         ''' contributions and the slip's contributions are listed.
         ''' </summary>
         <Fact>
@@ -68,7 +68,7 @@ Namespace Cotisations
             Assert.False(lue.Delete())
         End Sub
 
-        ''' <summary>Job 10.2: the CVO/CIE billing settings, and the refusal of an invalid placement or a too long mention line.</summary>
+        ''' <summary>The CVO/CIE billing settings, and the refusal of an invalid placement or a too long mention line.</summary>
         <Fact>
         Public Sub ParamCvo_LitLesParametresEtRefuseLesValeursInvalides()
             Dim cvo = ParamCvo.NewInstance()

@@ -7,7 +7,7 @@ Namespace Cotisations
         Inherits CotisationTestBase
 
         ''' <summary>
-        ''' Jobs 2.6, 2.7 and 3.3: splitting the CVO of an unpaid contribution creates the ATM transfer type of its type,
+        ''' Splitting the CVO of an unpaid contribution creates the ATM transfer type of its type,
         ''' an ATM twin contribution under organisation ATMRU that bills the CVO, and leaves the contribution without CVO.
         ''' </summary>
         <Fact>
@@ -19,7 +19,7 @@ Namespace Cotisations
 
             Assert.True(cotis.ScinderCvo())
 
-            ' The ATM transfer type (job 3.3): organisation ATMRU, the type's organisation as prestation organisation,
+            ' The ATM transfer type: organisation ATMRU, the type's organisation as prestation organisation,
             ' only the CVO article copied.
             TypeCotisation.ResetDictionary()
             Dim typeAtm = TypeCotisation.GetTypeCotisation(TypeIpg.CodeTypeCotisationTransfertAtm)
@@ -29,7 +29,7 @@ Namespace Cotisations
             Assert.StartsWith("Transfert C.V.O Bovins", typeAtm.Libelle)
             Assert.Equal({"CVOB"}, typeAtm.Articles.Select(Function(a) a.ModeDecompte))
 
-            ' The twin contribution (job 2.7) bills the CVO; the contribution keeps its tags only.
+            ' The twin contribution bills the CVO; the contribution keeps its tags only.
             Dim idAtm = CInt(Sql("SELECT cdcomplcotistrfatm FROM dbo.fac_compl_cotisation WHERE idcomplcotisation = $1", id))
             Dim atm = Cotisation.Load(idAtm)
             Assert.Equal("ATMRU", atm.CodeOrganisme)
@@ -47,7 +47,7 @@ Namespace Cotisations
         End Sub
 
         ''' <summary>
-        ''' Job 2.7: an existing contribution is attached as the ATM twin of another: it is moved under ATMRU and the ATM type,
+        ''' An existing contribution is attached as the ATM twin of another: it is moved under ATMRU and the ATM type,
         ''' its invoice takes the next ATM order number of the year, and the contribution loses its CVO.
         ''' </summary>
         <Fact>
@@ -76,7 +76,7 @@ Namespace Cotisations
         End Sub
 
         ''' <summary>
-        ''' Job 2.6: the split runs in one transaction: when the ATM twin cannot be written, the ATM type created before it is
+        ''' The split runs in one transaction: when the ATM twin cannot be written, the ATM type created before it is
         ''' rolled back and the contribution keeps its CVO.
         ''' </summary>
         <Fact>
@@ -95,7 +95,7 @@ Namespace Cotisations
             Assert.Equal(1L, CLng(Sql("SELECT count(*) FROM dbo.fac_facture")))
         End Sub
 
-        ''' <summary>Job 2.6: the reasons a split is refused, checked before any database work.</summary>
+        ''' <summary>The reasons a split is refused, checked before any database work.</summary>
         <Fact>
         Public Sub ScinderCvo_Refus()
             ' No CVO on the contribution.

@@ -24,7 +24,7 @@ Namespace Cotisations
             Return typ
         End Function
 
-        ''' <summary>Job 3.1: a contribution type looked up by campaign, species, organisation, department and sub-type, and by id.</summary>
+        ''' <summary>A contribution type looked up by campaign, species, organisation, department and sub-type, and by id.</summary>
         <Fact>
         Public Sub Load_TypeCotisation_ParCriteresEtParId()
             Dim typ = TypeCotisation.Load(New Annee(2026), "BO", "CA67 ", Departement.BAS_RHIN, "IPG")
@@ -44,7 +44,7 @@ Namespace Cotisations
         End Sub
 
         ''' <summary>
-        ''' Job 3.2: a new type saved with its article and a poultry detail; a type needs an article; a type in use cannot be
+        ''' A new type saved with its article and a poultry detail; a type needs an article; a type in use cannot be
         ''' deleted, an unused one is deleted with its articles.
         ''' </summary>
         <Fact>
@@ -91,7 +91,7 @@ Namespace Cotisations
             Assert.Equal(0L, CLng(Sql("SELECT count(*) FROM dbo.fac_type_cotisation_detail_cdvol WHERE cdtypecotisation = $1", id)))
         End Sub
 
-        ''' <summary>Job 3.3: the ATM transfer type copies only the CVO articles, and a type gets one transfer type at most.</summary>
+        ''' <summary>The ATM transfer type copies only the CVO articles, and a type gets one transfer type at most.</summary>
         <Fact>
         Public Sub CreateTypeCotisationPourTransfertAtm_UneSeuleFois()
             Dim typ = TypeIpg
@@ -106,7 +106,7 @@ Namespace Cotisations
             Assert.Equal(2L, CLng(Sql("SELECT count(*) FROM dbo.fac_type_cotisation")))
         End Sub
 
-        ''' <summary>Job 3.4: compta list versions numbered max + 1 and stamped with the user; only the last one can be deleted.</summary>
+        ''' <summary>Compta list versions numbered max + 1 and stamped with the user; only the last one can be deleted.</summary>
         <Fact>
         Public Sub VersionListeCompta_NumeroteeEtSeuleLaDerniereSeSupprime()
             Dim typ = TypeIpg
@@ -135,7 +135,7 @@ Namespace Cotisations
             Assert.True(VersionListeCompta.Load(v1.IdVersion).EstDernier)
         End Sub
 
-        ''' <summary>Jobs 3.5 and 4.6: the voucher and order-form catalogues are singletons built from the loaded assemblies.</summary>
+        ''' <summary>The voucher and order-form catalogues are singletons built from the loaded assemblies.</summary>
         <Fact>
         Public Sub Catalogues_Bons_SansModele()
             Dim catCot = CatalogueBonCotisation.NewInstance()

@@ -5,7 +5,7 @@ Imports Xunit
 
 Namespace Editions
 
-    ''' <summary>Edit history of the invoice letters: document groups, reminders, views, searches (jobs 17 and 18).</summary>
+    ''' <summary>Edit history of the invoice letters: document groups, reminders, views, searches.</summary>
     Public Class EditHistoTests
         Inherits EditionsTestBase
 

@@ -8,7 +8,7 @@ Imports Xunit
 
 Namespace Editions
 
-    ''' <summary>The four printed reports, built from data the tests make, printed to the PDF queue (job 15).</summary>
+    ''' <summary>The four printed reports, built from data the tests make, printed to the PDF queue.</summary>
     Public Class EtatsTests
         Inherits EditionsTestBase
 

@@ -7,7 +7,7 @@ Imports Xunit
 
 Namespace Editions
 
-    ''' <summary>Mail merges of invoice and order letters printed to the PDF queue, with their edit history (jobs 16.1-16.4).</summary>
+    ''' <summary>Mail merges of invoice and order letters printed to the PDF queue, with their edit history.</summary>
     Public Class PublipostageTests
         Inherits EditionsTestBase
 

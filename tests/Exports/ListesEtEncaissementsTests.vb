@@ -38,7 +38,7 @@ Namespace Exports
 
     End Class
 
-    ''' <summary>Job 14.7 for a billing request: its accounting list.</summary>
+    ''' <summary>The accounting list of a billing request.</summary>
     Public Class ListeDemandeXlsTests
         Inherits ExportTestBase
 
@@ -62,7 +62,7 @@ Namespace Exports
     End Class
 
     ''' <summary>
-    ''' Jobs 14.3 and 14.7 for a bordereau: the Muse payments file (MS_ENCAI.TXT) and the accounting list of a bordereau of
+    ''' For a bordereau: the Muse payments file (MS_ENCAI.TXT) and the accounting list of a bordereau of
     ''' contribution payments (the bordereau tests' base makes the contributions, their payments and their Muse titles).
     ''' </summary>
     Public Class BordereauExportTests

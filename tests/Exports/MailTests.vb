@@ -9,7 +9,7 @@ Imports Xunit
 Namespace Exports
 
     ''' <summary>
-    ''' Job 14.5: the mail of an export to accounting, sent over SMTP to the sink of the settings (LORDAREN_SMTP_PORT), and
+    ''' The mail of an export to accounting, sent over SMTP to the sink of the settings (LORDAREN_SMTP_PORT), and
     ''' read back from the sink's maildir (LORDAREN_SMTP_MAILDIR).
     ''' </summary>
     Public Class MailTests

@@ -6,7 +6,7 @@ Imports Xunit
 
 Namespace Exports
 
-    ''' <summary>Jobs 14.1, 14.2 and 14.4: the Muse interface files of a billing request, the tiers checks, the discount reset.</summary>
+    ''' <summary>The Muse interface files of a billing request, the tiers checks, the discount reset.</summary>
     Public Class MuseExportTests
         Inherits ExportTestBase
 

@@ -7,7 +7,7 @@ Imports Xunit
 
 Namespace Exports
 
-    ''' <summary>Job 14.6: the Octagri export of a billing request of Octagri invoices (type O).</summary>
+    ''' <summary>The Octagri export of a billing request of Octagri invoices (type O).</summary>
     Public Class OctagriExportTests
         Inherits ExportTestBase
 

@@ -4,7 +4,7 @@ Imports Xunit
 
 Namespace Factures
 
-    ''' <summary>Billing requests (jobs 6.1-6.5) and the attachment of invoices to them (job 1.11).</summary>
+    ''' <summary>Billing requests and the attachment of invoices to them.</summary>
     Public Class DemandeFacturationTests
         Inherits FactureTestBase
 

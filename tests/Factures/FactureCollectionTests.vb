@@ -5,7 +5,7 @@ Imports Xunit
 Namespace Factures
 
     ''' <summary>
-    ''' The invoice lists of a criterion and their totals (jobs 1.2, 1.3, 1.16, 5.2, 5.7) and the mass search of receipts.
+    ''' The invoice lists of a criterion and their totals, and the mass search of receipts.
     ''' </summary>
     Public Class FactureCollectionTests
         Inherits FactureTestBase

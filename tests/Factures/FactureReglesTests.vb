@@ -5,8 +5,8 @@ Imports Xunit
 Namespace Factures
 
     ''' <summary>
-    ''' Invoice jobs that rest on other records: direct-debit membership (job 1.13), payment lots (job 1.12) and the
-    ''' reductions and payments of a period for a CVO recall (job 1.18).
+    ''' Invoice jobs that rest on other records: direct-debit membership, payment lots and the
+    ''' reductions and payments of a period for a CVO recall.
     ''' </summary>
     Public Class FactureReglesTests
         Inherits FactureTestBase

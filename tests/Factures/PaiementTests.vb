@@ -4,7 +4,7 @@ Imports Xunit
 
 Namespace Factures
 
-    ''' <summary>Payments and reductions of an invoice, and the account state of its tiers (jobs 1.15, 5.1-5.4).</summary>
+    ''' <summary>Payments and reductions of an invoice, and the account state of its tiers.</summary>
     Public Class PaiementTests
         Inherits FactureTestBase
 

@@ -6,7 +6,7 @@ Imports Xunit
 Namespace Factures
 
     ''' <summary>
-    ''' Invoices with a Muse title (jobs 1.5 and 5.5) and invoices transmitted to Octagri (job 5.6): the lists and the
+    ''' Invoices with a Muse title and invoices transmitted to Octagri: the lists and the
     ''' payment lines written on them.
     ''' </summary>
     Public Class TitreOctagriPaiementTests

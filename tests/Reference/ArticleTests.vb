@@ -5,7 +5,7 @@ Imports Xunit
 
 Namespace Reference
 
-    ''' <summary>Jobs 19.3 (article categories), 19.4 (references), 19.5 (carry-over) and 19.6 (tariffs).</summary>
+    ''' <summary>Article categories, references, carry-over and tariffs.</summary>
     Public Class ArticleTests
         Inherits ReferenceTestBase
 

@@ -3,7 +3,7 @@ Imports Xunit
 
 Namespace Reference
 
-    ''' <summary>Jobs 19.7 (VAT sectors), 19.8 (analytic accounts), 19.9 (budget accounts) and 19.10 (service offers).</summary>
+    ''' <summary>VAT sectors, analytic accounts, budget accounts and service offers.</summary>
     Public Class ComptaTests
         Inherits ReferenceTestBase
 

@@ -4,7 +4,7 @@ Imports Xunit
 
 Namespace Reference
 
-    ''' <summary>Jobs 20.1 (circulation-document movements) and 20.2 (inventory and remaining stock).</summary>
+    ''' <summary>Circulation-document movements, and the inventory and remaining stock.</summary>
     Public Class DocCircTests
         Inherits ReferenceTestBase
 

@@ -3,7 +3,7 @@ Imports Xunit
 
 Namespace Reference
 
-    ''' <summary>Jobs 19.1 (prestations) and 19.2 (prestation categories).</summary>
+    ''' <summary>Prestations and prestation categories.</summary>
     Public Class PrestationTests
         Inherits ReferenceTestBase
 

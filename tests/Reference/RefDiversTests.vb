@@ -4,7 +4,7 @@ Imports Xunit
 
 Namespace Reference
 
-    ''' <summary>Job 19.11: the reference codes of REF_DIVERS, read by list code and through the code dictionaries.</summary>
+    ''' <summary>The reference codes of REF_DIVERS, read by list code and through the code dictionaries.</summary>
     Public Class RefDiversTests
         Inherits ReferenceTestBase
 
