@@ -248,23 +248,23 @@ Namespace Objets
         ''' </summary>
         Public Overrides Function Delete() As Boolean
 
-            Dim frm As String
+            Dim titre As String
             ' The warning title carries the database key, formatted with the invariant culture.
-            frm = "ComplementCotisation - Suppression non autoris�e [ID: {0}]".ToFormatInvariant(IdComplementCotisation)
+            titre = "ComplementCotisation - Suppression non autoris�e [ID: {0}]".ToFormatInvariant(IdComplementCotisation)
 
             ' Si la cotisation est int�gr�e dans une facture, alors on retourne false
             If _Facture IsNot Nothing Then
                 ' A CVO debt already transferred to the ATM forbids deletion outright. The invoice
                 ' is not asked to delete anything in this case.
                 If Me.HasDetteCvoTransfereAtm Then
-                    UserMessage.MessageWarning(frm, "La suppression de cette cotisation n'est pas autoris�e car la C.V.O a �t� transf�r�e � l'A.T.M !")
+                    UserMessage.MessageWarning(titre, "La suppression de cette cotisation n'est pas autoris�e car la C.V.O a �t� transf�r�e � l'A.T.M !")
                     ' R�g�n�ration du chargement de la facture
                     _Loaded_Facture = False
                     Me.LoadRelatedFacture()
                     Delete = False
                     Exit Function
                 ElseIf Not _Facture.DeleteWithComplementCotisation(Me) Then
-                    UserMessage.MessageWarning(frm, "La suppression de cette cotisation n'est pas autoris�e car il est associ� � des �l�ments de facturation non supprimables !")
+                    UserMessage.MessageWarning(titre, "La suppression de cette cotisation n'est pas autoris�e car il est associ� � des �l�ments de facturation non supprimables !")
                     ' R�g�n�ration du chargement de la facture
                     _Loaded_Facture = False
                     Me.LoadRelatedFacture()

@@ -486,13 +486,13 @@ Namespace Objets
                 Me.Selectionne = False  ' MAJ du montant dès à présent
 
                 For Each det As DetailCotisationVolaille In detCvoVolaille
-                    Dim tof As TarifArticle = det.GetTarif(Me.DatePiece)
+                    Dim tarif As TarifArticle = det.GetTarif(Me.DatePiece)
                     ' The first detail without a rate at the piece date aborts the update, leaving
                     ' the new collection partly filled and the line unselected.
-                    If tof Is Nothing Then Throw New InvalidOperationException("Aucun tarif valide n'a pu être trouvé pour la référence {0} à la date du {1}.".ToFormatInvariant(det.CategorieAtmVolaille?.CodeCatRefComplet, Me.DatePiece))
+                    If tarif Is Nothing Then Throw New InvalidOperationException("Aucun tarif valide n'a pu être trouvé pour la référence {0} à la date du {1}.".ToFormatInvariant(det.CategorieAtmVolaille?.CodeCatRefComplet, Me.DatePiece))
                     ' Each sub-article takes the detail's IdentiteEntiteMetier as its mode code
                     ' and the detail's quantity divided by 1000, e.g. 2500 gives 2,5.
-                    _ColSousArticles.Add(New CotisationArticle(Me.TypePiece, Me.DatePiece, det.IdentiteEntiteMetier, False, Me.Facultatif, det.Quantite / 1000, tof))
+                    _ColSousArticles.Add(New CotisationArticle(Me.TypePiece, Me.DatePiece, det.IdentiteEntiteMetier, False, Me.Facultatif, det.Quantite / 1000, tarif))
                 Next
 
                 Me.Selectionne = _ColSousArticles.Count > 0 ' Selectionné s'il y a des sous-articles (cad s'il n'y a pas d'érreur), actualisation du montant 

@@ -26,9 +26,9 @@ Namespace Objets
         End Function
 
         Public Shared Function NewInstance(ByVal queryResult As IEnumerable(Of CotisationArticle)) As CotisationArticleCollection
-            Dim ofs As New CotisationArticleCollection()
-            ofs.InitializeCollection(queryResult)
-            Return ofs
+            Dim col As New CotisationArticleCollection()
+            col.InitializeCollection(queryResult)
+            Return col
         End Function
 
 #End Region

@@ -480,17 +480,17 @@ Namespace Objets
 
         Dim colTarif As TarifArticleCollection = TarifArticleCollection.NewInstance()
         ' The year is taken from the old tariff's start date, not from today.
-        Dim F As GallaTor.Objets.References.Annee = New GallaTor.Objets.References.Annee(oldTarif.DateDebutValidite)
+        Dim anneeTarif As GallaTor.Objets.References.Annee = New GallaTor.Objets.References.Annee(oldTarif.DateDebutValidite)
 
         ' Only an open-ended tariff gets an end date and is re-saved. One that already has an end
         ' date is left as it is and is not added to the collection.
         If oldTarif.DateFinValidite = Nothing Then
-            oldTarif.DateFinValidite = DateOnly.FromDateTime(F.DernierJour)
+            oldTarif.DateFinValidite = DateOnly.FromDateTime(anneeTarif.DernierJour)
             colTarif.Add(oldTarif)
         End If
 
         ' Example: an old tariff starting in some year N gives a new start on 1 January of N+1.
-        Dim newDeb As DateOnly = DateOnly.FromDateTime((F + 1).PremierJour)
+        Dim newDeb As DateOnly = DateOnly.FromDateTime((anneeTarif + 1).PremierJour)
 
         Dim cBudgetTarif As CompteBudgetaire
         Dim cAnalytTarif As CompteAnalytique

@@ -731,15 +731,15 @@ Namespace Objets
 
     Public ReadOnly Property Reference As ReferenceArticle
       Get
-        Dim dtCategorie As CategorieArticle = Me.Categorie()
-        Return If(dtCategorie Is Nothing, Nothing, Facturation.Objets.ReferenceArticle.GetReferenceArticle(dtCategorie, Me.CodeReference))
+        Dim cat As CategorieArticle = Me.Categorie()
+        Return If(cat Is Nothing, Nothing, Facturation.Objets.ReferenceArticle.GetReferenceArticle(cat, Me.CodeReference))
       End Get
     End Property
 
     Public ReadOnly Property TypeSpecial As String
       Get
-        Dim dtReference As ReferenceArticle = Me.Reference()
-        Return If(dtReference Is Nothing, String.Empty, dtReference.TypeSpecial)
+        Dim refArticle As ReferenceArticle = Me.Reference()
+        Return If(refArticle Is Nothing, String.Empty, refArticle.TypeSpecial)
       End Get
     End Property
     Public ReadOnly Property IsCvo As Boolean

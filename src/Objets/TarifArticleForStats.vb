@@ -421,7 +421,7 @@ Namespace Objets
       End Get
     End Property
 
-    '+ Le 10/01/2014 : Utilisation de Decimal au lieu de Integer (cf. t�che 1468)
+    '+ Le 10/01/2014 : Utilisation de Decimal au lieu de Integer
     Public Property Nombre As Decimal
       Get
         Return _Nombre

@@ -999,8 +999,8 @@ Namespace Objets
       Dim tmpTotTTC As Decimal = 0D
       Dim tmpTotDimTTC As Decimal = 0D
       Dim tmpRestePayer As Decimal = 0D
-      ' Holds the latest relance date found among the restes, despite its name.
-      Dim tmpNiveauRelance As Date = Nothing
+      ' Holds the latest relance date found among the restes.
+      Dim tmpDtDerniereRelance As Date = Nothing
       Dim tmpCodeNiveau As String = String.Empty
       Dim diffMontantMuse As Decimal
 
@@ -1095,8 +1095,8 @@ Namespace Objets
 
             ' The relance level comes from the reste with the latest relance date.
             If re.MuseDateDerniereRelance <> Nothing Then
-              If tmpNiveauRelance = Nothing OrElse re.MuseDateDerniereRelance > tmpNiveauRelance Then
-                tmpNiveauRelance = re.MuseDateDerniereRelance
+              If tmpDtDerniereRelance = Nothing OrElse re.MuseDateDerniereRelance > tmpDtDerniereRelance Then
+                tmpDtDerniereRelance = re.MuseDateDerniereRelance
                 tmpCodeNiveau = re.MuseNiveauRelance.ToNumberString
               End If
             End If
@@ -1105,7 +1105,7 @@ Namespace Objets
       End If
 
       Me.SetMontants(tmpTotHT, tmpTotTTC)
-      Me.SetRestes(tmpRestePayer, tmpNiveauRelance, tmpCodeNiveau)
+      Me.SetRestes(tmpRestePayer, tmpDtDerniereRelance, tmpCodeNiveau)
       Me.SetPaiementValideService(serviceEncaissePrel)
 
       If Me.ComporteDonneesMuse Then

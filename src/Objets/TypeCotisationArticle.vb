@@ -149,7 +149,7 @@ Namespace Objets
             Dim parId As New SqlParameter With {.ParameterName = "@IdTypeCotisationArticle", .SqlDbType = SqlDbType.Int}
             Dim parTypeCot As New SqlParameter With {.ParameterName = "@CdTypeCotisation", .SqlDbType = SqlDbType.Int}
             Dim parOrga As New SqlParameter With {.ParameterName = "@CdOrganisme", .SqlDbType = SqlDbType.Char, .Size = 5}
-            Dim parMode2 As New SqlParameter With {.ParameterName = "@ModeDecompte", .SqlDbType = SqlDbType.VarChar, .Size = 4}
+            Dim parModeDecompte As New SqlParameter With {.ParameterName = "@ModeDecompte", .SqlDbType = SqlDbType.VarChar, .Size = 4}
             Dim parTarif As New SqlParameter With {.ParameterName = "@CdTarifArticle", .SqlDbType = SqlDbType.Int}
             Dim parQte As New SqlParameter With {.ParameterName = "@QuantiteFixe", .SqlDbType = SqlDbType.Decimal, .Precision = 18, .Scale = 4}
             Dim parFac As New SqlParameter With {.ParameterName = "@Facultatif", .SqlDbType = SqlDbType.Bit}
@@ -159,14 +159,14 @@ Namespace Objets
             parId.Value = If(mode = "A", CObj(DBNull.Value), CObj(IdTypeCotisationArticle))
             parTypeCot.Value = CodeTypeCotisation
             parOrga.Value = FillParameter(CodeOrganisme)
-            parMode2.Value = FillParameter(_ModeDecompte)
+            parModeDecompte.Value = FillParameter(_ModeDecompte)
             parTarif.Value = CodeTarifArticle
             parQte.Value = _QuantiteFixe
             parFac.Value = _Facultatif
             parFacDef.Value = _FacultatifActiveDefaut
 
             Dim queryResult = ExecuteNonQuery(CommandType.StoredProcedure, "dbo.Action_FAC_TYPE_COTISATION_ARTICLE",
-                                              parMode, parId, parTypeCot, parOrga, parMode2, parTarif, parQte, parFac, parFacDef)
+                                              parMode, parId, parTypeCot, parOrga, parModeDecompte, parTarif, parQte, parFac, parFacDef)
             Return ProcessEntityWithUpdateResults(queryResult)
         End Function
 

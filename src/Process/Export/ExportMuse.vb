@@ -425,11 +425,11 @@ Namespace Process.Export
             Dim fi_Factu As New FileInfo(sTemp & "\FACTU.TXT") ' Fichier contenant l'ensemble des factures à exporter.
 
             Dim fi_Factu_Tiers_Echant As New FileInfo(sTemp & "\{0} premiers\MS_TIERS.TXT".ToFormatInvariant(nbEchantillon)) ' Fichier contenant les tiers à intégrer en premier pour vérification.
-            Dim fi_Factu_Education As New FileInfo(sTemp & "\{0} premiers\FACTU.TXT".ToFormatInvariant(nbEchantillon)) ' Fichier contenant les articles de facture à intégrer en premier pour vérification.
+            Dim fi_Factu_Echant As New FileInfo(sTemp & "\{0} premiers\FACTU.TXT".ToFormatInvariant(nbEchantillon)) ' Fichier contenant les articles de facture à intégrer en premier pour vérification.
             Dim fi_Factu_Pdf_Echant As New FileInfo(sTemp & "\{0} premiers\Liste de vérification - Echantillon.pdf".ToFormatInvariant(nbEchantillon)) ' Fichier contenant le Pdf de vérification de la facture pour les échantillons
 
-            Dim fi_Factu_Tiers_Resto As New FileInfo(sTemp & "\reste\MS_TIERS.TXT") ' Fichier contenant les tiers à intégrer en seconde phase après vérification.
-            Dim fi_Factu_Base As New FileInfo(sTemp & "\reste\FACTU.TXT") ' Fichier contenant les articles de facture à intégrer en seconde phase après vérification.
+            Dim fi_Factu_Tiers_Reste As New FileInfo(sTemp & "\reste\MS_TIERS.TXT") ' Fichier contenant les tiers à intégrer en seconde phase après vérification.
+            Dim fi_Factu_Reste As New FileInfo(sTemp & "\reste\FACTU.TXT") ' Fichier contenant les articles de facture à intégrer en seconde phase après vérification.
 
             Dim fi_Factu_Xls As New FileInfo(sTemp & "\Liste factures {0}.xls".ToFormatInvariant(lotExport.LibelleCompletLot)) ' Fichier Excel contenant les infos de base sur les factures traitées
             Dim fi_Factu_Pdf As New FileInfo(sTemp & "\{0}.pdf".ToFormatInvariant(lotExport.LibelleCompletLot)) ' Fichier PDF contenant l'état à joindre à la compta.
@@ -446,7 +446,7 @@ Namespace Process.Export
                 ' kept for the warning in the e-mail.
                 If lotExport.HasEchantillon Then
                     Dim resEchant As TiersResult = ExporterFichierTiers(ModeFichierTiersMuse.MajCreation, lotExport.ComptabiliteLot, lotExport.Echantillon.FacturesLot, fi_Factu_Tiers_Echant.FullName, False)
-                    Dim resReste As TiersResult = ExporterFichierTiers(ModeFichierTiersMuse.MajCreation, lotExport.ComptabiliteLot, lotExport.ResteEchantillon.FacturesLot, fi_Factu_Tiers_Resto.FullName, False)
+                    Dim resReste As TiersResult = ExporterFichierTiers(ModeFichierTiersMuse.MajCreation, lotExport.ComptabiliteLot, lotExport.ResteEchantillon.FacturesLot, fi_Factu_Tiers_Reste.FullName, False)
                     If resEchant.Passed = False Or resReste.Passed = False Then GoTo ErreurExport
                     res.AddTiersExterne(resEchant)
                     res.AddTiersExterne(resReste)
@@ -462,8 +462,8 @@ Namespace Process.Export
 
             ' Etape 4 : génération des fichiers de facture.
             If lotExport.HasEchantillon Then
-                If ExporterFichierFacture(lotExport.Echantillon.FacturesLot, lotExport.Echantillon.DateLotMuse, lotExport.Echantillon.AnneeComptable, fi_Factu_Education.FullName) = False Then GoTo ErreurExport
-                If ExporterFichierFacture(lotExport.ResteEchantillon.FacturesLot, lotExport.ResteEchantillon.DateLotMuse, lotExport.ResteEchantillon.AnneeComptable, fi_Factu_Base.FullName) = False Then GoTo ErreurExport
+                If ExporterFichierFacture(lotExport.Echantillon.FacturesLot, lotExport.Echantillon.DateLotMuse, lotExport.Echantillon.AnneeComptable, fi_Factu_Echant.FullName) = False Then GoTo ErreurExport
+                If ExporterFichierFacture(lotExport.ResteEchantillon.FacturesLot, lotExport.ResteEchantillon.DateLotMuse, lotExport.ResteEchantillon.AnneeComptable, fi_Factu_Reste.FullName) = False Then GoTo ErreurExport
             Else
                 If ExporterFichierFacture(lotExport.FacturesLot, lotExport.DateLotMuse, lotExport.AnneeComptable, fi_Factu.FullName) = False Then GoTo ErreurExport
             End If
@@ -518,12 +518,12 @@ Namespace Process.Export
             Using baseZip As ZipArchive = ZipFile.Open(sNomFichierAExporter, ZipArchiveMode.Create)
                 ' Inclusion dans l'archive zip des fichiers Tiers s'ils existent.
                 If fi_Factu_Tiers_Echant.Exists Then baseZip.CreateEntryFromFile(fi_Factu_Tiers_Echant.FullName, "{0} premiers\{1}".ToFormatInvariant(nbEchantillon, fi_Factu_Tiers_Echant.Name))
-                If fi_Factu_Tiers_Resto.Exists Then baseZip.CreateEntryFromFile(fi_Factu_Tiers_Resto.FullName, "reste\{0}".ToFormatInvariant(fi_Factu_Tiers_Resto.Name))
+                If fi_Factu_Tiers_Reste.Exists Then baseZip.CreateEntryFromFile(fi_Factu_Tiers_Reste.FullName, "reste\{0}".ToFormatInvariant(fi_Factu_Tiers_Reste.Name))
                 If fi_Factu_Tiers.Exists Then baseZip.CreateEntryFromFile(fi_Factu_Tiers.FullName, fi_Factu_Tiers.Name)
 
                 ' Inclusion dans l'archive zip des fichiers Factures s'ils existent.
-                If fi_Factu_Education.Exists Then baseZip.CreateEntryFromFile(fi_Factu_Education.FullName, "{0} premiers\{1}".ToFormatInvariant(nbEchantillon, fi_Factu_Education.Name))
-                If fi_Factu_Base.Exists Then baseZip.CreateEntryFromFile(fi_Factu_Base.FullName, "reste\{0}".ToFormatInvariant(fi_Factu_Base.Name))
+                If fi_Factu_Echant.Exists Then baseZip.CreateEntryFromFile(fi_Factu_Echant.FullName, "{0} premiers\{1}".ToFormatInvariant(nbEchantillon, fi_Factu_Echant.Name))
+                If fi_Factu_Reste.Exists Then baseZip.CreateEntryFromFile(fi_Factu_Reste.FullName, "reste\{0}".ToFormatInvariant(fi_Factu_Reste.Name))
                 If fi_Factu_Pdf_Echant.Exists Then baseZip.CreateEntryFromFile(fi_Factu_Pdf_Echant.FullName, "{0} premiers\{1}".ToFormatInvariant(nbEchantillon, fi_Factu_Pdf_Echant.Name))
                 If fi_Factu.Exists Then baseZip.CreateEntryFromFile(fi_Factu.FullName, fi_Factu.Name)
 
@@ -547,11 +547,11 @@ Nettoyage:
             ' Nettoyage des fichiers temporaires.
             If fi_Factu_Tiers.Exists Then fi_Factu_Tiers.Delete()
             If fi_Factu_Tiers_Echant.Exists Then fi_Factu_Tiers_Echant.Delete()
-            If fi_Factu_Tiers_Resto.Exists Then fi_Factu_Tiers_Resto.Delete()
+            If fi_Factu_Tiers_Reste.Exists Then fi_Factu_Tiers_Reste.Delete()
 
             If fi_Factu.Exists Then fi_Factu.Delete()
-            If fi_Factu_Education.Exists Then fi_Factu_Education.Delete()
-            If fi_Factu_Base.Exists Then fi_Factu_Base.Delete()
+            If fi_Factu_Echant.Exists Then fi_Factu_Echant.Delete()
+            If fi_Factu_Reste.Exists Then fi_Factu_Reste.Delete()
             If fi_Factu_Xls.Exists Then fi_Factu_Xls.Delete()
             If fi_Factu_Pdf.Exists Then fi_Factu_Pdf.Delete()
 
@@ -1043,7 +1043,7 @@ Nettoyage:
 
             Dim fi_Factu_Tiers As New FileInfo(sTemp & "\MS_TIERS.TXT")
             Dim fi_Factu_Tiers_Echant As New FileInfo(sTemp & "\{0} premiers\MS_TIERS.TXT".ToFormatInvariant(nbEchantillon))
-            Dim fi_Factu_Tiers_Resto As New FileInfo(sTemp & "\reste\MS_TIERS.TXT")
+            Dim fi_Factu_Tiers_Reste As New FileInfo(sTemp & "\reste\MS_TIERS.TXT")
 
             ' Etape 2 : constitution de l'échantillon.
             Dim colEchant As TiersMuseCollection = TiersMuseCollection.NewInstance
@@ -1053,11 +1053,11 @@ Nettoyage:
             ' example, with n = 10 and 25 tiers, the first 10 go to the sample and 15 to the rest;
             ' with 8 tiers, all go to a single file.
             If colTiers.Count >= nbEchantillon And nbEchantillon > 0 Then
-                For Each lot As TiersMuse In colTiers
+                For Each tiersMuse As TiersMuse In colTiers
                     If colEchant.Count < nbEchantillon Then
-                        colEchant.Add(lot)
+                        colEchant.Add(tiersMuse)
                     Else
-                        colReste.Add(lot)
+                        colReste.Add(tiersMuse)
                     End If
                 Next
             End If
@@ -1067,7 +1067,7 @@ Nettoyage:
                 Dim resEchant As TiersResult = ExporterFichierTiers(ModeFichierTiersMuse.MajCreation, colEchant, fi_Factu_Tiers_Echant.FullName, 0)
                 ' When the tiers exactly fill the sample, the rest collection is empty. It then
                 ' writes no file and still passes.
-                Dim resReste As TiersResult = ExporterFichierTiers(ModeFichierTiersMuse.MajCreation, colReste, fi_Factu_Tiers_Resto.FullName, 0)
+                Dim resReste As TiersResult = ExporterFichierTiers(ModeFichierTiersMuse.MajCreation, colReste, fi_Factu_Tiers_Reste.FullName, 0)
                 If resEchant.Passed = False Or resReste.Passed = False Then GoTo ErreurExport
                 res.AddTiersExterne(resEchant)
                 res.AddTiersExterne(resReste)
@@ -1084,7 +1084,7 @@ Nettoyage:
             Using baseZip As ZipArchive = ZipFile.Open(sNomFichierAExporter, ZipArchiveMode.Create)
                 ' Inclusion dans l'archive zip des fichiers Tiers s'ils existent.
                 If fi_Factu_Tiers_Echant.Exists Then baseZip.CreateEntryFromFile(fi_Factu_Tiers_Echant.FullName, "{0} premiers\{1}".ToFormatInvariant(nbEchantillon, fi_Factu_Tiers_Echant.Name))
-                If fi_Factu_Tiers_Resto.Exists Then baseZip.CreateEntryFromFile(fi_Factu_Tiers_Resto.FullName, "reste\{0}".ToFormatInvariant(fi_Factu_Tiers_Resto.Name))
+                If fi_Factu_Tiers_Reste.Exists Then baseZip.CreateEntryFromFile(fi_Factu_Tiers_Reste.FullName, "reste\{0}".ToFormatInvariant(fi_Factu_Tiers_Reste.Name))
                 If fi_Factu_Tiers.Exists Then baseZip.CreateEntryFromFile(fi_Factu_Tiers.FullName, fi_Factu_Tiers.Name)
             End Using
 
@@ -1099,7 +1099,7 @@ Nettoyage:
             ' Nettoyage des fichiers temporaires.
             If fi_Factu_Tiers.Exists Then fi_Factu_Tiers.Delete()
             If fi_Factu_Tiers_Echant.Exists Then fi_Factu_Tiers_Echant.Delete()
-            If fi_Factu_Tiers_Resto.Exists Then fi_Factu_Tiers_Resto.Delete()
+            If fi_Factu_Tiers_Reste.Exists Then fi_Factu_Tiers_Reste.Delete()
 
             If Directory.Exists(sTemp) Then Directory.Delete(sTemp, True)
 
