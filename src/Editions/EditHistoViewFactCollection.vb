@@ -355,10 +355,10 @@ Public NotInheritable Class EditHistoViewFactCollection
                     ' For dept 67 or 68, a row is kept only when the customer identifier starts
                     ' with the same two digits, compared ordinally. Any other dept value keeps
                     ' every row.
-                    If (dept = 67) Then
+                    If (dept = Departement.BAS_RHIN) Then
                         If (histoViewFact.IdentifiantTiers.StartsWith("67", StringComparison.Ordinal)) Then _
                         objColl.Fill(False, histoViewFact, index, dTable.Rows.Count, keyGroup)
-                    ElseIf (dept = 68) Then
+                    ElseIf (dept = Departement.HAUT_RHIN) Then
                         If (histoViewFact.IdentifiantTiers.StartsWith("68", StringComparison.Ordinal)) Then _
                         objColl.Fill(False, histoViewFact, index, dTable.Rows.Count, keyGroup)
                     Else

@@ -1331,7 +1331,7 @@ Namespace Objets
 
       ' Param�tres    
       Dim P_ID_ADHESION As SqlParameter = New SqlParameter("@IdAdhesion", SqlDbType.Int)
-      Dim P_NATURE_PREST As SqlParameter = New SqlParameter("@TypeTiers", SqlDbType.Int)
+      Dim P_TYPE_TIERS As SqlParameter = New SqlParameter("@TypeTiers", SqlDbType.Int)
       Dim P_NUM_TIERS As SqlParameter = New SqlParameter("@NumeroTiers", SqlDbType.VarChar, 16)
       Dim P_ORGANISME As SqlParameter = New SqlParameter("@CdOrganisme", SqlDbType.Char, 5)
       Dim P_CAT_PREST As SqlParameter = New SqlParameter("@CdCatPrest", SqlDbType.VarChar, 5)
@@ -1340,7 +1340,7 @@ Namespace Objets
       Dim db As NewLordarenDataWorker = NewInterServicesDataWorker.NewInstance
 
       P_ID_ADHESION.Value = SqlServerWorker.FillParameter(adhPrelAuto.IdAdhesion)
-      P_NATURE_PREST.Value = SqlServerWorker.FillParameter(CInt(adhPrelAuto.NumeroTiers.TypeTiers))
+      P_TYPE_TIERS.Value = SqlServerWorker.FillParameter(CInt(adhPrelAuto.NumeroTiers.TypeTiers))
       P_NUM_TIERS.Value = SqlServerWorker.FillParameter(adhPrelAuto.NumeroTiers.Numero)
       P_ORGANISME.Value = SqlServerWorker.FillParameter(adhPrelAuto.CodeOrganisme)
       P_CAT_PREST.Value = SqlServerWorker.FillParameter(adhPrelAuto.CodeCategoriePrestation)
@@ -1348,7 +1348,7 @@ Namespace Objets
       P_FIN_VALIDITE.Value = SqlServerWorker.FillParameter(adhPrelAuto.DateFinAutorisation)
 
       Dim count As Object = db.ExecuteScalar(CommandType.StoredProcedure, "dbo.sp_getchevauchement_FAC_ADH_PREL_AUTO", _
-                                             P_ID_ADHESION, P_NATURE_PREST, P_NUM_TIERS, P_ORGANISME, P_CAT_PREST, _
+                                             P_ID_ADHESION, P_TYPE_TIERS, P_NUM_TIERS, P_ORGANISME, P_CAT_PREST, _
                                              P_DEBUT_VALIDITE, P_FIN_VALIDITE)
 
       Return If(CInt(count) > 0, True, False)

@@ -309,12 +309,12 @@ Namespace Objets
         ''' </summary>
         Protected Overrides Function DependanceUpdateAfterAdding() As Boolean
 
-            For Each Cotisation As BilanCvoCotisation In Me.Cotisations
-                If Cotisation.DataState <> DataState.AddedNew Then
-                    Cotisation.TransfererDetteCvoAtm(Me)
-                    If Not Cotisation.SaveToDatabase Then Return False
+            For Each bilanCotis As BilanCvoCotisation In Me.Cotisations
+                If bilanCotis.DataState <> DataState.AddedNew Then
+                    bilanCotis.TransfererDetteCvoAtm(Me)
+                    If Not bilanCotis.SaveToDatabase Then Return False
                 End If
-            Next Cotisation
+            Next bilanCotis
             ' Any bilan held before insertion is replaced, because it had to be built from this
             ' bordereau after the key was assigned.
             _BilanCvo = New BilanCvoBordereauTransDetteAtm(Me)
@@ -416,9 +416,9 @@ Namespace Objets
                 Return False
             End If
 
-            For Each Cotisation As BilanCvoCotisation In Cotisations
-                Cotisation.OterTransfertDetteCvoAtm()
-            Next Cotisation
+            For Each bilanCotis As BilanCvoCotisation In Cotisations
+                bilanCotis.OterTransfertDetteCvoAtm()
+            Next bilanCotis
             If BilanCvo Is Nothing = False AndAlso BilanCvo.DataState <> DataState.Deleted Then
                 If BilanCvo.Delete = False Then Return False
             End If
@@ -1029,12 +1029,12 @@ Namespace Objets
             End If
 
             Dim bSucces As Boolean = True
-            For Each Cotisation As BilanCvoCotisation In elts
-                If InternalMajElement(Cotisation, action) = False Then
+            For Each bilanCotis As BilanCvoCotisation In elts
+                If InternalMajElement(bilanCotis, action) = False Then
                     bSucces = False
                     Exit For
                 End If
-            Next Cotisation
+            Next bilanCotis
 
             If bSucces Then
                 'Mise à jour des totaux sur les factures

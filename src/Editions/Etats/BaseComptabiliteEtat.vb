@@ -48,7 +48,6 @@ Namespace Editions.Etats
                                                 orga As Organisme, e As EtatPrintPageEventArgs) As Single
             ArgumentNullException.ThrowIfNull(e, NameOf(e))
             ArgumentNullException.ThrowIfNull(orga, NameOf(orga))
-            Dim maxPosY As Single = initPosY
 
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''
             '- Largeur utilisée pour le papier (plusieurs usages)
@@ -154,7 +153,6 @@ Namespace Editions.Etats
             ArgumentNullException.ThrowIfNull(e, NameOf(e))
             ArgumentNullException.ThrowIfNull(orga, NameOf(orga))
             ArgumentNullException.ThrowIfNull(exercice, NameOf(exercice))
-            Dim maxPosY As Single = initPosY
 
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''
             '- Largeur utilisée pour le papier (plusieurs usages)

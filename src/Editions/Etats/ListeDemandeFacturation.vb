@@ -626,8 +626,8 @@ Namespace Editions.Etats
 
             Using fontNormal10 As New Font("Arial", 10, FontStyle.Regular, GraphicsUnit.Point),
                   fontBoldLibel10 As New Font("Arial", 10, FontStyle.Bold, GraphicsUnit.Point),
-                  fontItalic8 As New Font("Arial", 10, FontStyle.Bold Or FontStyle.Italic, GraphicsUnit.Point),
-                  fontItalic7 As New Font("Arial", 9, FontStyle.Bold Or FontStyle.Italic, GraphicsUnit.Point),
+                  fontBoldItalic10 As New Font("Arial", 10, FontStyle.Bold Or FontStyle.Italic, GraphicsUnit.Point),
+                  fontBoldItalic9 As New Font("Arial", 9, FontStyle.Bold Or FontStyle.Italic, GraphicsUnit.Point),
                   fontBold13 As New Font("Arial", 13, FontStyle.Bold, GraphicsUnit.Point),
                   fontBold7 As New Font("Arial", 7, FontStyle.Bold, GraphicsUnit.Point)
                 ' Two adjacent 1-px lines give a thicker separator at the top of the block.
@@ -655,17 +655,17 @@ Namespace Editions.Etats
 
                 If ent IsNot Nothing Then
                     ' Adresse du TIERS
-                    DrawString(ent.AdresseCompleteAvecPaysFormatted, fontItalic7, Brushes.Black,
+                    DrawString(ent.AdresseCompleteAvecPaysFormatted, fontBoldItalic9, Brushes.Black,
                                New RectangleF(210, yPos + 12, 320, 80),
                                TxtAlignTopLeft)
                 Else
-                    DrawString("ERREUR !", fontItalic8, Brushes.Black,
+                    DrawString("ERREUR !", fontBoldItalic10, Brushes.Black,
                                New RectangleF(210, yPos + 12, 320, 20),
                                TxtAlignTopCenter)
-                    DrawString("Impossible de charger l'adresse", fontItalic8, Brushes.Black,
+                    DrawString("Impossible de charger l'adresse", fontBoldItalic10, Brushes.Black,
                                New RectangleF(210, yPos + 20 + 12, 320, 20),
                                TxtAlignTopCenter)
-                    DrawString("à partir de la Base OCTAGRI", fontItalic8, Brushes.Black,
+                    DrawString("à partir de la Base OCTAGRI", fontBoldItalic10, Brushes.Black,
                                New RectangleF(210, yPos + 40 + 12, 320, 20),
                                TxtAlignTopCenter)
                 End If
@@ -757,7 +757,7 @@ Namespace Editions.Etats
             Using fontNormal10 As New Font("Arial", 10, FontStyle.Regular, GraphicsUnit.Point),
                   fontBoldLibel10 As New Font("Arial", 10, FontStyle.Bold, GraphicsUnit.Point),
                   fontBold8 As New Font("Arial", 8, FontStyle.Bold, GraphicsUnit.Point),
-                  fontItalic8 As New Font("Arial", 8, FontStyle.Bold, GraphicsUnit.Point)
+                  fontCellBold8 As New Font("Arial", 8, FontStyle.Bold, GraphicsUnit.Point)
                 '###############################################################################################
                 '			1    2                 3          4 & 5           6          7         8 
 
@@ -900,7 +900,7 @@ Namespace Editions.Etats
                     '###############################################################################################
 
                     ' CellData --> Colonne Nb.
-                    DrawString(article.NombreElement.ToNumberString(2), fontItalic8, Brushes.Black,
+                    DrawString(article.NombreElement.ToNumberString(2), fontCellBold8, Brushes.Black,
                                New RectangleF(10, yPos + (_HLigne * cpt), _HEntetePage, _HLigne),
                                TxtAlignMiddleCenter)
 
@@ -914,35 +914,35 @@ Namespace Editions.Etats
                         DrawString(article.TarifArticleLibelle, fontNormal10, Brushes.Black,
                                    New RectangleF(63, yPos + (_HLigne * cpt), libelleArticleW - 3, 19),
                                    TxtAlignMiddleLeft)
-                        DrawString(" (" & article.Observations & ")", fontItalic8, Brushes.Black,
+                        DrawString(" (" & article.Observations & ")", fontCellBold8, Brushes.Black,
                                    New RectangleF(63, yPos + (_HLigne * cpt) + 19, libelleArticleW - 3, 11),
                                    TxtAlignMiddleLeft)
                     End If
 
                     ' CellData --> Colonne 3
                     If remiseFacturee Then
-                        DrawString(article.MontantUnitBrutHT.ToCurrencyString(2), fontItalic8, Brushes.Black,
+                        DrawString(article.MontantUnitBrutHT.ToCurrencyString(2), fontCellBold8, Brushes.Black,
                                    New RectangleF(507, yPos + (_HLigne * cpt), 57, _HLigne),
                                    TxtAlignMiddleRight)
                         ' The net unit price keeps three decimals; without a discount it shows
                         ' two.
-                        DrawString(article.MontantUnitTotalHT.ToCurrencyString(3), fontItalic8, Brushes.Black,
+                        DrawString(article.MontantUnitTotalHT.ToCurrencyString(3), fontCellBold8, Brushes.Black,
                                    New RectangleF(567, yPos + (_HLigne * cpt), 57, _HLigne),
                                    TxtAlignMiddleRight)
                     Else
-                        DrawString(article.MontantUnitTotalHT.ToCurrencyString(2), fontItalic8, Brushes.Black,
+                        DrawString(article.MontantUnitTotalHT.ToCurrencyString(2), fontCellBold8, Brushes.Black,
                                    New RectangleF(567, yPos + (_HLigne * cpt), 57, _HLigne),
                                    TxtAlignMiddleRight)
                     End If
 
 
                     ' CellData --> Colonne 6
-                    DrawString(article.Net.HT.ToCurrencyString(2), fontItalic8, Brushes.Black,
+                    DrawString(article.Net.HT.ToCurrencyString(2), fontCellBold8, Brushes.Black,
                                New RectangleF(627, yPos + (_HLigne * cpt), 77, _HLigne),
                                TxtAlignMiddleRight)
 
                     ' CellData --> Colonne Code TVA
-                    DrawString(article.TarifArticleCodeTva, fontItalic8, Brushes.Black,
+                    DrawString(article.TarifArticleCodeTva, fontCellBold8, Brushes.Black,
                                New RectangleF(707, yPos + (_HLigne * cpt), _HLigne, _HLigne),
                                TxtAlignMiddleCenter)
 

@@ -252,7 +252,6 @@ Namespace Editions.Etats
 		''' </summary>
 		Protected Overrides Function InternalCalculNombrePages(ByVal e As EtatPrintPageEventArgs) As Integer
 			ArgumentNullException.ThrowIfNull(e, NameOf(e))
-			Const _HLigne As Single = 40.0F
 
 			Dim hPageDispo As Single = e.MarginBounds.Height
 			' With no current body, the queues are rebuilt from _Factures, which refills any queue
@@ -392,7 +391,7 @@ Namespace Editions.Etats
 					Me.DrawImage(My.Resources.LogoCAIA, 30, 0, 120, 136)
 				Case "ALV"
 					Me.DrawImage(My.Resources.LogoCAIA, 30, 0, 120, 136)
-					Me.DrawImage(My.Resources.AlsaceVolaille, CSng((lPage - 85.0F)), 0.0F, 80.0F, 64.0F)
+					Me.DrawImage(My.Resources.AlsaceVolaille, lPage - 85.0F, 0.0F, 80.0F, 64.0F)
 				Case "ATM"
 				Case "GDS"
 					Me.DrawImage(My.Resources.LogoGdsAlsace, 0, 0, 180, 60)

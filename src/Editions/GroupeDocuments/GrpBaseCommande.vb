@@ -46,14 +46,14 @@ Public MustInherit Class GrpBaseCommande
 		End With
 
 		' The mailing is linked to the order through IdCommande with the Commande link type.
-		Dim facture As New EditLinkedObjectFact(entity.IdCommande, LinkedObject.Commande)
+		Dim lienCommande As New EditLinkedObjectFact(entity.IdCommande, LinkedObject.Commande)
 
 		With edit
 			.CodeModele = CodeModele
 			.Annee = Annee
 			.Tiers = entity.Tiers
 			.TypeEdition = modeEdition
-			.ExternalLink = facture
+			.ExternalLink = lienCommande
 			.CodeOrganisme = CodeOrganisme
 		End With
 
