@@ -238,12 +238,12 @@ Namespace Objets
         ' There is no equality check, so every set raises change notices for LibelleComplet, the
         ' only value it feeds. The state from LockDateStateValue is handed back to
         ' UnlockDataStateValue afterwards.
-        Dim dtState = LockDateStateValue()
+        Dim lockGuid = LockDateStateValue()
 
         OnPropertyChanging("LibelleComplet")
         _DtRefLibelle = value
         OnPropertyChanged("LibelleComplet")
-        UnlockDataStateValue(dtState)
+        UnlockDataStateValue(lockGuid)
       End Set
     End Property
 

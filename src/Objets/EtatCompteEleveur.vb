@@ -341,7 +341,7 @@ Public NotInheritable Class EtatCompteEleveur : Inherits GallaTor.Objets.Core.Se
     Protected Overrides Sub InternalSerializeOwnedData(writer As GallaTor.FastSerializer.SerializationWriter, context As Object)
         ' si le writier == null , alors générer une erreur
         ArgumentNullException.ThrowIfNull(writer, "writer")
-        MyBase.InternalSerializeOwnedData(writer, CType(context, Object))
+        MyBase.InternalSerializeOwnedData(writer, context)
 
         ' The write order here must stay identical to the read order in
         ' InternalDeserializeOwnedData, field by field and type by type.
@@ -361,7 +361,7 @@ Public NotInheritable Class EtatCompteEleveur : Inherits GallaTor.Objets.Core.Se
     Protected Overrides Sub InternalDeserializeOwnedData(reader As GallaTor.FastSerializer.SerializationReader, context As Object)
         'si le reader == null , alors générer une erreur
         ArgumentNullException.ThrowIfNull(reader, "reader")
-        MyBase.InternalDeserializeOwnedData(reader, CType(context, Object))
+        MyBase.InternalDeserializeOwnedData(reader, context)
 
         With reader
             ' The backing field is set directly because CodeOrganisme has no setter.

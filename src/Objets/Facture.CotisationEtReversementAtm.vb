@@ -182,8 +182,8 @@ Partial Public Class Facture
                 ' being changed, and each index is looked up again after every removal.
                 Dim l = (From art In Articles Where art.Tag.ToString = "TODO" Select art.ObjectId).ToList
                 For i = l.Count - 1 To 0 Step -1
-                    Dim art = l(i)
-                    Dim idx = Articles.FindObjectIndexByGuid(art)
+                    Dim objectId = l(i)
+                    Dim idx = Articles.FindObjectIndexByGuid(objectId)
                     With Articles(idx)
                         .Tag = String.Empty
                         .Delete()
@@ -423,7 +423,7 @@ Partial Public Class Facture
     ''' <summary>
     ''' Saving asked for by the statistics object writes only the statistics.
     ''' </summary>
-    Private Sub _stats_NeedSaveToBatabase(ByVal sender As Object, ByVal e As Facture.NeedSaveToDatabaseEventArgs) Handles _stats.NeedSaveToBatabase
+    Private Sub _stats_NeedSaveToDatabase(ByVal sender As Object, ByVal e As Facture.NeedSaveToDatabaseEventArgs) Handles _stats.NeedSaveToDatabase
         e.SaveResult = Me.SaveOnlyStatistiqueToDatabase
     End Sub
 

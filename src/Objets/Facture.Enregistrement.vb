@@ -63,12 +63,12 @@ Namespace Objets
             Return _MyAdresse.CompareAdresse(otherAdresse)
         End Function
 
-        Private ReadOnly Property D1 As String Implements IAdresse.Destinataire1
+        Private ReadOnly Property IAdresse_Destinataire1 As String Implements IAdresse.Destinataire1
             Get
                 Return _MyAdresse.Destinataire1
             End Get
         End Property
-        Private ReadOnly Property D2 As String Implements IAdresse.Destinataire2
+        Private ReadOnly Property IAdresse_Destinataire2 As String Implements IAdresse.Destinataire2
             Get
                 Return _MyAdresse.Destinataire2
             End Get
@@ -123,7 +123,7 @@ Namespace Objets
                 Return _MyAdresse.Mail
             End Get
         End Property
-        Private ReadOnly Property AdresseNomContact As String Implements IAdresse.NomContact
+        Private ReadOnly Property IAdresse_NomContact As String Implements IAdresse.NomContact
             Get
                 Return _MyAdresse.NomContact
             End Get
@@ -247,7 +247,7 @@ Namespace Objets
 
         Private Function SaveOnlyStatistiqueToDatabase() As Boolean
             Dim param_idFact As New SqlParameter("@IdFacture", SqlDbType.Int) With {.Value = FillParameter(IdFacture)}
-            Dim param_satut As New SqlParameter("@Statut", SqlDbType.VarChar, 2) With {.Value = FillParameter(Statut)}
+            Dim param_statut As New SqlParameter("@Statut", SqlDbType.VarChar, 2) With {.Value = FillParameter(Statut)}
             Dim param_brut_ht As New SqlParameter("@BrutHT", SqlDbType.Decimal) With {.Value = Brut.HT}
             Dim param_brut_Tva As New SqlParameter("@BrutTVA", SqlDbType.Decimal) With {.Value = Brut.Tva}
             Dim param_brut_ttc As New SqlParameter("@BrutTTC", SqlDbType.Decimal) With {.Value = Brut.Ttc}
@@ -270,7 +270,7 @@ Namespace Objets
             Dim param_TotTTC As New SqlParameter("@TotalTTC", SqlDbType.Decimal) With {.Value = Total.Ttc}
             Dim res As DbResult = ExecuteNonQuery(CommandType.StoredProcedure,
                                                   "dbo.Action_FAC_FACTURE_MajStatistiques",
-                                                  param_idFact, param_satut, param_brut_ht, param_brut_Tva, param_brut_ttc, param_rem_ht, param_rem_Tva, param_rem_ttc,
+                                                  param_idFact, param_statut, param_brut_ht, param_brut_Tva, param_brut_ttc, param_rem_ht, param_rem_Tva, param_rem_ttc,
                                                   param_net_ht, param_net_Tva, param_net_ttc, param_totalPaye, param_restepayer, param_NbArts, param_NbPaiements, param_DerPaiement,
                                                   param_dimHT, param_dimTVA, param_dimTTC, param_TotHT, param_TotTVA, param_TotTTC)
             If res.Success Then

@@ -448,16 +448,16 @@ Partial Public Class Facture
             _MuseDiminutionRecetteCVO = Nothing
             _LettrageMuseDiminutionRecetteCVO = String.Empty
          Else
-            Dim sbTitreId As New Text.StringBuilder()
+            Dim sbLettrages As New Text.StringBuilder()
             For Each liquid In _MuseDiminutionsRecette
-               If sbTitreId.Length > 0 Then
-                  sbTitreId.Append(", ")
+               If sbLettrages.Length > 0 Then
+                  sbLettrages.Append(", ")
                End If
                ' Lettrages are joined in collection order. Two reductions lettered A and B give
                ' "A, B".
-               sbTitreId.Append(liquid.IdentifiantTitre.Lettrage)
+               sbLettrages.Append(liquid.IdentifiantTitre.Lettrage)
             Next
-            _LettrageMuseDiminutionsRecette = sbTitreId.ToString()
+            _LettrageMuseDiminutionsRecette = sbLettrages.ToString()
 
             For Each liquid In _MuseDiminutionsRecette
                ' Only the first reduction whose budget account starts with "758" is kept as the

@@ -197,11 +197,11 @@ Namespace Objets
                     Dim myStatut As String
                     Dim hasTotalPaye As Boolean
                     Dim resteNul As Boolean
-                    Dim hasEnCours As Boolean
+                    Dim estHorsLimite As Boolean
 
                     ArgumentNullException.ThrowIfNull(fact)
 
-                    hasEnCours = fact.EstHorsLimite
+                    estHorsLimite = fact.EstHorsLimite
 
                     If fact.Annule Then
                         'Facture annulée

@@ -215,10 +215,10 @@ Namespace Objets
 
 #Region "Events"
 
-            Public Event NeedSaveToBatabase As EventHandler(Of NeedSaveToDatabaseEventArgs)
+            Public Event NeedSaveToDatabase As EventHandler(Of NeedSaveToDatabaseEventArgs)
 
             Private Sub OnNeedToSaveDatabase(ByVal e As NeedSaveToDatabaseEventArgs)
-                RaiseEvent NeedSaveToBatabase(Me, e)
+                RaiseEvent NeedSaveToDatabase(Me, e)
             End Sub
 
 #End Region

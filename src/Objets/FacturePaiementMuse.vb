@@ -149,11 +149,11 @@ Public Class FacturePaiementMuse
         Dim idxPaiementTitre As Integer = -1
 
         For i As Integer = 0 To Me.Paiements.Count - 1
-            Dim mnt As Paiement = Me.Paiements(i)
+            Dim pai As Paiement = Me.Paiements(i)
 
             ' Only the first match counts. And does not short-circuit, so all three tests are
             ' evaluated.
-            If mnt.CodeTypePaiement = "T" And mnt.EstAutomatique And mnt.Origine = "MUSE" Then
+            If pai.CodeTypePaiement = "T" And pai.EstAutomatique And pai.Origine = "MUSE" Then
                 idxPaiementTitre = i
 
                 Exit For

@@ -124,10 +124,10 @@ Public Class FacturePaiementOctagri
         Dim idxPaiementOctagri As Integer = -1
 
         For i As Integer = 0 To Me.Paiements.Count - 1
-            Dim mnt As Paiement = Me.Paiements(i)
+            Dim pai As Paiement = Me.Paiements(i)
 
             ' Only the first match counts. And evaluates all three tests.
-            If mnt.CodeTypePaiement = "T" And mnt.EstAutomatique And mnt.Origine = "OCTA" Then
+            If pai.CodeTypePaiement = "T" And pai.EstAutomatique And pai.Origine = "OCTA" Then
                 idxPaiementOctagri = i
 
                 Exit For

@@ -469,9 +469,9 @@ Namespace Objets
         ''' database.
         ''' </summary>
         Public Shared Function NewInstance(ByVal queryResult As IEnumerable(Of FactureMajTitre)) As FactureMajTitreCollection
-            Dim fact As FactureMajTitreCollection = FactureMajTitreCollection.NewInstance()
-            fact.InitializeCollection(queryResult)
-            Return fact
+            Dim col As FactureMajTitreCollection = FactureMajTitreCollection.NewInstance()
+            col.InitializeCollection(queryResult)
+            Return col
         End Function
 #End Region
 

@@ -413,7 +413,7 @@ Public NotInheritable Class MvtDocCircCollection
         Dim retVal As MvtDocCircCollection = MvtDocCircCollection.NewInstance()
 
         ' The handler is wired before GetDataTable so that it receives the progress events of this
-        ' load. The call at 394 undoes it.
+        ' load. The DisconnectDataProcessingEvents call after it undoes it.
         Call MvtDocCircCollection.ConnectDataProcessingEvents(bindable:=retVal,
                                                               worker:=dWorker,
                                                               handler:=handler)

@@ -103,8 +103,8 @@ Public NotInheritable Class OffreService
                                                        ByVal context As Object)
         ArgumentNullException.ThrowIfNull(writer, NameOf(writer))
 
-        ' Base data is written first and read first at 521. The four fields after it must stay in
-        ' the same order as the reads at 524–527.
+        ' Base data is written first and read first. The four fields after it must stay in the same
+        ' order as the reads of InternalDeserializeOwnedData.
         MyBase.InternalSerializeOwnedData(writer, context)
 
         Call writer.WriteOptimized(Me._CdOrganisme)
@@ -126,8 +126,8 @@ Public NotInheritable Class OffreService
         MyBase.InternalDeserializeOwnedData(reader, context)
 
         With reader
-            ' Must mirror the write order at 505–508. Adding, removing or swapping a field on one
-            ' side only shifts every later value into the wrong member.
+            ' Must mirror the write order of InternalSerializeOwnedData. Adding, removing or swapping
+            ' a field on one side only shifts every later value into the wrong member.
             Me._CdOrganisme = .ReadOptimizedString()
             Me._Intitule = .ReadOptimizedString()
             Me._Detail = .ReadOptimizedString()
@@ -752,8 +752,8 @@ Public NotInheritable Class OffreServiceCollection
         Dim dWorker As NewLordarenDataWorker = Data.NewInterServicesDataWorker.NewInstance()
         Dim retVal As OffreServiceCollection = OffreServiceCollection.NewInstance()
 
-        ' The handler is wired before the read so that it receives the progress events. The call
-        ' at 1097 undoes it.
+        ' The handler is wired before the read so that it receives the progress events. The
+        ' DisconnectDataProcessingEvents call after it undoes it.
         Call OffreServiceCollection.ConnectDataProcessingEvents(bindable:=retVal, worker:=
                                                                 dWorker, handler:=handler)
 

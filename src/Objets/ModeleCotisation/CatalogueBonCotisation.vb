@@ -149,19 +149,19 @@ Namespace Objets.ModeleCotisation
                     Next
 
                     Dim bonType As Type = GetType(BonCotisation)
-                    Dim uDemonstration As Boolean
+                    Dim estBonInstanciable As Boolean
 
                     For Each assembly As Reflection.Assembly In listAssemblies.Values
                         For Each resType As Type In assembly.GetTypes()
-                            uDemonstration = False
+                            estBonInstanciable = False
 
                             ' Only sealed subclasses are instantiated, so abstract intermediate
                             ' classes such as PublipostageBonCotisation are never created.
                             If resType.IsSubClassOfType(bonType) And resType.IsSealed Then
-                                uDemonstration = True
+                                estBonInstanciable = True
                             End If
 
-                            If uDemonstration Then
+                            If estBonInstanciable Then
                                 Dim obj = resType.CreateInstance
                                 ' A type that cannot be created stops the whole load instead of
                                 ' being skipped.
