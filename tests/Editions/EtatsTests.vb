@@ -137,6 +137,13 @@ Namespace Editions
                 IO.File.Delete(fichier)
             End Try
 
+            ' An invoice of more lines than a landscape page holds is printed whole on a page of its own, and the printing ends.
+            Sql("INSERT INTO dbo.fac_article (cdfacture, cdtarifarticle, nbelement) SELECT $1, cdtarifarticle, nbelement FROM dbo.fac_article, generate_series(1, 48) WHERE cdfacture = $1",
+                c1.Facture.IdFacture)
+            Using etat As New BordereauEtat(Bordereau.Load(bord.IdBordereau), Imprimante, 1)
+                ImprimerEtat(etat, bord.LibelleNumeroBordereauComplet)
+            End Using
+
             ' A bordereau with no invoice prints nothing and says so.
             Dim vide As New Bordereau(typCot, "P", New Annee(2026))
             Assert.Equal(0, vide.Factures.Count)
