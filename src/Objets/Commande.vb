@@ -1734,11 +1734,13 @@ Namespace Objets
                               Lordaren.Facturation.Objets.Facture.Load(Me)
                               )
                 If _Facture Is Nothing Then
+                    _CdFacture = 0
                     _Annule = False
                     _DtAnnulation = Nothing
                     _MotifAnnulation = String.Empty
                     _UserAnnulation = String.Empty
                 Else
+                    _CdFacture = _Facture.IdFacture
                     _Annule = _Facture.Annule
                     _DtAnnulation = _Facture.DateAnnulation
                     _MotifAnnulation = _Facture.MotifAnnulation

@@ -46,12 +46,14 @@ Partial Public Class Cotisation
 		' With no id, no load is attempted and the fields below fall back to empty values.
 		_Facture = If(IdComplementCotisation = 0, Nothing, Facture.Load(Me))
 		If _Facture Is Nothing Then
+			_CdFacture = 0
 			_FactureAdresse = New GallaTor.Objets.Core.Adresse
 			_Annule = False
 			_DtAnnulation = Nothing
 			_MotifAnnulation = String.Empty
 			_UserAnnulation = String.Empty
 		Else
+			_CdFacture = _Facture.IdFacture
 			_FactureAdresse = New GallaTor.Objets.Core.Adresse(_Facture)
 			_Annule = _Facture.Annule
 			_DtAnnulation = _Facture.DateAnnulation

@@ -67,6 +67,7 @@ Namespace Cotisations
             lue.LoadAllRelated()
             Assert.Equal(2, lue.Articles.Count)
             Assert.Equal(cde.Facture.IdFacture, lue.Facture.IdFacture)
+            Assert.Equal(cde.Facture.IdFacture, Commande.Load(id).CodeFacture)
             Assert.Equal(id, Commande.Load(1S, "26", Orga).IdCommande)
             Assert.Null(Commande.Load(2S, "26", Orga))
 

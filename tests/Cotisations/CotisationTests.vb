@@ -48,6 +48,7 @@ Namespace Cotisations
             Assert.True(lue.AvecCvoBovins)
             lue.LoadAllRelated()
             Assert.Equal(cotis.Facture.IdFacture, lue.Facture.IdFacture)
+            Assert.Equal(cotis.Facture.IdFacture, Cotisation.Load(id).CodeFacture)
             Assert.Equal(id, Cotisation.Load(TiersEarl, TypeIpg).IdComplementCotisation)
             Assert.Null(Cotisation.Load(0))
             Assert.Null(Cotisation.Load(id + 1))
