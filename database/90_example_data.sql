@@ -23,8 +23,8 @@ INSERT INTO interservices.tiers (typetiers, numerotiers, numdetenteur, uniqueid,
      'Earl des Vergers', '3 chemin du Moulin', '67100', 'Strasbourg', 'France', '0388000002', 'earl.vergers@localhost', 'OCT002', '2010-01-01');
 
 INSERT INTO dbo.fac_secteur_tva (cdcomptabilite, codetva, tauxtva, libelle, dtdebvalidite, dtfinvalidite, typesecteurtva) VALUES
-    ('CAB', 'T20', 0.2, 'TVA normale 20 %', '2000-01-01', NULL, NULL),
-    ('CAB', 'T55', 0.055, 'TVA réduite 5,5 %', '2000-01-01', NULL, NULL);
+    ('CAB', 'T20', 0.2, 'TVA normale 20 %', '2000-01-01', NULL, 'N'),
+    ('CAB', 'T55', 0.055, 'TVA réduite 5,5 %', '2000-01-01', NULL, 'N');
 INSERT INTO dbo.fac_compte_budgetaire (cdcomptabilite, numcompte, libelle, dtdebvalidite, dtfinvalidite) VALUES
     ('CAB', '706100', 'Prestations de services', '2000-01-01', NULL);
 INSERT INTO dbo.fac_compte_analytique (cdcomptabilite, numcompte, libelle, dtdebvalidite, dtfinvalidite) VALUES

@@ -320,13 +320,14 @@ Namespace Objets
 			End If
 
 			' Options are read as of the start date. A missing type under EstComptabiliteMuse or
-			' EstComptabiliteQualiac only warns: e.Validated is left unchanged and the remaining
-			' checks still run.
+			' EstComptabiliteQualiac is rejected.
 			If Not Me.Comptabilite Is Nothing Then
 				Dim optionsCompta As OptionsComptabilite = Me.Comptabilite.GetOptions(_DtDebValidite)
 
 				If (optionsCompta.EstComptabiliteMuse Or optionsCompta.EstComptabiliteQualiac) AndAlso String.IsNullOrEmpty(_TypeSecteurTVA) Then
 					UserMessage.MessageWarning(WarnTitleSaisieIncomplete, "Pour une comptabilit� MUSE/QUALIAC, le type de secteur TVA est obligatoire !")
+					e.Validated = False
+					Exit Sub
 				End If
 			End If
 

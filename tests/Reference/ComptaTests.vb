@@ -37,6 +37,11 @@ Namespace Reference
             Assert.False(suivant.SaveToDatabase())
             Assert.True(MessageShown("les autres p"))
             suivant.DateDebutValidite = New DateOnly(2026, 1, 1)
+            ' The sector type is mandatory under a Muse accounting.
+            suivant.TypeSecteurTva = String.Empty
+            Assert.False(suivant.SaveToDatabase())
+            Assert.True(MessageShown("type de secteur TVA est obligatoire"))
+            suivant.TypeSecteurTva = "N"
             Assert.True(suivant.SaveToDatabase())
 
             ' The sector 1 bills the tariff 1 from 2000: it cannot start later, nor be deleted. T10 can.
