@@ -428,11 +428,11 @@ Partial Public Class Facture
     End Sub
 
     Private Sub _stats_PropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs) Handles _stats.PropertyChanged
-        OnPropertyChangingWithoutDatastateCheck(e.PropertyName)
+        OnPropertyChangedWithKeepDatastate(e.PropertyName)
     End Sub
 
     Private Sub _stats_PropertyChanging(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangingEventArgs) Handles _stats.PropertyChanging
-        OnPropertyChangedWithKeepDatastate(e.PropertyName)
+        OnPropertyChangingWithoutDatastateCheck(e.PropertyName)
     End Sub
 End Class
 

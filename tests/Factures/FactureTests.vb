@@ -103,7 +103,12 @@ Namespace Factures
             Dim fact = NouvelleFacture(TiersGaec, "F", 2, 4)
             Assert.True(fact.SaveToDatabase())
             Dim relue = Facture.Load(fact.IdFacture)
+            Dim annonces As New List(Of String)
+            AddHandler relue.PropertyChanging, Sub(s, e) If e.PropertyName = "MontantTotal" Then annonces.Add("changing")
+            AddHandler relue.PropertyChanged, Sub(s, e) If e.PropertyName = "MontantTotal" Then annonces.Add("changed")
             relue.Articles.Add(New Article With {.NombreElement = 1, .TarifArticle = TarifArticle.GetTarifArticle(1)})
+            ' The new total is announced before it is told.
+            Assert.Equal({"changing", "changed"}, annonces.Take(2))
             Assert.True(relue.SaveToDatabase())
             Assert.Equal(0L, CLng(Sql("SELECT count(*) FROM dbo.fac_article WHERE cdfacture = 0")))
             Dim troisLignes = Facture.Load(fact.IdFacture)
