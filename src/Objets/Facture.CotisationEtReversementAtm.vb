@@ -343,7 +343,7 @@ Partial Public Class Facture
                     ' Only that payment is changed.
                     If p.MontantPaye + ajustement = MontantTotal Then
                         p.MontantPaye = MontantTotal
-                        Exit Sub
+                        Exit For
                     End If
                 Next
             End If

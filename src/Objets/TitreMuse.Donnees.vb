@@ -1039,13 +1039,15 @@ Namespace Objets
             If Me.Factures.Count = 1 Then
               'Facturation unique pour ce titre M�me si l'ajustement �choue on force pour ce volet pour conserver les montants C�t� FACTU
               Me.Factures.Item(0).SetAjustementTitreMuse(suiteTitre, True, True)
-            Else
+            ElseIf Me.Factures.Any(Function(f) Not f.Organisme.EstAtm) Then
+              ' With only ATM invoices, the gap is not spread.
               'Dispatcher la diff�rence de montant (arrondis) sur les pr�stations != 'ATM' (PAS ATM en '79' ?)
               '(uniquement s'il s'agit de factures � prestations (et non pas de pr�l�vement ou de cotisations !)...
               Dim lFacts As IEnumerable(Of FacturePaiementMuse) = Me.Factures.Where(Function(f) Not f.Organisme.EstAtm)
-              ' The gap is split equally over the non-ATM invoices. For example, 0.04 over two
-              ' invoices gives 0.02 each and no remainder.
-              Dim AdditionCentimeMoyenneFact As Decimal = Math.Abs(suiteTitre / lFacts.Count)
+              ' The gap is split equally over the non-ATM invoices, in whole cents rounded toward
+              ' zero. For example, 0.04 over two invoices gives 0.02 each and no remainder; 0.01
+              ' over two gives nothing each and leaves the cent to the loop below.
+              Dim AdditionCentimeMoyenneFact As Decimal = Math.Abs(Math.Round(suiteTitre / lFacts.Count, 2, MidpointRounding.ToZero))
 
               For Each lfact As FacturePaiementMuse In lFacts
                 lfact.SetAjustementTitreMuse(AdditionCentimeMoyenneFact, True, True)

@@ -84,6 +84,38 @@ Namespace Bordereaux
         End Sub
 
         <Fact>
+        Public Sub Title_GapWithMuse_GoesInWholeCentsToTheNonAtmInvoices()
+            ' One cent over two invoices (24.00 and 12.00 TTC) goes whole to the first, which owes it.
+            Dim f1 = FactureEnregistree(2, 0)
+            Dim f2 = FactureEnregistree(1, 0)
+            Dim dtTitre = DateOnlyHelper.Now.AddDays(-5)
+            Dim titre As New TitreMuse(ComptaCab, FacturePaiementMuse.Load(f1.IdFacture), dtTitre, 706)
+            titre.AjouterFacture(FacturePaiementMuse.Load(f2.IdFacture))
+            AssertSaved(titre.SaveToDatabase())
+            TitreDansMuse(dtTitre, 706, 30D, 36.01D)
+            titre.LoadFromMuse()
+            Assert.Equal({24.01D, 12D}, titre.Factures.Select(Function(f) f.RestePayer))
+
+            ' Invoices of an ATM organisation take no share.
+            Sql("UPDATE dbo.fac_facture SET cdorganisme = 'ATMRU' WHERE idfacture IN ($1, $2)", f1.IdFacture, f2.IdFacture)
+            titre = TitreMuse.Load(titre.IdMuseTitre)
+            titre.LoadFromMuse()
+            Assert.Equal(36D, titre.TotalTtc)
+
+            ' A lone invoice takes the whole gap; its payment short of the total by the gap is raised to the total and
+            ' the invoice owes nothing.
+            Dim seule = FactureEnregistree(2, 0)
+            PaiementValide(seule, 23.99D, Date.Today.AddDays(-1))
+            Dim titreSeul As New TitreMuse(ComptaCab, FacturePaiementMuse.Load(seule.IdFacture), dtTitre, 707)
+            AssertSaved(titreSeul.SaveToDatabase())
+            Sql("INSERT INTO muse.liquidation (coetab, cocomp, tyliqu, exerci, joliqu, nuliqu, numand, nutitr, dtliqu, natier, cotier, nufact, mtht, mtttc, nupiec) " &
+                "VALUES ('067', '01', 'TR', $1, 'VT', 'L707', '707', 707, $2, 'M', 'OCT002', 'F-707', 20, 24.01, 12)", dtTitre.Year, dtTitre.ToDateTime(TimeOnly.MinValue))
+            titreSeul.LoadFromMuse()
+            Assert.Equal(24D, titreSeul.Factures(0).Paiements(0).MontantPaye)
+            Assert.Equal(0D, titreSeul.Factures(0).RestePayer)
+        End Sub
+
+        <Fact>
         Public Sub DirectDebitTitle_RefreshedFromMuse_KeepsItsSepaMandate()
             Dim fact = FactureEnregistree(1, 0, "P")
             Dim dtTitre = DateOnlyHelper.Now.AddDays(-3)
